@@ -498,7 +498,7 @@ ADD {columnName} {dataType} NULL"
                 If FileExistsOrLoaded(assemblyFileName) Then
                     Return Reflection.Assembly.LoadFrom(assemblyFileName)
                 Else
-                    Throw New Configuration.ConfigurationErrorsException($"Project Path for project {moduleName}.{projectName} not found!")
+                    Throw New System.Configuration.ConfigurationErrorsException($"Project Path for project {moduleName}.{projectName} not found!")
                 End If
             End If
         Else
@@ -536,7 +536,7 @@ ADD {columnName} {dataType} NULL"
                 End If
             End If
 
-            Throw New Configuration.ConfigurationErrorsException($"Could not find path to {moduleName}.{projectName}")
+            Throw New System.Configuration.ConfigurationErrorsException($"Could not find path to {moduleName}.{projectName}")
         End If
     End Function
 

@@ -625,7 +625,7 @@ Public Class MSSqlHelper
     End Sub
 #End Region
 #Region "private methods"
-    Sub AddParameter(ByVal command As SqlClient.SqlCommand, ByVal paramName As String, ByVal paramType As SqlClient.SqlDbType, ByVal paramSize As Integer, ByVal paramDirection As System.Data.ParameterDirection, ByVal paramValue As Object)
+    Sub AddParameter(ByVal command As SqlClient.SqlCommand, ByVal paramName As String, ByVal paramType As SqlDbType, ByVal paramSize As Integer, ByVal paramDirection As System.Data.ParameterDirection, ByVal paramValue As Object)
         Dim param As SqlClient.SqlParameter = command.CreateParameter()
         param.ParameterName = paramName
         param.Direction = paramDirection

@@ -65,7 +65,7 @@ Public Class Parameter(Of T)
         End Get
         Set(value As T)
             Dim old As T = mComplexValue.Value
-            If mComplexValue = Nothing Then mComplexValue = New XmlAttributeValue(Of T)
+            If mComplexValue Is Nothing Then mComplexValue = New XmlAttributeValue(Of T)
             mComplexValue.Value = value
             ' Both notifications fire on every assignment, even when the new value equals the old
             ' one. The one carrying the new and old values runs first.

@@ -10,6 +10,7 @@ Namespace XML
     ''' </summary>
     Public Module XMLExtentions
         ''' <summary>Получение значения аттрибута, типа строка</summary>
+        <System.Runtime.CompilerServices.Extension>
         Public Function GetString(element As XElement, attributeName As String, Optional defaultValue As String = "") As String
             If element.Attribute(attributeName) IsNot Nothing Then
                 Dim sValue As String = element.Attribute(attributeName).Value
@@ -31,6 +32,7 @@ Namespace XML
         End Function
 
         ''' <summary>Получение исходного значения аттрибута</summary>
+        <System.Runtime.CompilerServices.Extension>
         Public Function GetRawString(element As XElement, attributeName As String, Optional defaultValue As String = "") As String
             ' No prefix handling here, so "!Title" comes back unchanged, "!" included.
             If element.Attribute(attributeName) IsNot Nothing Then
@@ -42,6 +44,7 @@ Namespace XML
 
 
         ''' <summary>Установка значения аттрибута, типа строка</summary>
+        <System.Runtime.CompilerServices.Extension>
         Public Sub SetString(element As XElement, attributeName As String, ByRef value As XmlAttributeValue(Of String), Optional defaultValue As String = "")
             ' Formula keeps the full prefixed text, so the source expression survives after Value
             ' is resolved. The object is created only when the attribute exists. Unlike GetString,
@@ -66,6 +69,7 @@ Namespace XML
         End Sub
 
         ''' <summary>Установка значения аттрибута, типа строка</summary>
+        <System.Runtime.CompilerServices.Extension>
         Public Sub SetString(element As XElement, attributeName As String, ByRef value As Object, Optional defaultValue As String = "")
             ' Same steps as the typed overload, but Formula and Value are reached by late binding,
             ' so any object exposing both members is accepted.
@@ -89,6 +93,7 @@ Namespace XML
         End Sub
 
         ''' <summary>Получение значения аттрибута, типа вещественный</summary>
+        <System.Runtime.CompilerServices.Extension>
         Public Function GetDouble(element As XElement, attributeName As String, Optional defaultValue As Double = 0.0) As Double
             If element.Attribute(attributeName) IsNot Nothing Then
                 Dim sValue As String = element.Attribute(attributeName).Value
@@ -107,6 +112,7 @@ Namespace XML
         End Function
 
         ''' <summary>Получение значения аттрибута, типа дата</summary>
+        <System.Runtime.CompilerServices.Extension>
         Public Function GetDate(element As XElement, attributeName As String) As Date
             ' There is no default parameter. A missing attribute gives Nothing, which for Date is
             ' Date.MinValue.
@@ -128,6 +134,7 @@ Namespace XML
         End Function
 
         ''' <summary>Получение значения аттрибута, типа целый</summary>
+        <System.Runtime.CompilerServices.Extension>
         Public Function GetInt(element As XElement, attributeName As String, Optional defaultValue As Integer = 0) As Integer
             If element.Attribute(attributeName) IsNot Nothing Then
                 Dim sValue As String = element.Attribute(attributeName).Value
@@ -160,6 +167,7 @@ Namespace XML
         End Function
 
         ''' <summary>Получение значения аттрибута, типа логический</summary>
+        <System.Runtime.CompilerServices.Extension>
         Public Function GetBool(element As XElement, attributeName As String, Optional defaultValue As Boolean = False) As Boolean
             If element.Attribute(attributeName) IsNot Nothing Then
                 Dim sValue As String = element.Attribute(attributeName).Value
@@ -181,6 +189,7 @@ Namespace XML
         ''' whenever the attribute is present, and left untouched when it is absent. defaultValue
         ''' reaches only the settings branch.
         ''' </summary>
+        <System.Runtime.CompilerServices.Extension>
         Public Sub SetBool(element As XElement, attributeName As String, ByRef value As Object, Optional defaultValue As Boolean = False)
             If element.Attribute(attributeName) IsNot Nothing Then
                 value = New XmlAttributeValue(Of Boolean)
@@ -197,6 +206,7 @@ Namespace XML
             End If
         End Sub
 
+        <System.Runtime.CompilerServices.Extension>
         Public Sub SetInt(element As XElement, attributeName As String, ByRef value As Object, Optional defaultValue As Integer = 0)
             If element.Attribute(attributeName) IsNot Nothing Then
                 value = New XmlAttributeValue(Of Integer)
@@ -213,6 +223,7 @@ Namespace XML
             End If
         End Sub
 
+        <System.Runtime.CompilerServices.Extension>
         Public Sub SetDouble(element As XElement, attributeName As String, ByRef value As Object, Optional defaultValue As Double = 0.0)
             If element.Attribute(attributeName) IsNot Nothing Then
                 value = New XmlAttributeValue(Of Double)
@@ -229,6 +240,7 @@ Namespace XML
             End If
         End Sub
 
+        <System.Runtime.CompilerServices.Extension>
         Public Sub SetDate(element As XElement, attributeName As String, ByRef value As Object)
             If element.Attribute(attributeName) IsNot Nothing Then
                 value = New XmlAttributeValue(Of Date)
@@ -251,6 +263,7 @@ Namespace XML
         ''' integer 0 and doubles within ±0.00001 are skipped: 0.000005 is dropped, while 0.00002 is
         ''' written.
         ''' </summary>
+        <System.Runtime.CompilerServices.Extension>
         Public Sub AddAttribute(element As XElement, attributeName As String, value As Object)
             If value Is Nothing Then
                 'Do nothing
