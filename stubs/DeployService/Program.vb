@@ -21,14 +21,14 @@ Public Class FolderService
 
     ''' <summary>
     ''' Newest UTC write time of what GetProgram/GetView (a folder) or GetFile (a single file,
-    ''' module "reports" or "_FrameworkRK") would send for the item, cut to whole seconds: under
-    ''' Mono the client's extracted dll keeps the zipped time only to the microsecond and must not
-    ''' look older than this.
+    ''' module "reports" or "_FrameworkRK") would send for the item, cut to the microsecond: under
+    ''' Mono the client's extracted dll keeps the zipped time only that far and must not look older
+    ''' than this.
     ''' </summary>
     Public Function UpdateTime(customerName As String, moduleName As String, itemName As String) As Date Implements IService.UpdateTime
         Dim item = ItemPath(customerName, moduleName, "Programs", itemName)
         If Not Directory.Exists(item) Then item = ItemPath(customerName, moduleName, itemName)
-        If File.Exists(item) Then Return WholeSeconds(File.GetLastWriteTimeUtc(item))
+        If File.Exists(item) Then Return Microseconds(File.GetLastWriteTimeUtc(item))
         If Not Directory.Exists(item) Then Throw New FileNotFoundException("No such item: " + item)
 
         Dim newest = Date.SpecifyKind(Date.MinValue, DateTimeKind.Utc)
@@ -36,11 +36,11 @@ Public Class FolderService
             Dim t = File.GetLastWriteTimeUtc(f)
             If t > newest Then newest = t
         Next
-        Return WholeSeconds(newest)
+        Return Microseconds(newest)
     End Function
 
-    Private Shared Function WholeSeconds(t As Date) As Date
-        Return New Date(t.Ticks - t.Ticks Mod TimeSpan.TicksPerSecond, DateTimeKind.Utc)
+    Private Shared Function Microseconds(t As Date) As Date
+        Return New Date(t.Ticks - t.Ticks Mod 10, DateTimeKind.Utc)
     End Function
 
     Public Function GetProgram(customerName As String, moduleName As String, programName As String) As Byte() Implements IService.GetProgram
