@@ -124,9 +124,7 @@ Namespace XML
                 ElseIf sValue.StartsWith("=") Then
                     Return GetValue(Of Date)(sValue.Substring(1))
                 Else
-                    ' Literal text is not parsed here. Only a setting or a formula can produce a
-                    ' date.
-                    Return Nothing
+                    Return CommonRes.GetDate(sValue)
                 End If
             Else
                 Return Nothing

@@ -1,0 +1,45 @@
+Public Class FooterTests
+    Implements IDisposable
+    Private ReadOnly oldCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+
+    Public Sub New()
+        Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Threading.Thread.CurrentThread.CurrentCulture = oldCulture
+    End Sub
+
+    <Fact>
+    Public Sub BuildsFootersFromXmlAndComputesThem()
+        Dim footer = <Footer><Columns>
+                                 <Column Label="Total" DataField="Amount" Aggregate="SUM" Style="BoldItalic" Format="N2" Color="Red"/>
+                                 <Column Label="First" DataField="Amount"/>
+                                 <Column Label="Average" DataField="Amount" Aggregate="AVG" Format="0.0"/>
+                             </Columns></Footer>
+        Dim fc As New FooterCollection(footer)
+        Dim data As New DataTable
+        data.Columns.Add("Amount", GetType(Double))
+        data.Rows.Add(1000.5)
+        data.Rows.Add(234)
+        data.Rows.Add(11)
+        For Each f In fc
+            f.ComputeValue(data, New List(Of Parameter))
+        Next
+        fc.Add("Note", "abc", "")
+        fc.Push("Top ", 5, "0.00")
+        Assert.Equal({"Top:=5.00", "Total=1,245.50", "First=1000.5", "Average=415.2", "Note:=abc"}, fc.Select(Function(f) f.Label & "=" & f.FormattedValue).ToArray())
+        Assert.True(fc(1).IsBold AndAlso fc(1).IsItalic)
+        Assert.False(fc(2).IsBold)
+        Assert.Equal("<FooterItems><FooterItem Name=""Top:"" Format=""0.00"" />" &
+                     "<FooterItem Name=""Total"" DataField=""Amount"" Aggregate=""SUM"" Format=""N2"" Color=""Red"" Type=""string"" />" &
+                     "<FooterItem Name=""First"" DataField=""Amount"" Type=""string"" />" &
+                     "<FooterItem Name=""Average"" DataField=""Amount"" Aggregate=""AVG"" Format=""0.0"" Type=""string"" />" &
+                     "<FooterItem Name=""Note:"" /></FooterItems>", fc.ToXml().ToString(SaveOptions.DisableFormatting))
+
+        ' No rows: nothing to show.
+        data.Rows.Clear()
+        fc(1).ComputeValue(data, Nothing)
+        Assert.Equal("", fc(1).FormattedValue)
+    End Sub
+End Class
