@@ -110,6 +110,7 @@ Partial Class frmMessage
         '
         'btnOK
         '
+        Me.btnOK.DialogResult = System.Windows.Forms.DialogResult.OK
         Me.btnOK.Location = New System.Drawing.Point(251, 8)
         Me.btnOK.Margin = New System.Windows.Forms.Padding(3, 8, 8, 8)
         Me.btnOK.Name = "btnOK"
