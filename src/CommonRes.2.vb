@@ -336,7 +336,7 @@ AND exact.IsInRole(@PARAM1, er.Code, 0)=1"
 			Dim rkey As RegistryKey
 			rkey = Registry.CurrentUser.OpenSubKey(key, False)
 			If rkey Is Nothing Then Return defaultValue
-			Return rkey.GetValue(name)
+			Return rkey.GetValue(name, defaultValue)
 		Catch ex As Exception
 			Return ("")
 		End Try
