@@ -35,10 +35,10 @@ Friend Module Dialogs
 End Module
 
 Public Class ErrHandlerTests
-    Private ReadOnly logFile As String = Path.Combine(Application.StartupPath, "err.log")
-    Private ReadOnly bakFile As String = Path.Combine(Application.StartupPath, "err.bak")
+    Private Shared ReadOnly logFile As String = Path.Combine(Application.StartupPath, "err.log")
+    Private Shared ReadOnly bakFile As String = Path.Combine(Application.StartupPath, "err.bak")
 
-    Private Sub Clean()
+    Friend Shared Sub Clean()
         File.Delete(logFile)
         File.Delete(bakFile)
     End Sub
