@@ -46,7 +46,7 @@ Partial Public Module CommonRes
             MyStrStt = MyNumber.Substring(PointPosition + 1) + "00"
             ' Pads, then keeps two digits, so "13.5" gives "500" and then "50" стотинки.
             MyStrStt = MyStrStt.Substring(0, 2)
-            SubStrHundred = ConvertTens(MyStrStt, 1)
+            SubStrHundred = ConvertTens(MyStrStt, 2)
 
             ' Remove the decimal point and hundredths from the Number
             '

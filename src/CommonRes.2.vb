@@ -171,7 +171,7 @@ AND exact.IsInRole(@PARAM1, er.Code, 0)=1"
 		Else
 			yy = yy + 2000
 		End If
-		Dim dt As Date = New Date(yy, mm + 1, 1)
+		Dim dt As Date = New Date(yy, mm, 1).AddMonths(1)
 		dt = dt.AddDays(-1)
 		Return dt
 	End Function

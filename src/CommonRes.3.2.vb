@@ -109,7 +109,8 @@ Partial Public Module CommonRes
         For Each drv As DataRowView In dataView
             list.Add(drv)
         Next
-        Return CalculateAggregate(columnName, formula, list)
+        Dim result = CalculateAggregate(columnName, formula, list)
+        Return If(result Is Nothing, Nothing, CType(CDbl(result), Double?))
     End Function
 
     Public Function CalculateAggregate(ByVal columnName As String, ByVal formula As String, ByVal items() As DataRowView) As Object
@@ -210,7 +211,7 @@ Partial Public Module CommonRes
                                 If Not GetStr(Row(columnName)) = Nothing Then
                                     RowNZCnt += 1
                                 End If
-                                If String.Compare(CStr(AggrMin), GetStr(Row(columnName))) < 0 Then AggrMin = GetStr(Row(columnName))
+                                If CStr(AggrMin) = "" OrElse String.Compare(CStr(AggrMin), GetStr(Row(columnName))) > 0 Then AggrMin = GetStr(Row(columnName))
                                 If String.Compare(GetStr(Row(columnName)), CStr(AggrMax)) > 0 Then AggrMax = GetStr(Row(columnName))
                             End If
                         End If
@@ -293,7 +294,7 @@ Partial Public Module CommonRes
                     AggrMax = ""
                 End If
                 For Each column As String In ColumnsForAggregate
-                    If Not row.Item(column) Is DBNull.Value AndAlso Not Double.IsNaN(row.Item(column)) Then
+                    If Not row.Item(column) Is DBNull.Value AndAlso Not Double.IsNaN(GetDbl(row.Item(column))) Then
                         RowCnt += 1
                         If isNumeric Then
                             value = GetDbl(row.Item(column))
@@ -334,15 +335,15 @@ Partial Public Module CommonRes
                             If Not GetStr(row.Item(column)) = Nothing Then
                                 RowNZCnt += 1
                             End If
-                            If String.Compare(CStr(AggrMin), GetStr(row.Item(column))) < 0 Then AggrMin = GetStr(row.Item(column))
+                            If CStr(AggrMin) = "" OrElse String.Compare(CStr(AggrMin), GetStr(row.Item(column))) > 0 Then AggrMin = GetStr(row.Item(column))
                             If String.Compare(GetStr(row.Item(column)), CStr(AggrMax)) > 0 Then AggrMax = GetStr(row.Item(column))
                         End If
                     End If
                 Next
-                ' NZAVG has no case here and falls to the default 0.
                 Select Case formula.ToUpper
                     Case "SUM" : Return AggrSum
                     Case "AVG" : If RowTC > 0 Then Return AggrSum / RowTC Else Return DBNull.Value
+                    Case "NZAVG" : If RowNZCnt > 0 Then Return AggrSum / RowNZCnt Else Return 0
                     Case "COUNT" : Return RowCnt
                     Case "DCOUNT" : Throw New NotImplementedException("DCOUNT is not implemented for row aggregates")
                     Case "NZCOUNT" : Return RowNZCnt

@@ -167,7 +167,7 @@ Partial Public Module CommonRes
 
     ''' <summary>starts(x, "p") gives x LIKE "p%".</summary>
     Private Function ParseStartsFormula(formula As String) As String
-        Return ReplaceFormulaCalls(formula, "starts", Function(a) $"{a(0)} LIKE {a(1).Substring(0, a(1).Length - 1)}%{a(1).Substring(a(1).Length - 1)}")
+        Return ReplaceFormulaCalls(formula, "starts", Function(a) $"{a(0)} LIKE {If(a(1).EndsWith(""""), a(1).Insert(a(1).Length - 1, "%"), a(1) & " + '%'")}")
     End Function
 
     ''' <summary>attrexists("ID") gives an EXISTS test on the component's attributes.</summary>

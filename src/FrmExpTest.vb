@@ -8,7 +8,7 @@ Imports System.Globalization
 ''' </summary>
 Public Class frmExpTest
 
-    Dim WithEvents m_Calc As New CalcExp
+    Dim WithEvents m_Calc As New CalcExp With {.ExternalFunctions = {"len", "sum"}}
     Dim m_Params As DataTable
 
     ''' <summary>
