@@ -376,7 +376,7 @@ ORDER BY Serial"
         Dim cloudClient As String = ConfigStr("CloudClient", "")
         If Not String.IsNullOrEmpty(cloudClient) Then
             ServiceClient.GlobalDeployClient.DownloadReportIfNeeded(cloudClient, report)
-            localPath = System.IO.Path.Combine(System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "RedKey", cloudClient, "reports")
+            localPath = System.IO.Path.Combine(System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "DraroVo", cloudClient, "reports")
         End If
         Return System.IO.Path.Combine(localPath, report)
     End Function
@@ -465,7 +465,7 @@ ADD {columnName} {dataType} NULL"
         Dim cloudClient As String = ConfigStr("CloudClient", "")
 
         If Not String.IsNullOrEmpty(cloudClient) Then
-            assemblyDir = System.IO.Path.Combine(System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "RedKey", cloudClient, moduleName)
+            assemblyDir = System.IO.Path.Combine(System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "DraroVo", cloudClient, moduleName)
             If isProgram Then
                 ServiceClient.GlobalDeployClient.DownloadProgramIfNeeded(cloudClient, moduleName, projectName)
                 assemblyDir = System.IO.Path.Combine(assemblyDir, "Programs")

@@ -197,7 +197,7 @@ Public Class ServiceClient
                 Return False
             End If
         Catch ex As Exception
-            ErrHandler.ShowErr(ex, String.Format("Customer: {1}{0}Local Time: {2}{0}Remote Time:{3}{0}File Name:{4}{0}Exception: {5}", vbCrLf, customerName, localFileTime, serverFileTime, fileName, ex.Message), "DraroVo")
+            ErrHandler.ShowErr(ex, String.Format("Customer: {1}{0}Local Time: {2}{0}Remote Time:{3}{0}File Name:{4}{0}Exception: {5}", vbCrLf, customerName, localFileTime, serverFileTime, fileName, ex.Message))
             ' On any error this answers True, so the caller will download rather than keep a file
             ' that may be missing.
             Return True
@@ -218,7 +218,7 @@ Public Class ServiceClient
                 DownloadFile(customerName, "_FrameworkRK\" + fileName)
             End If
         Catch ex As Exception
-            ErrHandler.ShowErr(ex, String.Format("Customer: {1}{0}Local Time: {2}{0}Remote Time:{3}{0}File Name:{4}{0}Exception: {5}", vbCrLf, customerName, localFileTime, serverFileTime, fileName, ex.Message), "DraroVo")
+            ErrHandler.ShowErr(ex, String.Format("Customer: {1}{0}Local Time: {2}{0}Remote Time:{3}{0}File Name:{4}{0}Exception: {5}", vbCrLf, customerName, localFileTime, serverFileTime, fileName, ex.Message))
         End Try
 
     End Sub
@@ -239,8 +239,20 @@ Public Class ServiceClient
         Return fileTime
     End Function
 
+    ''' <summary>
+    ''' Replaces the customer's _FrameworkRK folder with the server's. Errors reach the caller.
+    ''' </summary>
     Public Sub DownloadFramework(ByVal customerName As String)
+        Dim data = GetFramework(customerName)
 
+        Using memoryStream As New MemoryStream(data)
+            Using zip As ZipFile = ZipFile.Read(memoryStream)
+                Dim frameworkFolder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), String.Format("DraroVo\{0}\_FrameworkRK", customerName))
+                ClearFolder(frameworkFolder)
+
+                ExtractInto(zip, frameworkFolder)
+            End Using
+        End Using
     End Sub
     Private Sub ExtractInto(ByVal zip As ZipFile, ByVal folder As String)
         ' The trailing separator stops a sibling folder from passing the prefix check. For
