@@ -470,6 +470,7 @@ Friend Class Engine
             For i = 0 To lt.Count - 1
                 If lt(i).K <> "v"c Then Continue For
                 Dim name = lt(i).S
+                If FmtOnly AndAlso Not scope.Vars.ContainsKey(name) Then scope.SetVar(name, Nothing)
                 If Not scope.Vars.ContainsKey(name) Then Throw New SqlError($"Must declare the scalar variable ""{name}"".", 137)
                 Dim v = scope.Vars(name)
                 If TypeOf v Is TvpValue Then
@@ -763,7 +764,14 @@ Friend Class Engine
                     Dim p = ps.FirstOrDefault(Function(x) x.Name.Equals(nm, StringComparison.OrdinalIgnoreCase))
                     s.SetVar(nm, rest(n).Value, p?.Type)
                 Next
-                If key <> "sp_prepare" Then Run(stmt, s, w, inProc)
+                If key <> "sp_prepare" Then
+                    Run(stmt, s, w, inProc)
+                ElseIf Not FmtOnly Then
+                    ' the statement's columns, without rows, as SQL Server describes a prepared statement
+                    FmtOnly = True
+                    Run(stmt, s, w, inProc)
+                    FmtOnly = False
+                End If
                 For Each a In rest.Where(Function(x) x.IsOut)
                     If s.Vars.ContainsKey(a.Name) Then a.Value = s.Vars(a.Name)
                 Next

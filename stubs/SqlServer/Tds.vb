@@ -328,7 +328,7 @@ Friend Class SqlType
                 If v(0) = 0 Then bi = -bi
                 Return CDec(CDbl(bi) / Math.Pow(10, Scale))
             Case &H24 : Return New Guid(v)
-            Case &H28 : Return New Date(1, 1, 1).AddDays(v(0) Or (v(1) << 8) Or (v(2) << 16))
+            Case &H28 : Return New Date(1, 1, 1).AddDays(v(0) Or (CInt(v(1)) << 8) Or (CInt(v(2)) << 16))
             Case &H29, &H2A, &H2B
                 Dim tl = If(Scale <= 2, 3, If(Scale <= 4, 4, 5))
                 Dim units As Long = 0
@@ -337,7 +337,7 @@ Friend Class SqlType
                 Next
                 Dim ts = TimeSpan.FromTicks(units * CLng(Math.Pow(10, 7 - Scale)))
                 If Code = &H29 Then Return ts
-                Return New Date(1, 1, 1).AddDays(v(tl) Or (v(tl + 1) << 8) Or (v(tl + 2) << 16)).Add(ts)
+                Return New Date(1, 1, 1).AddDays(v(tl) Or (CInt(v(tl + 1)) << 8) Or (CInt(v(tl + 2)) << 16)).Add(ts)
             Case &H2F, &H27, &H2D, &H25 : Return Decode(v)
         End Select
         Return Nothing
