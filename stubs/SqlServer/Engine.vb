@@ -618,6 +618,7 @@ Friend Class Engine
             Return False
         End If
         Select Case what
+            Case "SCHEMA" : Return True
             Case "TABLE"
                 If t(0).Is("ALTER") Then
                     If Not t(i).Is("ADD") Then Return True
@@ -738,6 +739,16 @@ Friend Class Engine
 
     ''' <summary>Runs a procedure (user or built-in); results go to w; output arguments get their values. Returns the status.</summary>
     Function CallProc(name As String, args As List(Of Arg), w As TdsWriter, inProc As Boolean) As Integer
+        ' SET options made inside a procedure or sp_executesql end with it
+        Dim saved = (FmtOnly, Browse, NoCount)
+        Try
+            Return CallProc2(name, args, w, inProc)
+        Finally
+            FmtOnly = saved.Item1 : Browse = saved.Item2 : NoCount = saved.Item3
+        End Try
+    End Function
+
+    Private Function CallProc2(name As String, args As List(Of Arg), w As TdsWriter, inProc As Boolean) As Integer
         Dim key = name.Split("."c).Last().ToLowerInvariant()
         Dim s As New Scope
         Select Case key
@@ -766,11 +777,10 @@ Friend Class Engine
                 Next
                 If key <> "sp_prepare" Then
                     Run(stmt, s, w, inProc)
-                ElseIf Not FmtOnly Then
+                Else
                     ' the statement's columns, without rows, as SQL Server describes a prepared statement
                     FmtOnly = True
                     Run(stmt, s, w, inProc)
-                    FmtOnly = False
                 End If
                 For Each a In rest.Where(Function(x) x.IsOut)
                     If s.Vars.ContainsKey(a.Name) Then a.Value = s.Vars(a.Name)
@@ -897,7 +907,8 @@ Friend Class Result
 
     Sub Read(rd As SqliteDataReader, e As Engine, hints As Dictionary(Of Integer, String), schemaOnly As Boolean)
         Dim n = rd.FieldCount
-        Names = Enumerable.Range(0, n).Select(Function(i) rd.GetName(i)).ToList()
+        ' SQLite names an expression without alias by its text; SQL Server leaves it unnamed
+        Names = Enumerable.Range(0, n).Select(Function(i) If(rd.GetName(i).Contains(" ("), "", rd.GetName(i))).ToList()
         ReDim BaseTable(n - 1), BaseCol(n - 1), Key(n - 1), Ident(n - 1), Nullable(n - 1)
         Dim decl(n - 1) As String
         Dim st As DataTable = Nothing
@@ -946,7 +957,7 @@ Friend Class Result
 
     Private Function Infer(i As Integer) As SqlType
         Dim vals = Rows.Select(Function(r) r(i)).Where(Function(v) v IsNot Nothing AndAlso Not TypeOf v Is DBNull).ToList()
-        If vals.Count = 0 Then Return SqlType.FromDecl("int")
+        If vals.Count = 0 Then Return SqlType.FromDecl("nvarchar(4000)")
         If vals.All(Function(v) TypeOf v Is Long) Then Return SqlType.FromDecl(If(vals.All(Function(v) CLng(v) >= Integer.MinValue AndAlso CLng(v) <= Integer.MaxValue), "int", "bigint"))
         If vals.All(Function(v) TypeOf v Is Long OrElse TypeOf v Is Double) Then Return SqlType.FromDecl("float")
         If vals.All(Function(v) TypeOf v Is Byte()) Then Return SqlType.FromDecl("varbinary(max)")
