@@ -364,6 +364,12 @@ Friend Class Engine
         End If
     End Sub
 
+    ''' <summary>A pooled connection taken again: open transaction rolled back, SET options back to defaults.</summary>
+    Sub Reset(w As TdsWriter)
+        If TranCount > 0 Then TranCount = 1 : EndTran(w, False)
+        FmtOnly = False : Browse = False : NoCount = False : ImplicitTx = False
+    End Sub
+
     Function Tran(kind As Integer, w As TdsWriter) As Boolean
         Try
             If kind = 5 Then BeginTran(w) Else EndTran(w, kind = 7)
@@ -518,7 +524,7 @@ Friend Class Engine
                 h(n) = "datetime"
             ElseIf f.Is("SCOPE_IDENTITY") OrElse (f.K = "g"c AndAlso f.S.Equals("@@IDENTITY", StringComparison.OrdinalIgnoreCase)) Then
                 h(n) = "numeric(38,0)"
-            ElseIf f.K = "v"c AndAlso scope.Types.ContainsKey(f.S) Then
+            ElseIf f.K = "v"c AndAlso scope.Types.ContainsKey(f.S) AndAlso Not scope.Types(f.S).StartsWith("sql_variant", StringComparison.OrdinalIgnoreCase) Then
                 h(n) = scope.Types(f.S)
             End If
         Next
@@ -729,7 +735,6 @@ Friend Class Engine
             If x.IsOut Then x.Type = New SqlType With {.Name = ex(0).S}
             args.Add(x)
         Next
-        Dim inner As New TdsWriter With {.Version = w.Version}
         Dim st = CallProc(name, args, w, True)
         If rcVar IsNot Nothing Then scope.SetVar(rcVar, st)
         For Each a In args.Where(Function(x) x.IsOut)
@@ -787,7 +792,7 @@ Friend Class Engine
                 Next
                 Return 0
             Case "sp_unprepare" : prepared.Remove(CInt(args(0).Value)) : Return 0
-            Case "sp_pkeys", "sp_statistics", "sp_columns", "sp_special_columns", "sp_tables"
+            Case "sp_pkeys", "sp_statistics", "sp_special_columns"
                 Return Catalog(key, args, w)
         End Select
         Dim r = Routine(name)
@@ -828,7 +833,7 @@ Friend Class Engine
                       If a Is Nothing AndAlso pos < args.Count AndAlso args(pos).Name = "" Then a = args(pos)
                       Return If(a Is Nothing OrElse a.Value Is Nothing OrElse TypeOf a.Value Is DBNull, Nothing, CStr(a.Value))
                   End Function
-        Dim tbl = If(arg("@table_name", If(key = "sp_special_columns", 0, 0)), "%")
+        Dim tbl = If(arg("@table_name", 0), "%")
         Dim sel As String
         Dim pre = $"'{DbName}' AS TABLE_QUALIFIER, 'dbo' AS TABLE_OWNER, m.name AS TABLE_NAME"
         Const src = " FROM sqlite_master m JOIN pragma_table_info(m.name) p WHERE m.type IN ('table','view') AND m.name LIKE @p0 "
@@ -837,17 +842,12 @@ Friend Class Engine
                 sel = $"SELECT {pre}, p.name AS COLUMN_NAME, p.pk AS KEY_SEQ, 'PK_' || m.name AS PK_NAME{src} AND p.pk>0 ORDER BY m.name, p.pk"
             Case "sp_statistics"
                 sel = $"SELECT {pre}, 0 AS NON_UNIQUE, m.name AS INDEX_QUALIFIER, 'PK_' || m.name AS INDEX_NAME, 1 AS TYPE, p.pk AS SEQ_IN_INDEX, p.name AS COLUMN_NAME, 'A' AS COLLATION, NULL AS CARDINALITY, NULL AS PAGES, NULL AS FILTER_CONDITION{src} AND p.pk>0 ORDER BY p.pk"
-            Case "sp_special_columns"
-                sel = $"SELECT 2 AS SCOPE, p.name AS COLUMN_NAME, 4 AS DATA_TYPE, p.type AS TYPE_NAME, 10 AS PRECISION, 4 AS LENGTH, 0 AS SCALE, 1 AS PSEUDO_COLUMN{src} AND p.pk>0"
-            Case "sp_tables"
-                sel = $"SELECT {pre}, CASE m.type WHEN 'view' THEN 'VIEW' ELSE 'TABLE' END AS TABLE_TYPE, NULL AS REMARKS FROM sqlite_master m WHERE m.type IN ('table','view') AND m.name LIKE @p0 AND m.name NOT LIKE 'sqlite%' AND m.name NOT LIKE '\_\_%' ESCAPE '\'"
             Case Else
-                sel = $"SELECT {pre}, p.name AS COLUMN_NAME, 12 AS DATA_TYPE, p.type AS TYPE_NAME, 255 AS PRECISION, 255 AS LENGTH, NULL AS SCALE, 10 AS RADIX, CASE WHEN p.""notnull"" THEN 0 ELSE 1 END AS NULLABLE, NULL AS REMARKS, p.dflt_value AS COLUMN_DEF, 12 AS SQL_DATA_TYPE, NULL AS SQL_DATETIME_SUB, NULL AS CHAR_OCTET_LENGTH, p.cid+1 AS ORDINAL_POSITION, CASE WHEN p.""notnull"" THEN 'NO' ELSE 'YES' END AS IS_NULLABLE{src} AND p.name LIKE @p1 ORDER BY m.name, p.cid"
+                sel = $"SELECT 2 AS SCOPE, p.name AS COLUMN_NAME, 4 AS DATA_TYPE, p.type AS TYPE_NAME, 10 AS PRECISION, 4 AS LENGTH, 0 AS SCALE, 1 AS PSEUDO_COLUMN{src} AND p.pk>0"
         End Select
         Using c = Db.CreateCommand()
             c.CommandText = sel
             c.Parameters.AddWithValue("@p0", tbl.Split("."c).Last().Trim("["c, "]"c))
-            c.Parameters.AddWithValue("@p1", If(arg("@column_name", 3), "%"))
             Using rd = c.ExecuteReader()
                 Dim res As New Result
                 res.Read(rd, Me, New Dictionary(Of Integer, String), False)

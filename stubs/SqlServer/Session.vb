@@ -17,10 +17,11 @@ Friend Class Session
     Sub Run()
         Try
             Do
-                Dim type As Integer
-                Dim msg = ReadMessage(type)
+                Dim type, status As Integer
+                Dim msg = ReadMessage(type, status)
                 If msg Is Nothing Then Exit Do
                 Dim w As New TdsWriter With {.Version = Version}
+                If (status And &H18) <> 0 AndAlso Eng IsNot Nothing Then Eng.Reset(w)
                 Select Case type
                     Case &H12 : Send(PreLogin())
                     Case &H10 : If Not Login(msg, w) Then Send(w.Ms.ToArray()) : Exit Do
@@ -52,12 +53,12 @@ Friend Class Session
         Return b
     End Function
 
-    Private Function ReadMessage(ByRef type As Integer) As Byte()
+    Private Function ReadMessage(ByRef type As Integer, ByRef status As Integer) As Byte()
         Dim ms As New MemoryStream
         Do
             Dim h = ReadExact(8)
             If h Is Nothing Then Return Nothing
-            type = h(0)
+            If ms.Length = 0 Then type = h(0) : status = h(1)
             Dim len = (CInt(h(2)) << 8) Or h(3)
             Dim body = ReadExact(len - 8)
             If body Is Nothing Then Return Nothing
@@ -67,7 +68,6 @@ Friend Class Session
     End Function
 
     Private Sub Send(data As Byte())
-        If Environment.GetEnvironmentVariable("SQLSERVER_TRACE") <> "" Then Console.Error.WriteLine("OUT: " & BitConverter.ToString(data))
         Dim pos = 0, id = 1
         Dim max = PacketSize - 8
         Do
