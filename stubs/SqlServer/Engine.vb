@@ -91,6 +91,7 @@ Friend Class Engine
              "CREATE TEMP VIEW sys_columns AS SELECT m.rowid AS object_id, p.cid+1 AS column_id, p.name AS name FROM sqlite_master m JOIN pragma_table_info(m.name) p WHERE " & user & ";" &
              "CREATE TEMP VIEW sys_indexes AS SELECT m.rowid AS object_id, 1 AS index_id, 'PK_' || m.name AS name, 1 AS is_primary_key, 1 AS is_unique FROM sqlite_master m WHERE " & user & " AND EXISTS(SELECT 1 FROM pragma_table_info(m.name) p WHERE p.pk>0);" &
              "CREATE TEMP VIEW sys_index_columns AS SELECT m.rowid AS object_id, 1 AS index_id, p.cid+1 AS column_id, p.pk AS key_ordinal FROM sqlite_master m JOIN pragma_table_info(m.name) p WHERE " & user & " AND p.pk>0")
+        Db.CreateCollation("TSQL", Function(a, b) String.Compare(a.TrimEnd(), b.TrimEnd(), StringComparison.OrdinalIgnoreCase))
         Db.CreateFunction(Of Object)("__now", Function() Stamp(Date.Now))
         Db.CreateFunction(Of Object)("__newid", Function() Guid.NewGuid().ToString().ToUpperInvariant())
         Db.CreateFunction(Of Object)("__db", Function() DbName)
@@ -253,7 +254,7 @@ Friend Class Engine
                 Continue For
             End If
             Dim prev = t(j - 1)
-            If k.Is("SELECT") AndAlso (prev.Is("UNION", "ALL", "EXCEPT", "INTERSECT") OrElse (first.Is("INSERT", "WITH", "DECLARE") AndAlso Not seenSel)) Then seenSel = True : Continue For
+            If k.Is("SELECT") AndAlso (prev.Is("UNION", "ALL", "EXCEPT", "INTERSECT") OrElse (first.Is("INSERT", "WITH") AndAlso Not seenSel)) Then seenSel = True : Continue For
             If k.Is("SET") AndAlso first.Is("UPDATE") AndAlso Not seenSet Then seenSet = True : Continue For
             If k.Is("DROP", "SET") AndAlso first.Is("ALTER") Then Continue For
             If k.Is("UPDATE", "DELETE") AndAlso prev.Is("ON", "FOR") Then Continue For
@@ -597,7 +598,7 @@ Friend Class Engine
                     j += 1
                 End While
                 Dim lt = LiteType(typ.Split("("c)(0))
-                If lt = "TEXT" AndAlso Not IsDateType(typ) AndAlso Not typ.StartsWith("uniqueidentifier", StringComparison.OrdinalIgnoreCase) AndAlso Not rest.Any(Function(x) x.Is("COLLATE")) Then col.AddRange(Tokens("COLLATE NOCASE"))
+                If lt = "TEXT" AndAlso Not IsDateType(typ) AndAlso Not typ.StartsWith("uniqueidentifier", StringComparison.OrdinalIgnoreCase) AndAlso Not rest.Any(Function(x) x.Is("COLLATE")) Then col.AddRange(Tokens("COLLATE TSQL"))
                 col = ToSqlite(col, Nothing)
             End If
             If outp.Count > 1 Then outp.Add(Sym(","))
@@ -908,7 +909,7 @@ Friend Class Result
     Sub Read(rd As SqliteDataReader, e As Engine, hints As Dictionary(Of Integer, String), schemaOnly As Boolean)
         Dim n = rd.FieldCount
         ' SQLite names an expression without alias by its text; SQL Server leaves it unnamed
-        Names = Enumerable.Range(0, n).Select(Function(i) If(rd.GetName(i).Contains(" ("), "", rd.GetName(i))).ToList()
+        Names = Enumerable.Range(0, n).Select(Function(i) rd.GetName(i)).Select(Function(x) If(x = "" OrElse "@'0123456789".Contains(x(0)) OrElse (x.Contains(" ") AndAlso x.IndexOfAny("(+-*/|".ToCharArray()) >= 0), "", x)).ToList()
         ReDim BaseTable(n - 1), BaseCol(n - 1), Key(n - 1), Ident(n - 1), Nullable(n - 1)
         Dim decl(n - 1) As String
         Dim st As DataTable = Nothing

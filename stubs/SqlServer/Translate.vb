@@ -264,7 +264,7 @@ Friend Module Translate
             If k.Is("WITH") AndAlso nx.Op("(") AndAlso i + 2 < t.Count AndAlso t(i + 2).Is("NOLOCK", "READUNCOMMITTED", "ROWLOCK", "UPDLOCK", "HOLDLOCK", "NOEXPAND", "READPAST", "TABLOCK") Then
                 t.RemoveRange(i, Close(t, i + 1) - i + 1) : Continue While
             End If
-            If k.Is("COLLATE") AndAlso i + 1 < t.Count Then t(i + 1) = Kw("NOCASE")
+            If k.Is("COLLATE") AndAlso i + 1 < t.Count Then t(i + 1) = Kw("TSQL")
             If k.Is("OUTPUT") AndAlso nx.Is("INSERTED", "DELETED") Then
                 ' OUTPUT INSERTED.* → RETURNING * at the end of the statement
                 Dim j = i + 1, cols As New List(Of Tok)
