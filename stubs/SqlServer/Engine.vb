@@ -158,12 +158,7 @@ Friend Class Engine
     ''' <summary>Runs a batch; results, messages and DONE tokens go to w. False when it stopped on an error.</summary>
     Function Run(sql As String, scope As Scope, w As TdsWriter, inProc As Boolean) As Boolean
         Try
-            Dim t = Tokens(sql)
-            Dim i = 0
-            While i < t.Count AndAlso Not scope.Returned
-                If t(i).Op(";") Then i += 1 : Continue While
-                Exec(Parse(t, i), scope, w, inProc)
-            End While
+            Body(sql, scope, w, inProc)
             Return True
         Catch ex As Exception
             Dim msg = ex.Message, num = If(TypeOf ex Is SqlError, DirectCast(ex, SqlError).Number, 50000)
@@ -184,6 +179,13 @@ Friend Class Engine
             Return False
         End Try
     End Function
+
+    Private Sub Body(sql As String, scope As Scope, w As TdsWriter, Optional inProc As Boolean = True)
+        Dim t = Tokens(sql), i = 0
+        While i < t.Count AndAlso Not scope.Returned
+            If t(i).Op(";") Then i += 1 Else Exec(Parse(t, i), scope, w, inProc)
+        End While
+    End Sub
 
     Shared ReadOnly Starts As String() = {"SELECT", "INSERT", "UPDATE", "DELETE", "SET", "DECLARE", "EXEC", "EXECUTE", "IF", "WHILE", "BEGIN",
         "RETURN", "PRINT", "RAISERROR", "THROW", "CREATE", "ALTER", "DROP", "COMMIT", "ROLLBACK", "TRUNCATE", "USE", "SAVE", "BREAK", "CONTINUE"}
@@ -703,13 +705,7 @@ Friend Class Engine
         For i = 0 To ps.Count - 1
             s.SetVar(ps(i).Name, If(i < a.Length, a(i), Nothing), ps(i).Type)
         Next
-        Dim t = Tokens(CStr(r(2)))
-        Dim p = 0
-        Dim w As New TdsWriter
-        While p < t.Count AndAlso Not s.Returned
-            If t(p).Op(";") Then p += 1 : Continue While
-            Exec(Parse(t, p), s, w, True)
-        End While
+        Body(CStr(r(2)), s, New TdsWriter)
         Return ToLite(s.RetVal)
     End Function
 
@@ -793,7 +789,7 @@ Friend Class Engine
                 Next
                 Return 0
             Case "sp_unprepare" : prepared.Remove(CInt(args(0).Value)) : Return 0
-            Case "sp_pkeys", "sp_statistics", "sp_special_columns"
+            Case "sp_pkeys", "sp_special_columns"
                 Return Catalog(key, args, w)
         End Select
         Dim r = Routine(name)
@@ -813,12 +809,7 @@ Friend Class Engine
                 Throw New SqlError($"Procedure or function '{name}' expects parameter '{p.Name}', which was not supplied.", 201)
             End If
         Next
-        Dim t = Tokens(CStr(r(2)))
-        Dim i = 0
-        While i < t.Count AndAlso Not s.Returned
-            If t(i).Op(";") Then i += 1 : Continue While
-            Exec(Parse(t, i), s, w, True)
-        End While
+        Body(CStr(r(2)), s, w)
         For n = 0 To args.Count - 1
             If Not args(n).IsOut Then Continue For
             Dim nm = If(args(n).Name <> "", args(n).Name, If(n < ps2.Count, ps2(n).Name, ""))
@@ -841,8 +832,6 @@ Friend Class Engine
         Select Case key
             Case "sp_pkeys"
                 sel = $"SELECT {pre}, p.name AS COLUMN_NAME, p.pk AS KEY_SEQ, 'PK_' || m.name AS PK_NAME{src} AND p.pk>0 ORDER BY m.name, p.pk"
-            Case "sp_statistics"
-                sel = $"SELECT {pre}, 0 AS NON_UNIQUE, m.name AS INDEX_QUALIFIER, 'PK_' || m.name AS INDEX_NAME, 1 AS TYPE, p.pk AS SEQ_IN_INDEX, p.name AS COLUMN_NAME, 'A' AS COLLATION, NULL AS CARDINALITY, NULL AS PAGES, NULL AS FILTER_CONDITION{src} AND p.pk>0 ORDER BY p.pk"
             Case Else
                 sel = $"SELECT 2 AS SCOPE, p.name AS COLUMN_NAME, 4 AS DATA_TYPE, p.type AS TYPE_NAME, 10 AS PRECISION, 4 AS LENGTH, 0 AS SCALE, 1 AS PSEUDO_COLUMN{src} AND p.pk>0"
         End Select

@@ -182,15 +182,9 @@ Friend Class Session
     ''' <summary>The type an output parameter is sent back as.</summary>
     Private Shared Function Writable(t As SqlType) As SqlType
         Select Case t.Code
-            Case &H30 : Return SqlType.FromDecl("tinyint")
-            Case &H34 : Return SqlType.FromDecl("smallint")
-            Case &H38 : Return SqlType.FromDecl("int")
-            Case &H7F : Return SqlType.FromDecl("bigint")
-            Case &H26 : Return New SqlType With {.Code = &H26, .Len = t.Len}
+            Case &H30, &H34, &H38, &H7F, &H26 : Return New SqlType With {.Code = &H26, .Len = t.Len}
             Case &H32, &H68 : Return SqlType.FromDecl("bit")
-            Case &H3B : Return SqlType.FromDecl("real")
-            Case &H3E : Return SqlType.FromDecl("float")
-            Case &H6D : Return New SqlType With {.Code = &H6D, .Len = t.Len}
+            Case &H3B, &H3E, &H6D : Return New SqlType With {.Code = &H6D, .Len = t.Len}
             Case &H3C, &H7A, &H6E : Return SqlType.FromDecl("money")
             Case &H6A, &H6C : Return New SqlType With {.Code = &H6A, .Len = 17, .Prec = t.Prec, .Scale = t.Scale}
             Case &H3A, &H3D, &H6F, &H28, &H2A, &H2B, &H29 : Return SqlType.FromDecl("datetime")

@@ -218,7 +218,9 @@ Friend Module Translate
                         End If
                 End Select
                 If repl IsNot Nothing Then
-                    t.RemoveRange(i, e - i + 1) : t.InsertRange(i, repl) : Continue While
+                    t.RemoveRange(i, e - i + 1) : t.InsertRange(i, repl)
+                    If k.Is("CAST") Then i += 2
+                    Continue While
                 End If
             End If
             If k.K = "g"c Then
