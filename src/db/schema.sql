@@ -170,14 +170,14 @@ CREATE FUNCTION exact.ComponentFolderFullName (@FolderID int)
 RETURNS nvarchar(1000)
 AS
 BEGIN
-    DECLARE @name nvarchar(1000), @parent int, @current int, @depth int = 0;
-    SELECT @name = Name, @parent = ParentID FROM exact.ComponentFolder WHERE ID = @FolderID;
+    DECLARE @name nvarchar(1000), @parent int, @depth int = 0;
+    SET @name = (SELECT Name FROM exact.ComponentFolder WHERE ID = @FolderID);
+    SET @parent = (SELECT ParentID FROM exact.ComponentFolder WHERE ID = @FolderID);
     WHILE @parent IS NOT NULL AND @depth < 100
     BEGIN
-        SET @current = @parent;
-        SET @parent = NULL;
+        SET @name = CONCAT((SELECT Name FROM exact.ComponentFolder WHERE ID = @parent), '\', @name);
+        SET @parent = (SELECT ParentID FROM exact.ComponentFolder WHERE ID = @parent);
         SET @depth = @depth + 1;
-        SELECT @name = CONCAT(Name, '\', @name), @parent = ParentID FROM exact.ComponentFolder WHERE ID = @current;
     END
     RETURN @name;
 END

@@ -493,7 +493,7 @@ Friend Class Engine
             Using rd = c.ExecuteReader()
                 Dim res As New Result
                 If rd.FieldCount = 0 Then res.Count = Math.Max(0, rd.RecordsAffected) : Return res
-                res.Read(rd, Me, hints, FmtOnly)
+                res.Read(rd, Me, hints)
                 Return res
             End Using
         End Using
@@ -840,7 +840,7 @@ Friend Class Engine
             c.Parameters.AddWithValue("@p0", tbl.Split("."c).Last().Trim("["c, "]"c))
             Using rd = c.ExecuteReader()
                 Dim res As New Result
-                res.Read(rd, Me, New Dictionary(Of Integer, String), False)
+                res.Read(rd, Me, New Dictionary(Of Integer, String))
                 Send(res, w)
                 w.Done(&HFF, &H10, res.Count)
             End Using
@@ -895,7 +895,7 @@ Friend Class Result
     Public Key, Ident, Nullable As Boolean()
     Public Count As Long
 
-    Sub Read(rd As SqliteDataReader, e As Engine, hints As Dictionary(Of Integer, String), schemaOnly As Boolean)
+    Sub Read(rd As SqliteDataReader, e As Engine, hints As Dictionary(Of Integer, String))
         Dim n = rd.FieldCount
         ' SQLite names an expression without alias by its text; SQL Server leaves it unnamed
         Names = Enumerable.Range(0, n).Select(Function(i) rd.GetName(i)).Select(Function(x) If(x = "" OrElse "@'0123456789".Contains(x(0)) OrElse (x.Contains(" ") AndAlso x.IndexOfAny("(+-*/|".ToCharArray()) >= 0), "", x)).ToList()
