@@ -45,12 +45,18 @@ Public Module TestServer
         info.UseShellExecute = False
         info.RedirectStandardOutput = True
         mServer = Process.Start(info)
-        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() If Not mServer.HasExited Then mServer.Kill()
+        ' The runner may unload the tests' domain before the process ends: stop the server at either.
+        AddHandler AppDomain.CurrentDomain.ProcessExit, AddressOf StopServer
+        AddHandler AppDomain.CurrentDomain.DomainUnload, AddressOf StopServer
         Do
             Dim line = mServer.StandardOutput.ReadLine()
             If line Is Nothing Then Throw New InvalidOperationException("the SQL Server stand-in did not start")
             If line.StartsWith("listening") Then Exit Do
         Loop
+    End Sub
+
+    Private Sub StopServer(sender As Object, e As EventArgs)
+        If Not mServer.HasExited Then mServer.Kill()
     End Sub
 
     ''' <summary>Opens a new connection to the stand-in.</summary>
