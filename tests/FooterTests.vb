@@ -1,14 +1,5 @@
 Public Class FooterTests
-    Implements IDisposable
-    Private ReadOnly oldCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
-
-    Public Sub New()
-        Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Threading.Thread.CurrentThread.CurrentCulture = oldCulture
-    End Sub
+    Inherits InvariantCultureTest
 
     <Fact>
     Public Sub BuildsFootersFromXmlAndComputesThem()
