@@ -99,7 +99,6 @@ Public Class MSSqlHelper
         Dim reader = New System.Configuration.AppSettingsReader()
         Dim connString As String = CStr(reader.GetValue("Conn.ConnectionString", GetType(String)))
         Dim builder = New SqlConnectionStringBuilder(connString)
-        If builder.Password.Contains("-") Then builder.Password = ConnectionPassword.Decrypt(builder.Password)
         Return New MSSqlHelper(builder.ConnectionString)
     End Function
 
