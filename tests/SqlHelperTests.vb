@@ -164,4 +164,27 @@ Public Class SqlHelperTests
         h.ExecuteNonQuery("UPDATE SqlJobs23 SET Qty=4, Modified=@PARAM0", Date.Now.AddSeconds(1))
         Assert.Equal(4, qty(h.LoadDataTableFromCache(vsql, valid, "a")))
     End Sub
+
+    <Fact>
+    Public Sub ErrorsReachTheCallerAndLeaveTheConnectionAsFound()
+        Dim h = Scratch("SqlJobsErr")
+        Dim ex = Assert.Throws(Of SqlException)(Function() h.ExecuteScalar("SELECT Nope FROM SqlJobsErr"))
+        Assert.Contains("Nope", ex.Message)
+        Assert.Equal(ConnectionState.Closed, h.Connection.State)
+        ' A failed batch is dropped, not run again with the next one.
+        h.AddBatchCommand("SELECT Nope FROM SqlJobsErr", "bad")
+        Assert.Throws(Of SqlException)(Sub() h.ExecteBatch(Sub(r, v) Return))
+        Dim refs As New List(Of Object)
+        h.AddBatchCommand("SELECT 1", "ok")
+        h.ExecteBatch(Sub(r, v) refs.Add(r))
+        Assert.Equal({"ok"}, refs)
+        ' Inside a transaction a failed command leaves it open; the rollback undoes what came before.
+        h.BeginTransaction()
+        h.ExecuteNonQuery("INSERT INTO SqlJobsErr (Name) VALUES ('t')")
+        Assert.Throws(Of SqlException)(Function() h.ExecuteNonQuery("INSERT INTO Nowhere (x) VALUES (1)"))
+        Assert.Equal(ConnectionState.Open, h.Connection.State)
+        h.RollbackTransaction()
+        Assert.Equal(ConnectionState.Closed, h.Connection.State)
+        Assert.Equal(0, h.ExecuteScalar("SELECT COUNT(*) FROM SqlJobsErr"))
+    End Sub
 End Class
