@@ -1,0 +1,70 @@
+Public Class ParameterDbTests
+    Private Shared Function Items(p As Parameter) As String()
+        Return p.DropDownItems.Select(Function(i) i.ID & ":" & i.Name).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub FormattedValueOfDropDownsPeriodsDimensionsAndLookups()
+        Issue5Data.Seed()
+        Dim pid = Issue5Data.PartnerID
+
+        ' Drop-downs filled from an attribute's values, a table (first two columns) and a query, each after an empty item.
+        Dim byAttr As New Parameter(Of String)(<Parameter Name="Dep" Type="string" Attribute="I5B_DEP" Value="I5B-20"/>)
+        Assert.Equal({":", "I5B-10:Sales", "I5B-20:Production"}, Items(byAttr))
+        Assert.Equal("Production", byAttr.FormattedValue)
+        Dim byTable As New Parameter(Of String)(<Parameter Name="St" Type="string" DropDownItemsTable="I5B_Status" Value="C"/>)
+        Assert.Equal({":", "N:New", "C:Closed"}, Items(byTable))
+        Assert.Equal("Closed", byTable.FormattedValue)
+        Dim byQuery As New Parameter(Of Integer)(<Parameter Name="P" Type="int" Value=<%= pid %>
+                                                     DropDownItemsQuery="SELECT PartnersID, PartnerName FROM Partners WHERE PartnerName LIKE 'I5B%'"/>)
+        Assert.Equal({":", $"{pid}:I5B Partner"}, Items(byQuery))
+        Assert.Equal("I5B Partner", byQuery.FormattedValue)
+        Assert.Equal(PromptType.DropDown, byQuery.PromptType)
+
+        Dim per As New Parameter(Of Date)(<Parameter Name="Per" Type="period"/>)
+        per.SetValue(New Date(2024, 3, 1))
+        per.SetValue2(New Date(2024, 3, 31))
+        Assert.Equal(String.Format("{0:d} - {1:d}", New Date(2024, 3, 1), New Date(2024, 3, 31)), per.FormattedValue)
+
+        Dim dims As New Parameter(Of JournalDetailAttributeCollection)(<Parameter Name="Dims" Type="dimensions"/>)
+        Assert.Equal("", dims.FormattedValue)
+        dims.Value = JournalDetailAttributeCollection.FromAttrKey("I5B_DEP,I5B-10")
+        Assert.Equal("Department=Sales", dims.FormattedValue)
+
+        ' Lookups chosen by the parameter's name (any case); an ID with no row shows itself.
+        Dim cases = {("PartnerID", CObj(pid), $"I5B Partner ({pid})", "ShowPartner"),
+                     ("warehouseid", Issue5Data.WarehouseID, $"I5B Store ({Issue5Data.WarehouseID})", "ShowWarehouse"),
+                     ("EmployeeNo", 95001, "Ivan", "ShowEmployee"),
+                     ("EmployeeNoFull", "95001", "Ivan Petrov (95001)", "ShowEmployee"),
+                     ("AccountKey", "I5B-411", "I5B-411 - Customers", Nothing),
+                     ("BankAccountIDFull", Issue5Data.BankID, $"{Issue5Data.BankID}. I5B Bank (BGN), IBAN: BG80BNBG96611020345678", "ShowBankAccount"),
+                     ("SalesOrderHeaderID", Issue5Data.OrderID, $"{Issue5Data.OrderID} - I5B Partner - {New Date(2024, 3, 5):d}", "ShowSalesOrder"),
+                     ("EntityGroupID", Issue5Data.GroupID, "I5B Regions - North", "ShowEntityGroup"),
+                     ("CompFolderID", Issue5Data.FolderID, "I5B Root\Bolts", Nothing),
+                     ("ComponentID", "i5b-c1", "I5B-C1 - Bolt M8", "ShowEntity"),
+                     ("I5B_DEP", "I5B-10", "Sales", Nothing),
+                     ("PartnerID", 95999999, "95999999", "ShowPartner")}
+        For Each c In cases
+            Dim p As New Parameter(Of Object)("Prompt", PromptType.TextBox, c.Item1) With {.Value = c.Item2}
+            Assert.Equal(c.Item1 & "=" & c.Item3 & "/" & c.Item4, c.Item1 & "=" & p.FormattedValue & "/" & p.Command)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub FooterComputeQueryTakesTheReportParameters()
+        Issue5Data.Seed()
+        Dim footer As New FooterCollection(
+            <Footer><Columns>
+                        <Column Label="Orders" Compute="SELECT COUNT(*) FROM SalesOrderHeader WHERE OrderDate BETWEEN @PARAM0 AND @PARAM1 AND PartnersID=@PARAM2"/>
+                    </Columns></Footer>)
+        Dim per As New Parameter(Of Date)(<Parameter Name="Per" Type="period"/>)
+        per.SetValue(New Date(2024, 3, 1))
+        per.SetValue2(New Date(2024, 3, 31))
+        Dim partner As New Parameter(Of Integer)(<Parameter Name="PartnerID" Type="int" Value=<%= Issue5Data.PartnerID %>/>)
+        footer(0).ComputeValue(Nothing, New List(Of Parameter) From {per, partner})
+        Assert.Equal("2", footer(0).FormattedValue)
+        per.SetValue2(New Date(2024, 4, 30))
+        footer(0).ComputeValue(Nothing, New List(Of Parameter) From {per, partner})
+        Assert.Equal("3", footer(0).FormattedValue)
+    End Sub
+End Class
