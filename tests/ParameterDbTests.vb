@@ -56,15 +56,22 @@ Public Class ParameterDbTests
         Dim footer As New FooterCollection(
             <Footer><Columns>
                         <Column Label="Orders" Compute="SELECT COUNT(*) FROM SalesOrderHeader WHERE OrderDate BETWEEN @PARAM0 AND @PARAM1 AND PartnersID=@PARAM2"/>
+                        <Column Label="Lines" Compute="SELECT COUNT(*) FROM GLJournalDetailAttr a JOIN @PARAM3 d ON d.AttrID=a.AttrID AND d.Value=a.Value"/>
                     </Columns></Footer>)
         Dim per As New Parameter(Of Date)(<Parameter Name="Per" Type="period"/>)
         per.SetValue(New Date(2024, 3, 1))
         per.SetValue2(New Date(2024, 3, 31))
         Dim partner As New Parameter(Of Integer)(<Parameter Name="PartnerID" Type="int" Value=<%= Issue5Data.PartnerID %>/>)
-        footer(0).ComputeValue(Nothing, New List(Of Parameter) From {per, partner})
-        Assert.Equal("2", footer(0).FormattedValue)
+        ' A dimensions parameter goes as a table (exact.DimensionsTableType).
+        Dim dims As New Parameter(Of JournalDetailAttributeCollection)(<Parameter Name="Dims" Type="dimensions"/>)
+        dims.Value = JournalDetailAttributeCollection.FromAttrKey("I5B_DEP,I5B-20")
+        Dim params As New List(Of Parameter) From {per, partner, dims}
+        For Each f In footer
+            f.ComputeValue(Nothing, params)
+        Next
+        Assert.Equal({"2", "1"}, footer.Select(Function(f) f.FormattedValue).ToArray())
         per.SetValue2(New Date(2024, 4, 30))
-        footer(0).ComputeValue(Nothing, New List(Of Parameter) From {per, partner})
+        footer(0).ComputeValue(Nothing, params)
         Assert.Equal("3", footer(0).FormattedValue)
     End Sub
 End Class
