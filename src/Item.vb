@@ -48,6 +48,6 @@ Public MustInherit Class Item
     End Property
 
     Public Overrides Function ToString() As String
-        Return CommonRes.GetStr(Row("DESCRIPTION"))
+        Return CommonRes.GetStr(Row("Caption"))
     End Function
 End Class

@@ -613,7 +613,7 @@ Public Class TelvaRaDSManager
             ParameterDirection.ReturnValue, False, CType(0, Byte), CType(0, Byte), "", _
             DataRowVersion.Current, Nothing))
         Me.msqlCmdGetNextCounter.Parameters.Add(New SqlParameter("@ownertable", SqlDbType.Char, 32))
-        Me.msqlCmdReturnCounter.CommandText = "ReturnTableCounter"
+        Me.msqlCmdReturnCounter.CommandText = "ReturnTableCounters"
         Me.msqlCmdReturnCounter.CommandType = CommandType.StoredProcedure
         Me.msqlCmdReturnCounter.Connection = mConn
         Me.msqlCmdReturnCounter.Transaction = mTrans
