@@ -50,15 +50,22 @@ Public Class PreferencesTests
 
     <Fact>
     Public Sub CurrentClientFromClientOrCompanySetting()
-        AddSetting("Company", "Lorrobex")
-        ' Settings are cached by name: start from a fresh cache, as a newly started program does.
-        DataCache.GlobaDataCache.Clear()
-        CurrentClient = Nothing
-        Assert.Equal(TelvaRaClients.Lorrobex, CurrentClient.Client)
-        AddSetting("Client", "Sped")
-        DataCache.GlobaDataCache.Clear()
-        CurrentClient = Nothing
-        Assert.Equal(TelvaRaClients.Sped, CurrentClient.Client)
+        ' Settings are cached by name: each step starts from a fresh cache, as a newly started
+        ' program does. The rows are removed again, since other tests read Company too.
+        Try
+            AddSetting("Company", "Lorrobex")
+            DataCache.GlobaDataCache.Clear()
+            CurrentClient = Nothing
+            Assert.Equal(TelvaRaClients.Lorrobex, CurrentClient.Client)
+            AddSetting("Client", "Sped")
+            DataCache.GlobaDataCache.Clear()
+            CurrentClient = Nothing
+            Assert.Equal(TelvaRaClients.Sped, CurrentClient.Client)
+        Finally
+            MSSqlHelper.UserDbGlobalMSSqlHelper.ExecuteNonQuery("DELETE FROM appmgr.tblPreferences WHERE CONCAT(Name, '=', Value) IN ('Company=Lorrobex', 'Client=Sped')")
+            DataCache.GlobaDataCache.Clear()
+            CurrentClient = Nothing
+        End Try
     End Sub
 
     <Fact>
