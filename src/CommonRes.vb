@@ -441,6 +441,8 @@ AND COLUMN_NAME IN ('CreatedBy', 'CreatedOn', 'LastEditBy', 'LastEditOn')"
             If dv.Find("LastEditOn") < 0 Then
                 CreateColumn(tableName, "LastEditOn", "DATETIME")
             End If
+            ' The cached column list no longer holds once columns were added.
+            If dv.Count < 4 Then DataCache.GlobaDataCache.RemoveAll(Function(c) c.QueryString = sql)
             sql = $"UPDATE [{tableName.Replace("]", "]]")}] 
 SET 
 LastEditBy=@PARAM1, 

@@ -769,7 +769,7 @@ Public Class TelvaRaDSManager
             If mDS.Tables(strMasterTable).ExtendedProperties("Active") = True Then
                 For Each d In mDS.Tables(strMasterTable).Columns
 
-                    mDS.CommonCalcs.DoCalculation(mDS, d.ColumnName, strMasterTable, Nothing)
+                    If mDS.CommonCalcs IsNot Nothing Then mDS.CommonCalcs.DoCalculation(mDS, d.ColumnName, strMasterTable, Nothing)
                     If (mDS.ThisViewCalcs IsNot Nothing) Then
                         mDS.ThisViewCalcs.DoLocalCalculation(mDS, d.ColumnName, strMasterTable, Nothing)
                     End If
@@ -863,6 +863,8 @@ Public Class TelvaRaDSManager
                             Me.SafeSetParam(prm, mDS.Tables(xmlPrevRel.GetAttribute("MasterTable")).Rows(0).Item(xmlPrevRel.GetAttribute("MasterFld")))
                             oParams("@PARAM1") = prm
 
+                        Else
+                            sqlDA.SelectCommand.Parameters("@PARAM1").Value = DBNull.Value
                         End If
                         AddMasterFieldParams(sqlDA.SelectCommand, xmlPrevRel.GetAttribute("MasterTable"))
                     ElseIf CDbl(xmlPrevRel.GetAttribute("RelType")) > pmgtOneToMany And Not blnEmptyRecord Then
@@ -985,6 +987,9 @@ Public Class TelvaRaDSManager
                     If xmlTable.GetAttribute("AliasOf") <> Nothing Then
                         mDS.Tables(xmlTable.GetAttribute("Name")).ExtendedProperties("AliasOf") = xmlTable.GetAttribute("AliasOf")
                     End If
+                    ' Read by CommonRes.UpdateLocalLog after Save.
+                    mDS.Tables(xmlTable.GetAttribute("Name")).ExtendedProperties("FirstMaster") = xmlTable.GetAttribute("FirstMaster")
+                    mDS.Tables(xmlTable.GetAttribute("Name")).ExtendedProperties("DataTablePK") = xmlTable.GetAttribute("DataTablePK")
                 End If
             Next
         End If
@@ -1156,7 +1161,7 @@ Public Class TelvaRaDSManager
     Private Sub SetDefaultValues(ByVal xTable As XElement)
         Dim dt As DataTable = mDS.Tables(xTable.Attribute("Name").Value)
 
-        For Each xField In xTable.Elements("Filed")
+        For Each xField In xTable.Elements("Field")
             If Not xField.Attribute("DefaultVal") Is Nothing Then
                 dt.Columns(xField.Attribute("Name").Value).DefaultValue = xField.Attribute("DefaultVal").Value
             End If

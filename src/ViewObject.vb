@@ -169,8 +169,9 @@ Public Class ViewObject
 
     Public Sub LoadRecord(KeyVal As Object, Optional IsFirstCall As Boolean = False)
         Manager.LoadRecord(KeyVal, IsFirstCall)
-        ' Only the table reference is refreshed. A row set earlier stays current.
+        ' The loaded master row becomes current (row 0, taken on first use).
         DataTable = Manager.DS.Tables(Manager.MasterTable)
+        DataRow = Nothing
     End Sub
 
     Public Sub AddNew(ClearDS As Boolean)
