@@ -416,7 +416,7 @@ Public Class FoxProHelper
         'WHERE
         For Each col As DataColumn In dataTable.PrimaryKey
             param = odbcUpdateCommand.CreateParameter()
-            s = "@Original_ID" & col.Ordinal.ToString()
+            s = "?"
             param.ParameterName = s
             param.SourceColumn = col.ColumnName
             param.SourceVersion = DataRowVersion.Original
@@ -429,7 +429,7 @@ Public Class FoxProHelper
         ' Parameters are positional. The SET parameters are added before the key parameters, the
         ' same order their placeholders appear in the text. The key parameters bind the Original
         ' row version, so a row whose key was edited is still found. Example: "update [T] set
-        ' [Name]=?,[Qty]=? where [Id]=@Original_ID0".
+        ' [Name]=?,[Qty]=? where [Id]=?".
         updateStatement = updateStatement & " where " & origParams
         odbcUpdateCommand.CommandText = updateStatement
 
@@ -506,7 +506,7 @@ Public Class FoxProHelper
         ' be set on the table.
         For Each col As DataColumn In dataTable.PrimaryKey
             param = odbcDeleteCommand.CreateParameter()
-            s = "@Original_ID" & col.Ordinal.ToString()
+            s = "?"
             param.ParameterName = s
             param.SourceColumn = col.ColumnName
             param.SourceVersion = DataRowVersion.Original

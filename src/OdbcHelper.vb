@@ -408,7 +408,7 @@ Public Class OdbcHelper
         ' whose key was edited is still found.
         For Each col As DataColumn In dataTable.PrimaryKey
             param = odbcUpdateCommand.CreateParameter()
-            name = "@Original_ID" + col.Ordinal.ToString()
+            name = "?"
             param.ParameterName = name
             param.SourceColumn = col.ColumnName
             param.SourceVersion = DataRowVersion.Original
@@ -485,7 +485,7 @@ Public Class OdbcHelper
         ' Deletes match only the original primary key values; other columns are not compared.
         For Each col As DataColumn In dataTable.PrimaryKey
             param = odbcDeleteCommand.CreateParameter()
-            paramName = "@Original_ID" + col.Ordinal.ToString()
+            paramName = "?"
             param.ParameterName = paramName
             param.SourceColumn = col.ColumnName
             param.SourceVersion = DataRowVersion.Original
