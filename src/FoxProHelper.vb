@@ -356,8 +356,8 @@ Public Class FoxProHelper
         p.Direction = paramDirection
         p.DbType = paramType
         If (paramSize > 0) Then p.Size = paramSize
-        ' A value of Nothing or an empty string leaves Value unset.
-        If (paramValue <> Nothing) Then p.Value = paramValue
+        ' Only Nothing leaves Value unset.
+        If (paramValue IsNot Nothing) Then p.Value = paramValue
         command.Parameters.Add(p)
     End Sub
 
@@ -543,7 +543,7 @@ Public Class FoxProHelper
                     End If
                 End If
             Case "System.Byte[]"
-                odbcParameter.DbType = DbType.Object
+                odbcParameter.DbType = DbType.Binary
         End Select
     End Sub
 

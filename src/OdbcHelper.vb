@@ -353,7 +353,7 @@ Public Class OdbcHelper
             param.Size = paramSize
         End If
 
-        If paramValue <> Nothing Then
+        If paramValue IsNot Nothing Then
             param.Value = paramValue
         End If
 
@@ -505,7 +505,7 @@ Public Class OdbcHelper
 
     Private Sub SetOdbcDbType(ByVal odbcParameter As OdbcParameter, ByVal dataColumn As DataColumn)
         ' Strings get DbType.String with Size = MaxLength, except when MaxLength is over 8000,
-        ' where no size is set. Byte arrays get DbType.Object. Other types are left to inference
+        ' where no size is set. Byte arrays get DbType.Binary. Other types are left to inference
         ' from the value.
         Select Case dataColumn.DataType.ToString()
             Case "System.String"
@@ -520,7 +520,7 @@ Public Class OdbcHelper
                 End If
 
             Case "System.Byte[]"
-                odbcParameter.DbType = DbType.Object
+                odbcParameter.DbType = DbType.Binary
         End Select
     End Sub
 

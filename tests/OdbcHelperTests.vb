@@ -83,4 +83,26 @@ Public Class OdbcHelperTests
             Exercise(h, "OdbcJ43c")
         End Using
     End Sub
+
+    ''' <summary>AddParameter sends 0 and DBNull as given; a save carries a varbinary column (both helpers).</summary>
+    <Fact>
+    Public Sub ZeroNullAndBinaryValuesReachTheServer()
+        Using conn As New OdbcConnection(OdbcString())
+            For Each h As Object In {New OdbcHelper(conn), New FoxProHelper(conn)}
+                Dim table = "OdbcBin" & h.GetType().Name
+                h.ExecuteNonQuery($"CREATE TABLE {table} (ID int IDENTITY(1,1) PRIMARY KEY, Qty int NULL, Bin varbinary(50) NULL)")
+                Dim cmd As IDbCommand = h.Connection.CreateCommand()
+                cmd.CommandText = $"INSERT INTO {table} (Qty, Bin) VALUES (?, ?)"
+                h.AddParameter(cmd, "?", DbType.Int32, 0, ParameterDirection.Input, 0)
+                h.AddParameter(cmd, "?", DbType.Binary, 0, ParameterDirection.Input, DBNull.Value)
+                Assert.Equal(1, h.ExecuteNonQuery(cmd))
+                Assert.Equal(1, h.ExecuteScalar($"SELECT COUNT(*) FROM {table} WHERE Qty = 0 AND Bin IS NULL"))
+                Dim dt As DataTable = h.LoadDataTable($"SELECT ID, Qty, Bin FROM {table}", True)
+                dt.Rows.Add(Nothing, 1, New Byte() {1, 2, 3})
+                h.Update(dt)
+                Assert.Equal(New Byte() {1, 2, 3}, h.ExecuteScalar($"SELECT Bin FROM {table} WHERE Qty = ?", 1))
+                h.Dispose()
+            Next
+        End Using
+    End Sub
 End Class
