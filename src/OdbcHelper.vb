@@ -353,7 +353,7 @@ Public Class OdbcHelper
             param.Size = paramSize
         End If
 
-        If paramValue <> Nothing Then
+        If paramValue IsNot Nothing Then
             param.Value = paramValue
         End If
 
@@ -408,7 +408,7 @@ Public Class OdbcHelper
         ' whose key was edited is still found.
         For Each col As DataColumn In dataTable.PrimaryKey
             param = odbcUpdateCommand.CreateParameter()
-            name = "@Original_ID" + col.Ordinal.ToString()
+            name = "?"
             param.ParameterName = name
             param.SourceColumn = col.ColumnName
             param.SourceVersion = DataRowVersion.Original
@@ -485,7 +485,7 @@ Public Class OdbcHelper
         ' Deletes match only the original primary key values; other columns are not compared.
         For Each col As DataColumn In dataTable.PrimaryKey
             param = odbcDeleteCommand.CreateParameter()
-            paramName = "@Original_ID" + col.Ordinal.ToString()
+            paramName = "?"
             param.ParameterName = paramName
             param.SourceColumn = col.ColumnName
             param.SourceVersion = DataRowVersion.Original
@@ -505,7 +505,7 @@ Public Class OdbcHelper
 
     Private Sub SetOdbcDbType(ByVal odbcParameter As OdbcParameter, ByVal dataColumn As DataColumn)
         ' Strings get DbType.String with Size = MaxLength, except when MaxLength is over 8000,
-        ' where no size is set. Byte arrays get DbType.Object. Other types are left to inference
+        ' where no size is set. Byte arrays get DbType.Binary. Other types are left to inference
         ' from the value.
         Select Case dataColumn.DataType.ToString()
             Case "System.String"
@@ -520,7 +520,7 @@ Public Class OdbcHelper
                 End If
 
             Case "System.Byte[]"
-                odbcParameter.DbType = DbType.Object
+                odbcParameter.DbType = DbType.Binary
         End Select
     End Sub
 
