@@ -51,8 +51,10 @@ Public Class PreferencesTests
     <Fact>
     Public Sub CurrentClientFromClientOrCompanySetting()
         ' Settings are cached by name: each step starts from a fresh cache, as a newly started
-        ' program does. The rows are removed again, since other tests read Company too.
+        ' program does. Another test's Company row is set aside meanwhile, and the rows are put back
+        ' as they were, since other tests read Company too.
         Try
+            MSSqlHelper.UserDbGlobalMSSqlHelper.ExecuteNonQuery("UPDATE appmgr.tblPreferences SET Name='Company.saved' WHERE Name='Company'")
             AddSetting("Company", "Lorrobex")
             DataCache.GlobaDataCache.Clear()
             CurrentClient = Nothing
@@ -63,6 +65,7 @@ Public Class PreferencesTests
             Assert.Equal(TelvaRaClients.Sped, CurrentClient.Client)
         Finally
             MSSqlHelper.UserDbGlobalMSSqlHelper.ExecuteNonQuery("DELETE FROM appmgr.tblPreferences WHERE CONCAT(Name, '=', Value) IN ('Company=Lorrobex', 'Client=Sped')")
+            MSSqlHelper.UserDbGlobalMSSqlHelper.ExecuteNonQuery("UPDATE appmgr.tblPreferences SET Name='Company' WHERE Name='Company.saved'")
             DataCache.GlobaDataCache.Clear()
             CurrentClient = Nothing
         End Try
