@@ -63,16 +63,7 @@ Public Class LookupProbe
 End Class
 
 Public Class DimensionDbTests
-    Implements IDisposable
-    Private ReadOnly oldCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
-
-    Public Sub New()
-        Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Threading.Thread.CurrentThread.CurrentCulture = oldCulture
-    End Sub
+    Inherits InvariantCultureTest
 
     <Fact>
     Public Sub DimensionSetsAndAttributesFromTheDatabase()
