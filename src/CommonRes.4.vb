@@ -626,6 +626,7 @@ Partial Public Module CommonRes
             ' to True. Columns opt in the same way in GetRowDescription.
             If ds.Tables(tableName).ExtendedProperties.ContainsKey("LogChanges") AndAlso ds.Tables(tableName).ExtendedProperties("LogChanges") = True Then
                 For Each row As DataRow In ds.Tables(tableName).Rows
+                    If row.RowState = DataRowState.Unchanged Then Continue For
                     newId = 0
                     pk = GetTablePK(ds.Tables(tableName).TableName)
                     pkVal = DBNull.Value

@@ -55,8 +55,8 @@ Public Class JournalDetailAttributeCollection
         Dim attributes As New JournalDetailAttributeCollection
         Dim dimDic = DimensionHelper.GetDimensionsDictionary(AttrKey)
         Dim row As DataRow
-        Dim descr, vDescr As String
         For Each dimID In dimDic.Keys
+            Dim descr As String = Nothing, vDescr As String = Nothing
             ' Rows(0) throws if the attribute ID from the key has no row.
             row = DimensionHelper.GetAttribute(dimID).Rows(0)
             GetAttrDescriptions(dimID, dimDic(dimID), descr, vDescr)

@@ -589,7 +589,7 @@ Public Class MSExcelHelper : Implements IDisposable
         If paramSize > 0 Then
             parameter.Size = paramSize
         End If
-        If paramValue <> Nothing Then
+        If paramValue IsNot Nothing Then
             parameter.Value = paramValue
         End If
 

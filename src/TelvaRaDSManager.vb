@@ -430,7 +430,7 @@ Public Class TelvaRaDSManager
 
                             strOrder = IIf(xmlTable.GetAttribute("Order") <> Nothing, " ORDER BY " & xmlTable.GetAttribute("Order"), "")
 
-                            sqlDA.SelectCommand.CommandText = strSQL
+                            sqlDA.SelectCommand.CommandText = strSQL & strOrder
                             Me.mRootRelations.Add(xmlTable.GetAttribute("Name"), xmlIns)
                         End If
 

@@ -118,6 +118,8 @@ Public Class DeployTests
     <Fact>
     Public Sub DownloadViewIfNeedKeepsACurrentViewAndDownloadViewAlwaysReplacesIt()
         srv.Put("C3\Sales\V\bin\V.dll", "view", T0)
+        ' A side file newer than the view's dll: the client compares the dll, so it is no reason to download again.
+        srv.Put("C3\Sales\V\VDataModel.xml", "model", T0.AddHours(1))
         client.DownloadViewIfNeed("C3", "Sales", "V")
         Assert.Equal("view", File.ReadAllText(srv.Local("C3\Sales\V\bin\V.dll")))
         Dim marker = srv.Local("C3\Sales\V\marker")

@@ -48,6 +48,7 @@ Public Module Issue5Data
             Insert("GLJournalDetailAttr", "GLJournalDetailID, AttrID, Value, Weight", 95001, "I5B_PRJ", CStr(PartnerID), 0.5)
             Insert("tblSys_CheckQueries", "ReportName, CheckQuery, SuppressMsg, MaxRecords", "I5B-under", "SELECT COUNT(*) FROM SalesOrderHeader T WHERE T.OrderDate IS NOT NULL", True, 5)
             Insert("tblSys_CheckQueries", "ReportName, CheckQuery, SuppressMsg, MaxRecords", "I5B-over", "SELECT COUNT(*) FROM SalesOrderHeader T", False, 2)
+            Insert("tblSys_CheckQueries", "ReportName, CheckQuery, SuppressMsg, MaxRecords", "I5B-date", "SELECT COUNT(*) FROM SalesOrderHeader T WHERE T.OrderDate >= '03/10/2024'", True, 5)
             h.ExecuteNonQuery("CREATE TABLE I5B_Status (Code varchar(10) NOT NULL, Title nvarchar(50) NULL)")
             Insert("I5B_Status", "Code, Title", "N", "New")
             Insert("I5B_Status", "Code, Title", "C", "Closed")
@@ -79,6 +80,8 @@ Public Class DimensionDbTests
         Dim key = JournalDetailAttributeCollection.FromAttrKey($"I5B_DEP,I5B-20|I5B_PRJ,{pid}")
         Assert.Equal("Department=Production; Partner=I5B Partner", key.Description)
         Assert.Equal({"Production EN", "P-" & pid}, key.Select(Function(a) a.ValueDescriptionEng).ToArray())
+        ' An attribute without a RowMember gets no description from the key before it.
+        Assert.Equal("Department=Production; Length=3", JournalDetailAttributeCollection.FromAttrKey("I5B_DEP,I5B-20|I5B_LEN,3").Description)
 
         ' Bare dimensions get their names and descriptions through procAttrDescriptions.
         Dim bare As New JournalDetailAttributeCollection

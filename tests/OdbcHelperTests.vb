@@ -2,10 +2,10 @@ Imports System.Data.Odbc
 
 ''' <summary>J42/J43: OdbcHelper and FoxProHelper through unixODBC and FreeTDS's driver, against the SQL Server stand-in.</summary>
 Public Class OdbcHelperTests
-    ''' <summary>A DSN-less ODBC string naming FreeTDS's driver file, pointed at the stand-in's port.</summary>
+    ''' <summary>A DSN-less ODBC string naming FreeTDS's registered driver, pointed at the stand-in's port.</summary>
     Private Shared Function OdbcString() As String
         Dim port = TestServer.ConnectionString("OdbcJobs").Split(","c, ";"c)(1)
-        Return $"Driver=/usr/lib/x86_64-linux-gnu/odbc/libtdsodbc.so;Server=127.0.0.1;Port={port};Database=OdbcJobs;UID=tester;PWD=secret;TDS_Version=7.3"
+        Return $"Driver={{FreeTDS}};Server=127.0.0.1;Port={port};Database=OdbcJobs;UID=tester;PWD=secret;TDS_Version=7.3"
     End Function
 
     ''' <summary>The same calls for either helper (late bound: FillDataSet is outside IDbHelper).</summary>

@@ -52,7 +52,7 @@ Public Class ParameterDbTests
 
     <Fact>
     Public Sub FooterComputeQueryTakesTheReportParameters()
-        Issue5Data.Seed()
+        Dim h = Issue5Data.Seed()
         Dim footer As New FooterCollection(
             <Footer><Columns>
                         <Column Label="Orders" Compute="SELECT COUNT(*) FROM SalesOrderHeader WHERE OrderDate BETWEEN @PARAM0 AND @PARAM1 AND PartnersID=@PARAM2"/>
@@ -73,5 +73,13 @@ Public Class ParameterDbTests
         per.SetValue2(New Date(2024, 4, 30))
         footer(0).ComputeValue(Nothing, params)
         Assert.Equal("3", footer(0).FormattedValue)
+
+        ' Orders written with literal dates compare as dates: the period's first day (ISO) and last day
+        ' (month/day/year) are in it, the day before it is not.
+        partner.Value = GetInt(h.ExecuteScalar("INSERT INTO Partners (PartnerName) VALUES ('I5B Literal'); SELECT SCOPE_IDENTITY()"))
+        h.ExecuteNonQuery("INSERT INTO SalesOrderHeader (PartnersID, OrderDate) VALUES (@PARAM0, '2024-03-01'), (@PARAM0, '03/31/2024'), (@PARAM0, '2024-02-29')", partner.Value)
+        per.SetValue2(New Date(2024, 3, 31))
+        footer(0).ComputeValue(Nothing, params)
+        Assert.Equal("2", footer(0).FormattedValue)
     End Sub
 End Class

@@ -19,8 +19,8 @@ Public Class ParameterTests
         Assert.Equal(2, back.Value)
         Assert.Equal(3, back.DropDownItems.Count)
 
-        ' A date Value is read as that date (it once came back as today), and an unknown lookup
-        ' mode falls back to table (0).
+        ' A date Value is read as the date written in it, also after a round trip through ToXml, and
+        ' an unknown lookup mode falls back to table (0).
         Dim d As New Parameter(Of Date)(<Parameter Name="From" Type="date" Value="2024-01-02" LookupMode="tree"/>)
         Assert.Equal(PromptType.DatePicker, d.PromptType)
         Assert.Equal(New Date(2024, 1, 2), d.Value)

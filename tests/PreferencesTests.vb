@@ -89,5 +89,16 @@ Public Class PreferencesTests
         Assert.Equal(4, ConstInt("p5.None", 4))
         Assert.Equal(8.5D, ConstDecimal("p5.None", 8.5))
         Assert.Equal(7, ConstDblToDate("p5.None", Date.Now, 7))
+        ' As of a time (system time is UTC): the value then, and the default before the row existed.
+        Dim beforeRow = Date.UtcNow
+        Threading.Thread.Sleep(50)
+        db.ExecuteNonQuery("INSERT INTO FormulaConst (Name, Value) VALUES (@PARAM0, @PARAM1)", "p5.Rate", "0.2")
+        Threading.Thread.Sleep(50)
+        Dim beforeUpdate = Date.UtcNow
+        Threading.Thread.Sleep(50)
+        db.ExecuteNonQuery("UPDATE FormulaConst SET Value=@PARAM1 WHERE Name=@PARAM0", "p5.Rate", "0.25")
+        Assert.Equal(0.2, ConstDblToDate("p5.Rate", beforeUpdate))
+        Assert.Equal(0.25, ConstDblToDate("p5.Rate", Date.UtcNow.AddSeconds(1)))
+        Assert.Equal(3, ConstDblToDate("p5.Rate", beforeRow, 3))
     End Sub
 End Class

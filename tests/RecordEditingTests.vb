@@ -35,7 +35,7 @@ Public Class RecordEditingTests
                 "INSERT INTO RecOrd (DocNo, CustID, Disc, Note) VALUES (1, 1, 0, 'first'), (2, 2, 0, 'second'), (3, 1, 0, 'third')",
                 "INSERT INTO RecExt (OrdID, Memo) VALUES (1, 'memo1')",
                 "INSERT INTO RecLine (OrdID, LineNo, Qty, Price, Amount) VALUES (1, 2, 1, 5, 5), (1, 1, 2, 10, 20), (2, 1, 3, 1, 3), (3, 1, 1, 5, 5), (3, 2, 2, 10, 20)",
-                "INSERT INTO RecTax (LineID, Rate) VALUES (2, 0.2)",
+                "INSERT INTO RecTax (LineID, Rate) VALUES (2, 0.2), (1, 0.05), (2, 0.3)",
                 "INSERT INTO TableCounters VALUES ('RecOrd', 'DocNo', 100), ('RecLine', 'LineNo', 10)"}
             gh.ExecuteNonQuery(q)
         Next
@@ -91,7 +91,8 @@ Public Class RecordEditingTests
         Assert.Equal("Alpha", ds.SafeGet("RecCust", "CustName"))
         Assert.Equal("memo1", ds.SafeGet("RecExt", "Memo"))
         Assert.Equal({1, 2}, ds.Tables("RecLine").Rows.Cast(Of DataRow).Select(Function(r) CInt(r("LineNo"))))
-        Assert.Equal(0.2, ds.SafeGet("RecTax", "Rate"))
+        ' The RelType 3 table keeps its Order (Rate DESC), neither the insert nor the line order.
+        Assert.Equal({0.3, 0.2, 0.05}, ds.Tables("RecTax").Rows.Cast(Of DataRow).Select(Function(r) CDbl(r("Rate"))))
         Assert.Equal(2, ds.Tables("RecOld").Rows.Count)
         Assert.Equal(25.0, ds.SafeGet("VIEW", "Total"))
         Assert.Equal("new", ds.Tables("RecOrd").Columns("Status").DefaultValue)
@@ -223,6 +224,13 @@ Public Class RecordEditingTests
         Assert.NotNull(Scalar(logged, "A", "saved"))
         Assert.NotNull(Scalar(logged, "E", "edited"))
         Assert.Equal(7, CInt(Scalar("SELECT LastEditBy FROM RecOrd WHERE ID=@PARAM0", id)))
+        ' A save with nothing edited logs no row.
+        Dim logRows = CInt(Scalar("SELECT COUNT(*) FROM LogChanges"))
+        mgr.LoadRecord(id)
+        mgr.Trans = gh.BeginTransaction()
+        mgr.Save()
+        gh.CommitTransaction()
+        Assert.Equal(logRows, CInt(Scalar("SELECT COUNT(*) FROM LogChanges")))
     End Sub
 
     <Fact>

@@ -27,6 +27,9 @@ Public Class ReportQueryTests
             ' Without WHERE the formula comes after one; 3 orders are over 2.
             Assert.Equal(-2, ReportCheckQuery("I5B-over", range, suppress, conn))
             Assert.False(suppress)
+            ' A date literal in the stored query, month/day/year as SQL Server's default language reads
+            ' it: 2 of the 3 orders are from 10 March 2024 on.
+            Assert.Equal(2, ReportCheckQuery("I5B-date", range, suppress, conn))
             Assert.Equal(ConnectionState.Closed, conn.State)
         End Using
     End Sub

@@ -20,23 +20,17 @@ Public Class FolderService
     End Sub
 
     ''' <summary>
-    ''' Newest UTC write time of what GetProgram/GetView (a folder) or GetFile (a single file,
-    ''' module "reports" or "_FrameworkRK") would send for the item, cut to the microsecond: under
-    ''' Mono the client's extracted dll keeps the zipped time only that far and must not look older
-    ''' than this.
+    ''' UTC write time of the file the client compares with its own copy: bin\{item}.dll of a
+    ''' program or view folder (GetProgram/GetView), or the file itself for GetFile (module
+    ''' "reports" or "_FrameworkRK"). Cut to the microsecond: under Mono the client's extracted dll
+    ''' keeps the zipped time only that far and must not look older than this.
     ''' </summary>
     Public Function UpdateTime(customerName As String, moduleName As String, itemName As String) As Date Implements IService.UpdateTime
         Dim item = ItemPath(customerName, moduleName, "Programs", itemName)
         If Not Directory.Exists(item) Then item = ItemPath(customerName, moduleName, itemName)
-        If File.Exists(item) Then Return Microseconds(File.GetLastWriteTimeUtc(item))
-        If Not Directory.Exists(item) Then Throw New FileNotFoundException("No such item: " + item)
-
-        Dim newest = Date.SpecifyKind(Date.MinValue, DateTimeKind.Utc)
-        For Each f In Directory.GetFiles(item, "*", SearchOption.AllDirectories)
-            Dim t = File.GetLastWriteTimeUtc(f)
-            If t > newest Then newest = t
-        Next
-        Return Microseconds(newest)
+        If Directory.Exists(item) Then item = Path.Combine(item, "bin", itemName & ".dll")
+        If Not File.Exists(item) Then Throw New FileNotFoundException("No such item: " + item)
+        Return Microseconds(File.GetLastWriteTimeUtc(item))
     End Function
 
     Private Shared Function Microseconds(t As Date) As Date

@@ -60,7 +60,8 @@ Friend Class Engine
             Db.Open()
             Lite("PRAGMA journal_mode=WAL; PRAGMA busy_timeout=30000;" &
                  "CREATE TABLE IF NOT EXISTS __routines(name TEXT PRIMARY KEY COLLATE NOCASE, kind TEXT, params TEXT, body TEXT);" &
-                 "CREATE TABLE IF NOT EXISTS __types(name TEXT PRIMARY KEY COLLATE NOCASE, cols TEXT)")
+                 "CREATE TABLE IF NOT EXISTS __types(name TEXT PRIMARY KEY COLLATE NOCASE, cols TEXT);" &
+                 "CREATE TABLE IF NOT EXISTS __temporal(name TEXT PRIMARY KEY COLLATE NOCASE, history TEXT, vfrom TEXT, vto TEXT)")
             Setup()
             If isNew AndAlso schemaFile <> "" Then
                 For Each batch In Regex.Split(IO.File.ReadAllText(schemaFile), "^\s*GO\s*$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
@@ -92,7 +93,13 @@ Friend Class Engine
              "CREATE TEMP VIEW sys_indexes AS SELECT m.rowid AS object_id, 1 AS index_id, 'PK_' || m.name AS name, 1 AS is_primary_key, 1 AS is_unique FROM sqlite_master m WHERE " & user & " AND EXISTS(SELECT 1 FROM pragma_table_info(m.name) p WHERE p.pk>0);" &
              "CREATE TEMP VIEW sys_index_columns AS SELECT m.rowid AS object_id, 1 AS index_id, p.cid+1 AS column_id, p.pk AS key_ordinal FROM sqlite_master m JOIN pragma_table_info(m.name) p WHERE " & user & " AND p.pk>0")
         Db.CreateCollation("TSQL", Function(a, b) String.Compare(a.TrimEnd(), b.TrimEnd(), StringComparison.OrdinalIgnoreCase))
+        ' date columns compare as dates, whichever form (parameter, ISO or m/d/y literal) a value came in
+        Db.CreateCollation("TSQLDATE", Function(a, b)
+                                           Dim x, y As Date
+                                           Return If(IsDate(a, x) AndAlso IsDate(b, y), x.CompareTo(y), String.CompareOrdinal(a, b))
+                                       End Function)
         Db.CreateFunction(Of Object)("__now", Function() Stamp(Date.Now))
+        Db.CreateFunction(Of Object)("__sysnow", Function() Stamp(Date.UtcNow))
         Db.CreateFunction(Of Object)("__newid", Function() Guid.NewGuid().ToString().ToUpperInvariant())
         Db.CreateFunction(Of Object)("__db", Function() DbName)
         Db.CreateFunction(Of Object)("__rowcount", Function() LastCount)
@@ -108,11 +115,16 @@ Friend Class Engine
         Return d.ToString("yyyy-MM-dd HH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)
     End Function
 
+    ''' <summary>A date in text as SQL Server's default language (us_english) reads it: ISO, or month/day/year.</summary>
+    Private Shared Function IsDate(s As String, Optional ByRef d As Date = Nothing) As Boolean
+        Return Date.TryParse(s, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, d)
+    End Function
+
     Private Shared Function DateOf(v As Object, t As String) As Object
         If v Is Nothing OrElse TypeOf v Is DBNull Then Return Nothing
         Dim d As Date
         If TypeOf v Is String Then
-            If Not Date.TryParse(CStr(v), Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, d) Then
+            If Not IsDate(CStr(v), d) Then
                 Throw New SqlError("Conversion failed when converting date and/or time from character string.", 241)
             End If
         Else
@@ -473,7 +485,7 @@ Friend Class Engine
     ''' <summary>Runs one statement on SQLite; Nothing when it is not for SQLite.</summary>
     Function Sql(t As List(Of Tok), scope As Scope) As Result
         Dim hints = TypeHints(t, scope)
-        Dim lt = ToSqlite(t, AddressOf InlineFunction)
+        Dim lt = ToSqlite(t, AddressOf InlineFunction, AddressOf Versioning)
         Dim bound As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         Using c = Db.CreateCommand()
             For i = 0 To lt.Count - 1
@@ -591,6 +603,8 @@ Friend Class Engine
                     Dim x = rest(j)
                     If x.Is("GENERATED") Then
                         While j < rest.Count AndAlso Not rest(j).Is("START", "END") : j += 1 : End While
+                        ' system time (UTC) from the row's insert or last update, until the end of time
+                        col.AddRange(Tokens(If(j < rest.Count AndAlso rest(j).Is("START"), "DEFAULT (__sysnow())", "DEFAULT '" & EndOfTime & "'")))
                         j += 1
                         If j < rest.Count AndAlso rest(j).Is("HIDDEN") Then j += 1
                         While j < rest.Count AndAlso rest(j).Is("NOT", "NULL") : j += 1 : End While
@@ -602,6 +616,7 @@ Friend Class Engine
                 Dim lt = LiteType(typ.Split("("c)(0))
                 If lt = "TEXT" AndAlso Not IsDateType(typ) AndAlso Not typ.StartsWith("uniqueidentifier", StringComparison.OrdinalIgnoreCase) AndAlso Not rest.Any(Function(x) x.Is("COLLATE")) Then col.AddRange(Tokens("COLLATE TSQL"))
                 col = ToSqlite(col, Nothing)
+                If IsDateType(typ) Then col.AddRange(Tokens("COLLATE TSQLDATE"))
             End If
             If outp.Count > 1 Then outp.Add(Sym(","))
             outp.AddRange(col)
@@ -641,6 +656,8 @@ Friend Class Engine
                     Return True
                 End If
                 Lite($"CREATE TABLE ""{name}"" " & Emit(TableDef(t, i)))
+                Dim hAt = t.FindIndex(Function(x) x.Is("HISTORY_TABLE")), pAt = t.FindIndex(Function(x) x.Is("PERIOD"))
+                If hAt > 0 AndAlso pAt > 0 Then Versioned(name, t(If(t(hAt + 3).Op("."), hAt + 4, hAt + 2)).S, t(pAt + 4).S, t(pAt + 6).S)
                 Return True
             Case "TYPE"
                 Dim st = t.FindIndex(Function(x) x.Op("("))
@@ -676,6 +693,28 @@ Friend Class Engine
                 Return True
         End Select
         Return t(0).Is("ALTER")
+    End Function
+
+    Const EndOfTime = "9999-12-31 23:59:59.999"
+
+    ''' <summary>
+    ''' A system-versioned table: its history table (the same columns) and the triggers that move each
+    ''' updated or deleted row there, closed at the system time when the new row starts.
+    ''' </summary>
+    Private Sub Versioned(name As String, hist As String, vf As String, vt As String)
+        Dim cols = Query("SELECT name, type FROM pragma_table_info(@p0)", name).Select(Function(c) (Name:=$"""{c(0)}""", Type:=CStr(c(1)), IsEnd:=vt.Equals(CStr(c(0)), StringComparison.OrdinalIgnoreCase))).ToList()
+        Dim list = String.Join(",", cols.Select(Function(c) c.Name))
+        Dim old = Function(closedAt As String) String.Join(",", cols.Select(Function(c) If(c.IsEnd, closedAt, "OLD." & c.Name)))
+        Lite($"CREATE TABLE IF NOT EXISTS ""{hist}"" (" & String.Join(",", cols.Select(Function(c) c.Name & " " & c.Type)) & ");" &
+             $"CREATE TRIGGER ""__{name}_update"" AFTER UPDATE ON ""{name}"" BEGIN UPDATE ""{name}"" SET ""{vf}""=__sysnow() WHERE rowid=NEW.rowid;" &
+             $" INSERT INTO ""{hist}"" ({list}) VALUES ({old($"(SELECT ""{vf}"" FROM ""{name}"" WHERE rowid=NEW.rowid)")}); END;" &
+             $"CREATE TRIGGER ""__{name}_delete"" AFTER DELETE ON ""{name}"" BEGIN INSERT INTO ""{hist}"" ({list}) VALUES ({old("__sysnow()")}); END")
+        Query("INSERT OR REPLACE INTO __temporal VALUES (@p0, @p1, @p2, @p3)", name, hist, vf, vt)
+    End Sub
+
+    ''' <summary>History table and period columns of a system-versioned table; Nothing for another table.</summary>
+    Private Function Versioning(name As String) As String()
+        Return Query("SELECT history, vfrom, vto FROM __temporal WHERE name=@p0", name).Select(Function(r) r.Select(Function(x) CStr(x)).ToArray()).FirstOrDefault()
     End Function
 
     Private Function Routine(name As String) As Object()

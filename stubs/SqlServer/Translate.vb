@@ -143,7 +143,7 @@ Friend Module Translate
     ReadOnly SchemaNames As String() = {"exact", "appmgr", "dbo"}
 
     ''' <summary>Rewrites a T-SQL statement for SQLite. Inline table functions come from tvf (name → params, body).</summary>
-    Function ToSqlite(src As List(Of Tok), tvf As Func(Of String, Tuple(Of List(Of String), List(Of Tok)))) As List(Of Tok)
+    Function ToSqlite(src As List(Of Tok), tvf As Func(Of String, Tuple(Of List(Of String), List(Of Tok))), Optional temporal As Func(Of String, String()) = Nothing) As List(Of Tok)
         Dim t As New List(Of Tok)(src)
         Dim i = 0
         While i < t.Count
@@ -256,12 +256,29 @@ Friend Module Translate
                 Continue While
             End If
             If k.Is("FOR") AndAlso nx.Is("SYSTEM_TIME") Then
-                ' temporal tables: the current rows stand in for the rows as of the given time
+                ' temporal tables: AS OF t reads the rows valid at t from a system-versioned table and its
+                ' history together; the other forms read the current rows
                 Dim j = i + 2
+                Dim v = If(temporal IsNot Nothing AndAlso i > 0 AndAlso j < t.Count AndAlso t(j).Is("AS"), temporal(t(i - 1).S), Nothing)
                 If j < t.Count AndAlso t(j).Is("AS") Then j += 2
                 If j < t.Count AndAlso t(j).Is("ALL") Then j -= 1
+                Dim at = j
                 If j < t.Count AndAlso t(j).K = "w"c AndAlso j + 1 < t.Count AndAlso t(j + 1).Op("(") Then j = Close(t, j + 1)
-                t.RemoveRange(i, Math.Min(j + 1, t.Count) - i) : Continue While
+                Dim time = t.GetRange(at, Math.Min(j + 1, t.Count) - at)
+                t.RemoveRange(i, Math.Min(j + 1, t.Count) - i)
+                If v Is Nothing Then Continue While
+                Dim name = t(i - 1).S, repl = Tokens("(")
+                For Each tbl In {name, v(0)}
+                    If repl.Count > 1 Then repl.AddRange(Tokens("UNION ALL"))
+                    repl.AddRange(Tokens($"SELECT * FROM [{tbl}] WHERE [{v(1)}] <= __dt(")) : repl.AddRange(time)
+                    repl.AddRange(Tokens($", 'datetime2') AND [{v(2)}] > __dt(")) : repl.AddRange(time) : repl.AddRange(Tokens(", 'datetime2')"))
+                Next
+                repl.Add(Sym(")"))
+                If Not (i < t.Count AndAlso (t(i).Is("AS") OrElse (t(i).IsName AndAlso Not t(i).Is("WHERE", "JOIN", "INNER", "LEFT", "RIGHT", "FULL", "CROSS", "ON", "ORDER", "GROUP", "HAVING", "UNION", "EXCEPT", "INTERSECT", "OPTION")))) Then
+                    repl.AddRange(Tokens($"AS [{name}]"))
+                End If
+                t.RemoveAt(i - 1) : t.InsertRange(i - 1, repl) : i -= 1
+                Continue While
             End If
             If k.Is("WITH") AndAlso nx.Op("(") AndAlso i + 2 < t.Count AndAlso t(i + 2).Is("NOLOCK", "READUNCOMMITTED", "ROWLOCK", "UPDLOCK", "HOLDLOCK", "NOEXPAND", "READPAST", "TABLOCK") Then
                 t.RemoveRange(i, Close(t, i + 1) - i + 1) : Continue While
