@@ -561,7 +561,7 @@ Public Class CalcExp
 					Return StepNE(args)
 
 				Case "steple"
-					If args.Count < 2 And (args.Count Mod 2) = 1 Then
+					If args.Count < 2 Or (args.Count Mod 2) = 1 Then
 						Throw New Exception(ERR_MSG)
 					End If
 
@@ -577,7 +577,7 @@ Public Class CalcExp
 					Return args(args.Count - 1)
 
 				Case "stepl"
-					If args.Count < 2 And (args.Count Mod 2) = 1 Then
+					If args.Count < 2 Or (args.Count Mod 2) = 1 Then
 						Throw New Exception(ERR_MSG)
 					End If
 

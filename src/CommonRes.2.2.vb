@@ -33,7 +33,7 @@ Partial Public Module CommonRes
         ' Convert any value, e.g. 13.5 to have 2 decimal figures "13.50", round 13.567 to "13.57"
         ' Convert the Number from Double to String to facilitate string manipulation, UK and US use US culture as domestic currency is the "pound sterling"
         '
-        MyNumber = MyNumber0.ToString(System.Globalization.CultureInfo.CreateSpecificCulture("en-US").NumberFormat).Trim
+        MyNumber = Math.Round(MyNumber0, 2, MidpointRounding.AwayFromZero).ToString(System.Globalization.CultureInfo.CreateSpecificCulture("en-US").NumberFormat).Trim
 
         ' ï¿½@rï¿½gum position dï¿½cima vï¿½rgula
         '

@@ -296,7 +296,7 @@ AND exact.IsInRole(@PARAM1, er.Code, 0)=1"
 			End If
 			Return defaultValue
 		Catch ex As Exception
-			Return ("")
+			Return defaultValue
 		End Try
 	End Function
 	Public Function RegistryBool(key As String, name As String, Optional defaultValue As Boolean = False) As Boolean
@@ -312,7 +312,7 @@ AND exact.IsInRole(@PARAM1, er.Code, 0)=1"
 			End If
 			Return defaultValue
 		Catch ex As Exception
-			Return ("")
+			Return defaultValue
 		End Try
 	End Function
 	Public Function RegistryDbl(key As String, name As String, Optional defaultValue As Double = 0) As Double
@@ -327,7 +327,7 @@ AND exact.IsInRole(@PARAM1, er.Code, 0)=1"
 			End If
 			Return defaultValue
 		Catch ex As Exception
-			Return ("")
+			Return defaultValue
 		End Try
 	End Function
 	Public Function RegistryStr(key As String, name As String, Optional defaultValue As String = "") As String
@@ -458,7 +458,7 @@ AND exact.IsInRole(@PARAM1, er.Code, 0)=1"
 		s = s.Replace(".", ".[")
 		s = s.Replace("""", "'")
 		For Each m As Match In Regex.Matches(s, "date\([^\)]+\)")
-			Dim splDate() As String = m.Value.Substring(5, 10).Split(",")
+			Dim splDate() As String = m.Value.Substring(5, m.Value.Length - 6).Split(",")
 			s = s.Replace(m.Value, "'" + splDate(1) + "/" + splDate(2) + "/" + splDate(0) + "'")
 		Next
 		Dim p1, p2 As Integer

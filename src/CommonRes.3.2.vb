@@ -48,10 +48,10 @@ Partial Public Module CommonRes
         Return Concatenate(list, separator, quotes)
     End Function
     Public Function SmartStringComp(ByVal x As Object, ByVal y As Object) As Integer
-        ' DBNull sorts before any value, x checked first; otherwise a case-insensitive string
-        ' compare.
+        ' DBNull sorts before any value and equals another DBNull; otherwise a case-insensitive
+        ' string compare.
         If x Is DBNull.Value Then
-            Return (-1)
+            Return If(y Is DBNull.Value, 0, -1)
         End If
         If y Is DBNull.Value Then
             Return 1
@@ -110,7 +110,9 @@ Partial Public Module CommonRes
             list.Add(drv)
         Next
         Dim result = CalculateAggregate(columnName, formula, list)
-        Return If(result Is Nothing, Nothing, CType(CDbl(result), Double?))
+        ' A result that is no number, such as MIN over a text column, gives Nothing.
+        Dim number As Double
+        Return If(TryNumber(result, number), number, CType(Nothing, Double?))
     End Function
 
     Public Function CalculateAggregate(ByVal columnName As String, ByVal formula As String, ByVal items() As DataRowView) As Object

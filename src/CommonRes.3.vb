@@ -196,6 +196,11 @@ Partial Public Module CommonRes
             s = Replace(s, ")", "\)")
             s = Replace(s, "*", "\*")
             s = Replace(s, ".", "\.")
+            s = Replace(s, "[", "\[")
+            s = Replace(s, "?", "\?")
+            s = Replace(s, "^", "\^")
+            s = Replace(s, "|", "\|")
+            s = Replace(s, "{", "\{")
         End If
 
 
@@ -329,15 +334,14 @@ Partial Public Module CommonRes
                 Select Case qFilter.Condition
                     Case "Query_Def"
                         'Query_Def
-                    Case "=", ">=", "<=", "List"
+                        GoTo NextLC
+                    Case "=", ">=", "<", "<=", ">", "List"
                         '=, >=, <=, List
                         If Not (Trim(qFilter.TableName) = "" Or Trim(qFilter.FieldName) = "" Or (qFilter.FieldValues.Count = 0) Or qFilter.FieldType = "") Then
                             Exit Select
 
                         End If
-                        ' Jumping to NextLC gives up the whole clause and returns an empty string,
-                        ' not just this filter, while any values already added to colParams stay
-                        ' there.
+                        ' Jumping to NextLC skips just this filter.
                         GoTo NextLC
 
                     Case "Range"
@@ -420,14 +424,11 @@ Partial Public Module CommonRes
 
                 ' strCrit starts empty, so the first condition gets no leading AND.
                 strCrit = " AND "
-
+NextLC:
             Next lc
 
         End If
         Return strWhere
-
-NextLC:
-        Return ""
 
     End Function
 

@@ -130,9 +130,10 @@ Partial Public Module CommonRes
                     PrevMonthYear = EYear
                 End If
                 ' Days are borrowed from the month just before EndDate's month, with January
-                ' rolling back to December of the previous year. Example: 2020-01-31 to 2020-03-15
-                ' gives dd = 29 - 31 + 15 = 13 and the result "00 01 13".
-                dd = Date.DaysInMonth(PrevMonthYear, PrevMonth) - SDay + EDay
+                ' rolling back to December of the previous year. A month shorter than BegDate's day
+                ' is taken to its end: 2020-01-31 to 2020-03-15 gives dd = 0 + 15 = 15 and the
+                ' result "00 01 15".
+                dd = Math.Max(Date.DaysInMonth(PrevMonthYear, PrevMonth) - SDay, 0) + EDay
             Else
                 mm = 12 + (EMonth - SMonth)
                 dd = EDay - SDay
@@ -149,7 +150,7 @@ Partial Public Module CommonRes
                 Else
                     PrevMonthYear = EYear
                 End If
-                dd = Date.DaysInMonth(PrevMonthYear, PrevMonth) - SDay + EDay
+                dd = Math.Max(Date.DaysInMonth(PrevMonthYear, PrevMonth) - SDay, 0) + EDay
             Else
                 mm = EMonth - SMonth
                 dd = EDay - SDay
@@ -536,14 +537,14 @@ Partial Public Module CommonRes
             conn.Open()
             Try
                 For Each dc As DataColumn In data.Columns
-                    s = s + d + "[" + dc.ColumnName + "] " + dc.DataType.Name
+                    s = s + d + "[" + dc.ColumnName + "] " + If(dc.DataType.Name.StartsWith("Int"), "INTEGER", dc.DataType.Name)
                     v = v + d + "?"
                     d = ","
                 Next
 
                 ' CREATE TABLE writes the column names as a header row of a sheet named Sheet1.
-                ' Column types are .NET type names such as String or Int32. This fails if the
-                ' workbook already has that sheet.
+                ' Column types are .NET type names such as String or Double, and INTEGER for the
+                ' integer types. This fails if the workbook already has that sheet.
                 sql = "CREATE TABLE Sheet1 (" + s + ")"
                 Using comm = conn.CreateCommand
                     comm.CommandText = sql

@@ -455,7 +455,7 @@ WHERE [{tablePrimaryKey.Replace("]", "]]")}]=@PARAM0"
     End Sub
 
     Public Sub CreateColumn(tableName As String, columnName As String, dataType As String)
-        Dim sql As String = $"ALTER TABLE {tableName}
+        Dim sql As String = $"ALTER TABLE [{tableName.Replace("]", "]]")}]
 ADD {columnName} {dataType} NULL"
         MSSqlHelper.GlobalMSSqlHelper.ExecuteNonQuery(sql)
     End Sub
@@ -576,7 +576,7 @@ ADD {columnName} {dataType} NULL"
     End Function
 
     Private Function ParseAttrValueFormula(formula As String) As String
-        Dim attrValueFormula As New System.Text.RegularExpressions.Regex("attrvalue\(""(?<AttrValue>[\w/-_\s]+)""\)", Text.RegularExpressions.RegexOptions.IgnoreCase Or Text.RegularExpressions.RegexOptions.Compiled)
+        Dim attrValueFormula As New System.Text.RegularExpressions.Regex("attrvalue\(""(?<AttrValue>[\w/\-_\s]+)""\)", Text.RegularExpressions.RegexOptions.IgnoreCase Or Text.RegularExpressions.RegexOptions.Compiled)
         For Each mMatch As System.Text.RegularExpressions.Match In attrValueFormula.Matches(formula)
             Dim attrID As String = mMatch.Groups("AttrValue").Value
             Dim attrDataType As String = CStr(MSSqlHelper.GlobalMSSqlHelper.ExecuteScalar("SELECT DataType FROM Attributes WHERE ID=@PARAM0", attrID))

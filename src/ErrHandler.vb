@@ -137,16 +137,20 @@ Public Class ErrHandler
             sb.Append("<Msg ")
             sb.Append("Timestamp=""")
             sb.Append(DateTime.Now.ToString(STR_FORMAT))
-            sb.Append(""" AppUser=""")
-            sb.Append(CommonRes.CurrentUser.UserName)
+            If Not CommonRes.CurrentUser Is Nothing Then
+                sb.Append(""" AppUser=""")
+                sb.Append(CommonRes.CurrentUser.UserName)
+            End If
             sb.Append(""" WinUser=""")
             sb.Append(My.User.Name)
             sb.Append(""" Computer=""")
             sb.Append(My.Computer.Name)
             sb.Append(""" AppVer=""")
             sb.Append(My.Application.Info.Version.ToString())
-            sb.Append(""" DB=""")
-            sb.Append(CommonRes.DataConnection.Database)
+            If Not CommonRes.DataConnection Is Nothing Then
+                sb.Append(""" DB=""")
+                sb.Append(CommonRes.DataConnection.Database)
+            End If
             sb.Append(""" Tag=""")
             sb.Append(tag + """ >")
             sb.AppendLine()

@@ -200,9 +200,11 @@ Public Module ExternalFunc
                 Dim dt As New DataTable
                 dt = MSSqlHelper.GlobalMSSqlHelper.LoadDataTable(SelectString, False, SearchData)
                 If dt.Rows.Count > 0 Then
-                    ' Several fields hand back the first row as a DataRow. With no rows,
-                    ' ReturnValue keeps whatever the caller passed in.
+                    ' Several fields hand back the first row as a DataRow, and no rows give
+                    ' Nothing.
                     ReturnValue = dt.Rows(0)
+                Else
+                    ReturnValue = Nothing
                 End If
 
             End If
@@ -347,7 +349,7 @@ Public Module ExternalFunc
     Public Function afMinutes(ByVal Expression1 As DateTime, Optional ByVal Expression2 As DateTime = Nothing) As Long
         Dim day As Long, hourPart As Integer, minutePart As Integer
         If Expression1.ToOADate > 1 Then
-            day = CLng(Expression1.ToOADate) - CLng(CDate("31/12/1899").ToOADate)
+            day = CLng(Expression1.ToOADate) - CLng(#12/31/1899#.ToOADate)
             hourPart = Hour(Expression2)
             minutePart = Minute(Expression2)
             Return day * 1440 + hourPart * 60 + minutePart

@@ -37,12 +37,12 @@ Public Class FooterCollection
     End Sub
 
     Public Function ToXml() As XElement
-        Dim header As New XElement("FooterItems")
+        Dim header As New XElement("Columns")
         For Each ll As FooterItem In Me
             header.Add(ll.ToXml)
         Next
 
-        Return header
+        Return New XElement("Footer", header)
     End Function
 
 End Class

@@ -79,9 +79,9 @@ Public Class FooterItem
     End Sub
 
     Public Function ToXml() As XElement
-        Dim el As New XElement("FooterItem")
+        Dim el As New XElement("Column")
 
-        el.AddAttribute("Name", Label)
+        el.AddAttribute("Label", Label)
         If Not String.IsNullOrEmpty(DataField) Then el.AddAttribute("DataField", DataField)
         el.AddAttribute("Aggregate", Aggregate)
         If String.IsNullOrEmpty(Compute) Then el.AddAttribute("Compute", Compute)
@@ -96,6 +96,7 @@ Public Class FooterItem
         Dim style As String
         If IsBold Then style = style & "Bold"
         If IsItalic Then style = style & "Italic"
+        el.AddAttribute("Style", style)
 
         Return el
     End Function

@@ -630,7 +630,7 @@ Public Class MSSqlHelper
         param.Direction = paramDirection
         param.SqlDbType = paramType
         If paramSize > 0 Then param.Size = paramSize
-        If paramValue <> Nothing Then param.Value = paramValue
+        If paramValue IsNot Nothing Then param.Value = paramValue
         command.Parameters.Add(param)
     End Sub
     Private Sub AddParameter(ByVal command As SqlCommand, ByVal name As String, ByVal value As Object)
@@ -945,7 +945,7 @@ Public Class MSSqlHelper
     Private Function PrepareLogRows(ByVal dt As DataTable) As String
         If Not doLog Then Return ""
         Dim builder = New StringBuilder()
-        For Each dr In dt.Select()
+        For Each dr As DataRow In dt.Rows
             If dr.RowState = DataRowState.Added Then
                 builder.Append("INSERT ").AppendLine(dt.TableName)
                 For Each column As DataColumn In dt.Columns

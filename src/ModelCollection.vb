@@ -20,14 +20,16 @@ Public Class ModelCollection(Of T As {ModelItem, New})
     End Sub
 
     ''' <summary>
-    ''' Built from a row array, the row goes into the table owning the first element, so at least
-    ''' one row must exist.
+    ''' Built from a row array or a row, the row goes into the table owning the first element, so
+    ''' at least one row must exist, and joins the collection's rows.
     ''' </summary>
     Public Sub Add(item As T) Implements ICollection(Of T).Add
         If DataTable IsNot Nothing Then
             DataTable.Rows.Add(item.DataRow)
         Else
+            If DataRows Is Nothing Then DataRows = {DataRow}
             DataRows(0).Table.Rows.Add(item.DataRow)
+            DataRows = DataRows.Append(item.DataRow).ToArray()
         End If
     End Sub
 

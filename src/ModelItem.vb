@@ -27,10 +27,14 @@ Public Class ModelItem
     Public Function GetParent(ByVal masterTable As String, ByVal masterField As String, ByVal detailField As String) As ModelItem
         Dim sel As String
 
+        ' A row without the foreign key has no parent.
+        If Me.DataRow.IsNull(detailField) Then Return Nothing
         If Me.DataRow.Table.Columns(detailField).DataType = GetType(String) Then
             sel = String.Format("{0}='{1}'", masterField, Me.DataRow(detailField).ToString().Replace("'", "''"))
+        ElseIf Me.DataRow.Table.Columns(detailField).DataType = GetType(Date) Then
+            sel = String.Format(Globalization.CultureInfo.InvariantCulture, "{0}=#{1:MM/dd/yyyy HH:mm:ss}#", masterField, Me.DataRow(detailField))
         Else
-            sel = String.Format("{0}={1}", masterField, Me.DataRow(detailField))
+            sel = String.Format(Globalization.CultureInfo.InvariantCulture, "{0}={1}", masterField, Me.DataRow(detailField))
         End If
 
         ' Takes the first match. If nothing matches, indexing the empty result throws

@@ -460,18 +460,18 @@ Public Class MSExcelHelper : Implements IDisposable
         Try
             isConnectionOpen = OpenConnection()
             Dim SheetData As New DataTable
-            Dim sheetIndex As Integer = 0
+            Dim sheetIndex As Integer = -1
             Dim SchemaTable As DataTable = oleDbConnection.GetOleDbSchemaTable(Data.OleDb.OleDbSchemaGuid.Tables, New Object() {Nothing, Nothing, Nothing, "TABLE"})
             For i As Integer = 0 To SchemaTable.Rows.Count - 1
-                ' String.Contains is an ordinal, case-sensitive search even under Option Compare
-                ' Text, and the first sheet whose name contains the text wins.
-                If SchemaTable.Rows(i)("TABLE_NAME").ToString.Contains(sheetName) Then
+                ' Sheet names ignore case, as in Excel, and the first sheet whose name contains the
+                ' text wins.
+                If SchemaTable.Rows(i)("TABLE_NAME").ToString.IndexOf(sheetName, StringComparison.OrdinalIgnoreCase) >= 0 Then
                     sheetIndex = i
                     Exit For
                 End If
             Next
-            If SchemaTable.Rows.Count <= sheetIndex Then
-                Throw New Exception("No sheet at index: " & sheetIndex)
+            If sheetIndex < 0 OrElse SchemaTable.Rows.Count <= sheetIndex Then
+                Throw New Exception("No sheet named: " & sheetName)
             End If
             LoadSheet = LoadDataTable("SELECT * FROM [" + SchemaTable.Rows(sheetIndex)("TABLE_NAME").ToString() + "] ", False)
         Catch ex As Exception

@@ -64,8 +64,8 @@ Public Class Parameter(Of T)
             Return mComplexValue.Value
         End Get
         Set(value As T)
-            Dim old As T = mComplexValue.Value
             If mComplexValue Is Nothing Then mComplexValue = New XmlAttributeValue(Of T)
+            Dim old As T = mComplexValue.Value
             mComplexValue.Value = value
             ' Both notifications fire on every assignment, even when the new value equals the old
             ' one. The one carrying the new and old values runs first.
@@ -82,8 +82,8 @@ Public Class Parameter(Of T)
             Return mComplexValue2.Value
         End Get
         Set(value As T)
-            Dim old As T = mComplexValue2.Value
             If mComplexValue2 Is Nothing Then mComplexValue2 = New XmlAttributeValue(Of T)
+            Dim old As T = mComplexValue2.Value
             mComplexValue2.Value = value
             OnParameterValueChanged(Me, value, old)
             OnValueChanged(Me)
@@ -201,7 +201,7 @@ Public Class Parameter(Of T)
                 Dim partnerName = CStr(MSSqlHelper.GlobalMSSqlHelper.ExecuteScalar("SELECT PartnerName FROM Partners WHERE PartnersID=@PARAM0", partnerID))
                 If String.IsNullOrEmpty(partnerName) Then GoTo exit_else
                 Return $"{partnerName} ({partnerID})"
-            ElseIf CStr(Name) = "warehouseid" OrElse CStr(Name) = "warehousemasterid" OrElse CStr(Name).Contains("warehousemasterid") Then
+            ElseIf CStr(Name) = "warehouseid" OrElse CStr(Name) = "warehousemasterid" OrElse CStr(Name).ToLower.Contains("warehousemasterid") Then
                 Dim warehouseID As Integer
                 If Value.GetType = GetType(Integer) Then
                     warehouseID = GetInt(Value)
@@ -715,7 +715,7 @@ exit_else:
             ElseIf Me.Type IsNot Nothing AndAlso Me.Type Is GetType(Period) Then
                 Me.Value = CType(Convert.ChangeType(value, GetType(Date)), T)
             Else
-                Me.Value = CType(Convert.ChangeType(value, Me.Type), T)
+                Me.Value = CType(Convert.ChangeType(value, GetType(T)), T)
             End If
         End If
     End Sub

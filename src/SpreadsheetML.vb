@@ -144,7 +144,7 @@ Public Class SpreadsheetML
             ' Option Compare Text makes this match "sum" in any case. A column with no Tag gets an
             ' empty cell.
             If col.Tag = "SUM" Then
-                Dim t As String = Str(l)
+                Dim t As String = If(l >= 26, Str(l \ 26 - 1), "") & Str(l Mod 26)
                 ' The relative R1C1 range covers exactly the data rows above the total row. With 5
                 ' data rows it becomes =SUM(R[-5]C:R[-1]C). The 0 is only the stored value, and
                 ' Excel shows the formula result.
@@ -188,12 +188,13 @@ Public Class SpreadsheetML
             i += 1
             row = AddRow(doc, table, 1)
             AddCell(doc, row, company, GetType(String))
-            If Not subTitle Is Nothing Then
+            ' With a title, the subtitle and the blank row follow the title instead.
+            If Not subTitle Is Nothing AndAlso title Is Nothing Then
                 row = AddRow(doc, table)
                 AddCell(doc, row, subTitle, GetType(String))
             End If
             i += 1
-            AddRow(doc, table)
+            If title Is Nothing Then AddRow(doc, table)
         End If
         If Not title Is Nothing Then
             i += 1

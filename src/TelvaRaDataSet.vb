@@ -608,6 +608,7 @@ Public Class TelvaRaDataSet
 
 
         Catch ex As Exception
+            mI -= 1
             Throw ex
         End Try
         mI -= 1
@@ -638,11 +639,11 @@ Public Class TelvaRaDataSet
                     End If
                 Next
 
-                ' relType stays -1 when the table has no Relation element. -1 matches no Case
-                ' below, which matters because el is Nothing then.
+                ' relType stays -1 when the table has no Relation element or is not in the data
+                ' model. -1 matches no Case below, which matters because el is Nothing then.
                 Dim relType As Integer = -1
 
-                Dim el As XmlElement = CType(xmlTableElement.GetElementsByTagName("Relation")(0), XmlElement)
+                Dim el As XmlElement = If(xmlTableElement.GetAttribute("Name") = e.Row.Table.TableName, CType(xmlTableElement.GetElementsByTagName("Relation")(0), XmlElement), Nothing)
                 If el IsNot Nothing Then relType = CInt(el.GetAttribute("RelType"))
 
                 ' Boolean And Integer is evaluated bitwise here, with True as -1, so the test
@@ -696,6 +697,7 @@ Public Class TelvaRaDataSet
 
 
         Catch ex As Exception
+            mIsAdding = False
             ' The message box is skipped inside a database transaction. Whatever the original
             ' exception, callers receive a NullReferenceException carrying its message.
             If MSSqlHelper.GlobalMSSqlHelper.Transaction Is Nothing Then
@@ -867,8 +869,8 @@ Public Class TelvaRaDataSet
             mLocalDependancies = New List(Of DependancyObject)
         End If
 
-        ' The matches come from compute as passed in. The inlining below changes the stored text
-        ' but not this list, so in the example below C depends on B, not on A.
+        ' The matches come from compute as passed in. A field that the inlining below brings in
+        ' becomes a master too, so in the example below C depends on B and on A.
         For Each m As Match In rgx.Matches(compute)
             'get master table and file
             Dim masterTable As String = m.Groups("Table").Value
@@ -883,12 +885,14 @@ Public Class TelvaRaDataSet
                     dependancy.IsAttached = isAttached
 
                     ' A reference to a field that is itself a computed slave is replaced by that
-                    ' field's formula, so a chain resolves to base fields. With [T].[B] registered
-                    ' as "[T].[A]*2", adding C as "[T].[B]+1" stores "[T].[A]*2+1". Only formulas
-                    ' registered earlier are inlined, so register dependencies in calculation
-                    ' order.
+                    ' field's formula in parentheses, so a chain resolves to base fields. With
+                    ' [T].[B] registered as "[T].[A]*2", adding C as "[T].[B]+1" stores
+                    ' "([T].[A]*2)+1". Only formulas registered earlier are inlined, so register
+                    ' dependencies in calculation order.
                     For Each d In (From dp In mLocalDependancies Where (dp.SlaveTable = masterTable AndAlso dp.SlaveField = masterFileld))
-                        compute = compute.Replace(String.Format("[{0}].[{1}]", masterTable, masterFileld), d.Compute)
+                        compute = compute.Replace(String.Format("[{0}].[{1}]", masterTable, masterFileld), "(" & d.Compute & ")")
+                        ' The inlined formula reads d's master, so the new field depends on it too.
+                        If (From dp In dependancies Where dp.MasterTable = d.MasterTable AndAlso dp.MasterFiled = d.MasterFiled).Count = 0 Then dependancies.Add(New DependancyObject With {.MasterTable = d.MasterTable, .MasterFiled = d.MasterFiled, .SlaveTable = slaveTable, .SlaveField = slaveField, .IsAttached = isAttached})
                     Next
                     dependancies.Add(dependancy)
                 End If
@@ -1110,9 +1114,9 @@ FORCELOOP:
                                 colFound = c.ColumnName.Split(".")(1)
                                 tableFound = tableFound.Replace("[", "").Replace("]", "")
                                 colFound = colFound.Replace("[", "").Replace("]", "")
-                                ' Results go to the slave row, which in turn raises Column_Changed
-                                ' on it.
-                                SafeSet(dt.Rows(0).Item(c), colFound, row)
+                                ' This slave table's results go to the slave row, which in turn
+                                ' raises Column_Changed on it.
+                                If tableFound = dependencyGroup.Key Then SafeSet(dt.Rows(0).Item(c), colFound, row)
                             End If
                         Next
                     End If

@@ -21,8 +21,8 @@ Public Class ViewObject : Inherits DynamicObject : Implements IEnumerable
     Private mDataRow As DataRow
     Private Property DataRow() As DataRow
         Get
-            ' Falls back to the first row on first read, which throws when the table is empty.
-            If mDataRow Is Nothing Then mDataRow = DataTable.Rows(0)
+            ' Falls back to the first row on first read; a filtered set or an empty table gives Nothing.
+            If mDataRow Is Nothing AndAlso DataRows Is Nothing AndAlso DataTable.Rows.Count > 0 Then mDataRow = DataTable.Rows(0)
             Return mDataRow
         End Get
         Set(ByVal value As DataRow)
@@ -88,10 +88,11 @@ Public Class ViewObject : Inherits DynamicObject : Implements IEnumerable
     Public Sub LoadRecord(ByVal KeyVal As Object, Optional ByVal IsFirstCall As Boolean = False)
         Manager.LoadRecord((KeyVal), IsFirstCall)
         DataTable = Manager.DS.Tables(Manager.MasterTable)
+        DataRow = Nothing
     End Sub
     Public Sub AddNew(ByVal ClearDS As Boolean)
         Manager.AddNew(ClearDS)
-        DataRow = DataTable.Rows(0)
+        DataRow = DataTable.Rows(DataTable.Rows.Count - 1)
     End Sub
     Public Sub Save()
         Manager.Save()
@@ -109,7 +110,7 @@ Public Class ViewObject : Inherits DynamicObject : Implements IEnumerable
             Else
                 Return False
             End If
-        ElseIf DataTable.TableName = Manager.MasterTable AndAlso ViewTable.Columns.Contains(binder.Name) Then
+        ElseIf DataTable.TableName = Manager.MasterTable AndAlso ViewRow IsNot Nothing AndAlso ViewTable.Columns.Contains(binder.Name) Then
             ' All objects sharing this manager share the first VIEW row.
             ViewRow(binder.Name) = value
             Return True
@@ -128,7 +129,7 @@ Public Class ViewObject : Inherits DynamicObject : Implements IEnumerable
             Else
                 Return False
             End If
-        ElseIf DataTable.TableName = Manager.MasterTable AndAlso ViewTable.Columns.Contains(binder.Name) Then
+        ElseIf DataTable.TableName = Manager.MasterTable AndAlso ViewRow IsNot Nothing AndAlso ViewTable.Columns.Contains(binder.Name) Then
             result = ViewRow(binder.Name)
             Return True
         Else
@@ -152,7 +153,7 @@ Public Class ViewObject : Inherits DynamicObject : Implements IEnumerable
                         ' Builds a Select filter, e.g. OrderID=42, or Name='O''Brien' with quotes
                         ' doubled for string keys.
                         If relType = 2 Or relType = 3 Then
-                            If detailTable.Columns(detailFld).DataType Is GetType(String) Then
+                            If detailTable.Columns(detailFld).DataType Is GetType(String) AndAlso Not DataRow.IsNull(masterFld) Then
                                 whre = String.Format("{0}='{1}'", detailFld, Convert.ToString(DataRow(masterFld)).Replace("'", "''"))
                             Else
                                 'Проверка не NULL (NULL возможен при выборки через DataView)
@@ -166,13 +167,14 @@ Public Class ViewObject : Inherits DynamicObject : Implements IEnumerable
                             End If
                             cell = New ViewObject(Manager, detailTable)
                             cell.DataRows = detailTable.Select(whre)
+                            cell.DataRow = cell.DataRows.FirstOrDefault()
                             ' Kept so the child can reach back through the parent table's name.
                             cell.ParentRow = DataRow
                             result = cell
                         Else
-                            ' Wraps the first detail row, which throws when the detail table is
+                            ' Wraps the first detail row, or no row when the detail table is
                             ' empty.
-                            cell = New ViewObject(Manager, detailTable, 0)
+                            cell = New ViewObject(Manager, detailTable)
                             cell.ParentRow = DataRow
                             result = cell
                         End If

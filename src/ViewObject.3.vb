@@ -13,8 +13,9 @@ Public Class ViewObject
     Private Property DataTable As DataTable
     Private Property DataRow As DataRow
         Get
-            ' With no row set, the first row of DataTable is used.
-            If mDataRow Is Nothing Then
+            ' With no row set, the first row of DataTable is used; a filtered set or an empty
+            ' table gives Nothing.
+            If mDataRow Is Nothing AndAlso DataRows Is Nothing AndAlso DataTable.Rows.Count > 0 Then
                 mDataRow = DataTable.Rows(0)
             End If
             Return mDataRow
@@ -76,10 +77,11 @@ Public Class ViewObject
     Public Sub LoadRecord(KeyVal As Object, Optional ByVal IsFirstCall As Boolean = False)
         Manager.LoadRecord(KeyVal, IsFirstCall)
         DataTable = Manager.DS.Tables(Manager.MasterTable)
+        DataRow = Nothing
     End Sub
     Public Sub AddNew(ClearDS As Boolean)
         Manager.AddNew(ClearDS)
-        DataRow = DataTable.Rows(0)
+        DataRow = DataTable.Rows(DataTable.Rows.Count - 1)
     End Sub
     Public Sub Save()
         Manager.Save()
@@ -92,7 +94,7 @@ Public Class ViewObject
             Else
                 Return False
             End If
-        ElseIf DataTable.TableName = Manager.MasterTable AndAlso ViewTable.Columns.Contains(binder.Name) Then
+        ElseIf DataTable.TableName = Manager.MasterTable AndAlso ViewRow IsNot Nothing AndAlso ViewTable.Columns.Contains(binder.Name) Then
             ViewRow(binder.Name) = value
             Return True
         Else
@@ -107,7 +109,7 @@ Public Class ViewObject
             Else
                 Return False
             End If
-        ElseIf DataTable.TableName = Manager.MasterTable AndAlso ViewTable.Columns.Contains(binder.Name) Then
+        ElseIf DataTable.TableName = Manager.MasterTable AndAlso ViewRow IsNot Nothing AndAlso ViewTable.Columns.Contains(binder.Name) Then
             result = ViewRow(binder.Name)
             Return True
         Else
@@ -128,7 +130,7 @@ Public Class ViewObject
                         ' Only RelType 2 and 3 give a filtered set of detail rows. Any other
                         ' value, or none, gives a view of row 0 of the related table.
                         If relType = 2 Or relType = 3 Then
-                            If dt.Columns(detailFld).DataType Is GetType(String) Then
+                            If dt.Columns(detailFld).DataType Is GetType(String) AndAlso Not DataRow.IsNull(masterFld) Then
                                 ' Quotes are doubled for the Select expression, e.g. O'Hara
                                 ' becomes 'O''Hara'.
                                 filter = String.Format("{0}='{1}'", detailFld, DataRow(masterFld).ToString().Replace("'", "''"))
@@ -145,11 +147,12 @@ Public Class ViewObject
                             ' With DataRows set, indexing and enumeration run over these rows
                             ' instead of the whole table.
                             vo.DataRows = dt.Select(filter)
+                            vo.DataRow = vo.DataRows.FirstOrDefault()
                             ' Lets the child find its way back up by parent table name.
                             vo.ParentRow = DataRow
                             result = vo
                         Else
-                            Dim vo As New ViewObject(Manager, dt, 0)
+                            Dim vo As New ViewObject(Manager, dt)
                             vo.ParentRow = DataRow
                             result = vo
                         End If

@@ -85,8 +85,8 @@ Public Class ViewObject
     Private mDataRow As DataRow
     Private Property DataRow As DataRow
         Get
-            ' Falls back to the first row; on an empty table this throws.
-            If mDataRow Is Nothing Then
+            ' Falls back to the first row; a filtered set or an empty table gives Nothing.
+            If mDataRow Is Nothing AndAlso DataRows Is Nothing AndAlso DataTable.Rows.Count > 0 Then
                 'Get first row
                 mDataRow = DataTable.Rows(0)
             End If
@@ -125,8 +125,8 @@ Public Class ViewObject
 
     Private ReadOnly Property ViewRow As DataRow
         Get
-            ' Returns Nothing when the VIEW table is missing or empty, so writes at 597 need
-            ' at least one VIEW row.
+            ' Returns Nothing when the VIEW table is missing or empty; its columns are then not
+            ' offered as members.
             If ViewTable IsNot Nothing AndAlso ViewTable.Rows.Count > 0 Then
                 Return ViewTable.Rows(0)
             End If
@@ -161,7 +161,7 @@ Public Class ViewObject
     Private Sub New(ds As TelvaRaDSManager, table As DataTable)
         Manager = ds
         DataTable = table
-        ' On an empty table DataRow stays unset, and the lazy getter will throw on first use.
+        ' On an empty table DataRow stays unset, and the lazy getter gives Nothing.
         If DataTable.Rows.Count > 0 Then
             DataRow = DataTable.Rows(0)
         End If
@@ -176,8 +176,8 @@ Public Class ViewObject
 
     Public Sub AddNew(ClearDS As Boolean)
         Manager.AddNew(ClearDS)
-        ' Relies on the new record being row 0 of the current table.
-        DataRow = DataTable.Rows(0)
+        ' The new record is the last row of the master table.
+        DataRow = DataTable.Rows(DataTable.Rows.Count - 1)
     End Sub
 
     Public Sub Save()
@@ -193,7 +193,7 @@ Public Class ViewObject
             Else
                 Return False
             End If
-        ElseIf DataTable.TableName = Manager.MasterTable AndAlso ViewTable.Columns.Contains(binder.Name) Then
+        ElseIf DataTable.TableName = Manager.MasterTable AndAlso ViewRow IsNot Nothing AndAlso ViewTable.Columns.Contains(binder.Name) Then
             ViewRow(binder.Name) = value
             Return True
         End If
@@ -212,7 +212,7 @@ Public Class ViewObject
             Else
                 Return False
             End If
-        ElseIf DataTable.TableName = Manager.MasterTable AndAlso ViewTable.Columns.Contains(binder.Name) Then
+        ElseIf DataTable.TableName = Manager.MasterTable AndAlso ViewRow IsNot Nothing AndAlso ViewTable.Columns.Contains(binder.Name) Then
             result = ViewRow(binder.Name)
             Return True
         Else
@@ -232,10 +232,10 @@ Public Class ViewObject
                     Dim DetailTable As DataTable = Manager.DS.Tables(binder.Name)
                     Dim dtRowFilter As String
                     ' RelType 2 or 3 yields the filtered detail rows. A string key A'B gives
-                    ' CODE='A''B', a number 5 gives ID=5, and a null number gives "1=0", an
+                    ' CODE='A''B', a number 5 gives ID=5, and a null key gives "1=0", an
                     ' empty set.
                     If RelType = 2 Or RelType = 3 Then
-                        If DetailTable.Columns(detailColName).DataType Is GetType(String) Then
+                        If DetailTable.Columns(detailColName).DataType Is GetType(String) AndAlso Not DataRow.IsNull(masterColName) Then
                             dtRowFilter = String.Format("{0}='{1}'", detailColName, DataRow(masterColName).ToString().Replace("'", "''"))
                         ElseIf Not DataRow.IsNull(masterColName) Then
                             dtRowFilter = String.Format("{0}={1}", detailColName, DataRow(masterColName))
@@ -244,12 +244,13 @@ Public Class ViewObject
                         End If
                         Dim vo As New ViewObject(Manager, DetailTable)
                         vo.DataRows = DetailTable.Select(dtRowFilter)
+                        vo.DataRow = vo.DataRows.FirstOrDefault()
                         vo.ParentRow = DataRow
                         result = vo
                     Else
                         ' Any other RelType ignores the key and wraps row 0 of the whole
-                        ' detail table, which throws when that table is empty.
-                        Dim vo As New ViewObject(Manager, DetailTable, 0)
+                        ' detail table, or no row when that table is empty.
+                        Dim vo As New ViewObject(Manager, DetailTable)
                         vo.ParentRow = DataRow
                         result = vo
                     End If

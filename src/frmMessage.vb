@@ -6,6 +6,7 @@ Public Class frmMessage
     Public Shared Sub ShowError(message As String)
         Dim ErrMessage As New frmMessage
         ErrMessage.Show(message)
+        ErrMessage.Dispose()
     End Sub
 
     ''' <summary>

@@ -31,6 +31,7 @@ Public Class AggregateTests
         Assert.Equal("apple", CommonRes.CalculateAggregate("Name", "MIN", rows))
         Assert.Equal("pear", CommonRes.CalculateAggregate("Name", "MAX", rows))
         Assert.Equal("banana", CommonRes.CalculateAggregate("Name", "LAST", rows))
+        Assert.Null(CommonRes.CalculateAggregate("Name", "MIN", view))
         Assert.Null(CommonRes.CalculateAggregate("Amount", "WAVG;Nope", rows))
     End Sub
 
@@ -60,6 +61,7 @@ Public Class AggregateTests
         Assert.Equal(1, CommonRes.FirstMatchBinarySearch("BAN", byName, "String", "Name"))
         Assert.Equal(3, CommonRes.FirstMatchBinarySearch("kiwi", byName, "String", "Name"))
         Assert.Equal(-1, CommonRes.FirstMatchBinarySearch("p(ear", byName, "String", "Name"))
+        Assert.Equal(-1, CommonRes.FirstMatchBinarySearch("p[ear", byName, "String", "Name"))
         Dim byQtyDesc As New DataView(t) With {.Sort = "Qty DESC"}
         Assert.Equal(1, CommonRes.FirstMatchBinarySearch(3, byQtyDesc, "Int32", "Qty"))
         Assert.Equal(-1, CommonRes.FirstMatchBinarySearch("x", byQtyDesc, "Int32", "Qty"))

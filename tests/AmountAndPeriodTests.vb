@@ -5,6 +5,7 @@ Public Class AmountAndPeriodTests
         Assert.Equal("един лев и нула стотинки", CommonRes.ConvertCurrencyToBulgarian(1))
         Assert.Equal("сто и петнадесет лева и двадесет и две стотинки", CommonRes.ConvertCurrencyToBulgarian(115.22))
         Assert.Equal("две хиляди и два лева и две стотинки", CommonRes.ConvertCurrencyToBulgarian(2002.02))
+        Assert.Equal("тринадесет лева и петдесет и седем стотинки", CommonRes.ConvertCurrencyToBulgarian(13.567))
         Assert.Equal("един милион двеста тридесет и четири хиляди петстотин шестдесет и седем лева и осемдесет и девет стотинки",
                      CommonRes.ConvertCurrencyToBulgarian(1234567.89))
     End Sub
@@ -29,7 +30,9 @@ Public Class AmountAndPeriodTests
     <Fact>
     Public Sub DayCountsAndTimes()
         Assert.Equal("01 09 23", CommonRes.PeriodToYMDCalendar(#5/10/2019#, #3/5/2021#))
-        Assert.Equal("00 01 13", CommonRes.PeriodToYMDCalendar(#1/31/2020#, #3/15/2020#))
+        ' A borrowed month shorter than the start day counts to its end, as AddMonths does.
+        Assert.Equal("00 01 15", CommonRes.PeriodToYMDCalendar(#1/31/2020#, #3/15/2020#))
+        Assert.Equal("00 01 01", CommonRes.PeriodToYMDCalendar(#1/31/2023#, #3/1/2023#))
         Assert.Equal("03 09 05", CommonRes.PeriodToYMDCalendar(#3/15/2020#, #12/20/2023#))
         Assert.Equal("", CommonRes.PeriodToYMDCalendar(Nothing, #1/1/2020#))
         Assert.Equal("01 01 10", CommonRes.DaysToYMD30(400))

@@ -10,7 +10,7 @@ Public Class ExternalFuncTests
         Threading.Thread.CurrentThread.CurrentCulture = oldCulture
     End Sub
 
-    ' The functions are written for a Bulgarian machine (afMinutes parses "31/12/1899").
+    ' The functions are written for a Bulgarian machine (afStr and afFixed write a decimal comma).
     <Fact>
     Public Sub FormulaHelperFunctions()
         Assert.Equal("3,14", afStr(3.14159, 2))
@@ -25,6 +25,9 @@ Public Class ExternalFuncTests
         Assert.Equal("z", afCase(3, "z", 1, "a", 2))
         Assert.Equal(150L, afMinutes(New Date(1, 1, 1, 2, 30, 0)))
         Assert.Equal(1500L, afMinutes(New Date(1900, 1, 1), New Date(1, 1, 1, 1, 0, 0)))
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+        Assert.Equal(1500L, afMinutes(New Date(1900, 1, 1), New Date(1, 1, 1, 1, 0, 0)))
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("bg-BG")
         Assert.Equal(12.0, afVal("12abc"))
         Assert.Null(afVal(5))
         Assert.Equal(3.5, afValue("3.5"))

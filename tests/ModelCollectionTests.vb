@@ -40,11 +40,25 @@ Public Class ModelCollectionTests
         Assert.Equal(-1, big.IndexOf(all(0)))
         big.Add(New Line With {.DataRow = lines.NewRow()})
         Assert.Equal(4, lines.Rows.Count)
+        Assert.Equal(3, big.Count)
 
         Dim one As New ModelCollection(Of Line)(lines.Rows(0))
         Assert.Equal(1, one.Count)
         Assert.Equal(5, one.Single().Qty)
         Assert.Null(one(1).DataRow)
         Assert.Throws(Of ReadOnlyException)(Sub() one(0) = added)
+        one.Add(New Line With {.DataRow = lines.NewRow()})
+        Assert.Equal(2, one.Count)
+
+        ' Date keys and rows without a key.
+        Dim days = ds.Tables.Add("Days")
+        days.Columns.Add("Day", GetType(Date))
+        days.Columns.Add("Name", GetType(String))
+        days.Rows.Add(#2/1/2024#, "Thursday")
+        Dim visits = ds.Tables.Add("Visits")
+        visits.Columns.Add("On", GetType(Date))
+        Dim visit = New ModelItem(visits.Rows.Add(#2/1/2024#))
+        Assert.Equal("Thursday", visit.GetParent("Days", "Day", "On").DataRow("Name"))
+        Assert.Null(New ModelItem(visits.Rows.Add(DBNull.Value)).GetParent("Days", "Day", "On"))
     End Sub
 End Class

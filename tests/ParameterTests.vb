@@ -46,6 +46,12 @@ Public Class ParameterTests
         Assert.Equal(New Date(2024, 1, 31), p.GetValue2())
         Assert.True(p.HasValue AndAlso p.HasValue2)
         Assert.Equal({"2024-01-01<0001-01-01", "changed Per", "2024-01-31<0001-01-01", "changed Per"}, seen.ToArray())
+        ' A value set after its wrapper was dropped gets a new one.
+        p.ComplexValue = Nothing
+        p.ComplexValue2 = Nothing
+        p.Value = New Date(2024, 2, 1)
+        p.Value2 = New Date(2024, 2, 29)
+        Assert.Equal(New Date(2024, 2, 29), p.GetValue2())
 
         Dim txt As New Parameter(Of String)()
         txt.Value = ""

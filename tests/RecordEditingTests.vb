@@ -169,10 +169,24 @@ Public Class RecordEditingTests
         Assert.Contains("RecCust.CustName", common.Calls)
         Assert.Contains("RecCust.CustName", Calls(ds))
 
+        ' A row add that fails leaves later edits calculating.
+        Dim failCounters = True
+        AddHandler mgr.CountersGetting, Sub(s, e)
+                                            If failCounters Then Throw New InvalidOperationException("no counters")
+                                        End Sub
+        gh.BeginTransaction()
+        Assert.ThrowsAny(Of Exception)(Sub() ds.Tables("RecTax").Rows.Add(ds.Tables("RecTax").NewRow()))
+        gh.RollbackTransaction()
+        failCounters = False
         ds.SafeSet(4, "RecLine", "Qty", 0)
         Assert.Equal(40.0, ds.SafeGet("RecLine", "Amount", 0))
         Assert.Equal(45.0, ds.SafeGet("VIEW", "Total"))
+        ' Disc also has dependants in its own table, one of them through another computed field.
+        ds.AddDependancy("RecOrd", "Note", "[RecOrd].[Disc]*2", False)
+        ds.AddDependancy("RecOrd", "DocNo", "[RecOrd].[Disc]+1", False)
+        ds.AddDependancy("RecOrd", "Status", "[RecOrd].[DocNo]*2", False)
         ds.SafeSet(50, "RecOrd", "Disc")
+        Assert.Equal("100|51|102", ds.SafeGet("RecOrd", "Note") & "|" & ds.SafeGet("RecOrd", "DocNo") & "|" & ds.SafeGet("RecOrd", "Status"))
         Assert.Equal(20.0, ds.SafeGet("RecLine", "Amount", 0))
         Assert.Equal(2.5, ds.SafeGet("RecLine", "Amount", 1))
         Assert.Equal(22.5, ds.SafeGet("VIEW", "Total"))
@@ -258,11 +272,27 @@ Public Class RecordEditingTests
         Assert.Equal(4.0, Scalar("SELECT Amount FROM RecLine WHERE OrdID=3 AND Qty=4"))
         vo.LoadRecord(2)
         Assert.Equal("second", vo.Note)
+        ' A line's taxes are its own, not the first ones of the table.
+        vo.LoadRecord(1)
+        Dim lines1 = vo.RecLine
+        Assert.Equal(0.05, lines1(1).RecTax.Rate)
 
         vo.AddNew(True)
         vo.Note = "vo new"
         vo.Save()
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM RecOrd WHERE Note='vo new'")))
+
+        ' A record added next to the loaded one is the one edited.
+        vo.LoadRecord(1)
+        vo.AddNew(False)
+        vo.Note = "vo second new"
+        Assert.Equal("first", CType(vo, ViewObject).DataSet.Tables("RecOrd").Rows(0)("Note"))
+
+        ' A model without a VIEW table.
+        Dim noView As Object = New ViewObject("Rec", "RecOrder", New CommonCalcs)
+        noView.LoadRecord(1, True)
+        CType(noView, ViewObject).DataSet.Tables.Remove("VIEW")
+        Assert.Equal("Alpha", noView.RecCust.CustName)
     End Sub
 
     <Fact>

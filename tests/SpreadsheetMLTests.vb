@@ -22,7 +22,7 @@ Public Class SpreadsheetMLTests
         dt.Rows.Add("Nut", DBNull.Value, 0.25, "*N1*")
         Dim doc = SpreadsheetML.MakeXML(dt, "ACME Ltd", "Stock", "May", SpreadsheetML.OrientationEnum.Landscape)
 
-        Assert.Equal({"1|ACME Ltd", "|May", "|", "1|Stock", "|May", "|", "1|Item;Qty;Price;Item_BarCode",
+        Assert.Equal({"1|ACME Ltd", "1|Stock", "|May", "|", "1|Item;Qty;Price;Item_BarCode",
                       "|Bolt;12;1234.5;*B1*", "|Nut;;0.25;*N1*"}, Rows(doc))
         Dim x = XDocument.Parse(doc.OuterXml)
         Assert.Equal("Landscape", CStr(x.Descendants().First(Function(e) e.Name.LocalName = "Layout").Attribute("Orientation")))
@@ -46,6 +46,13 @@ Public Class SpreadsheetMLTests
             Dim doc = SpreadsheetML.MakeXML(dg, "", "Sales", Nothing, SpreadsheetML.OrientationEnum.Portrait)
 
             Assert.Equal({"1|Sales", "|", "1|Item;Amount", "|Bolt;10.5", "1|Nut;2", "|Washer;1.25", "1|;=SUM(R[-3]C:R[-1]C)"}, Rows(doc))
+        End Using
+        ' A sum in a column past Z.
+        Using wide As New DataGridView With {.AllowUserToAddRows = False}
+            For c = 1 To 27 : wide.Columns.Add("C" & c, "C" & c) : Next
+            wide.Columns(26).Tag = "SUM"
+            wide.Rows.Add()
+            Assert.EndsWith(";=SUM(R[-1]C:R[-1]C)", Rows(SpreadsheetML.MakeXML(wide, "", Nothing, Nothing, SpreadsheetML.OrientationEnum.Portrait)).Last())
         End Using
     End Sub
 End Class

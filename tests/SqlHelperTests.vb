@@ -29,6 +29,8 @@ Public Class SqlHelperTests
         Dim cmd As New SqlCommand("UPDATE SqlJobs20 SET Qty=Qty+1 WHERE Qty<@q", h.Connection)
         cmd.Parameters.AddWithValue("@q", 8)
         Assert.Equal(2, h.ExecuteNonQuery(cmd))
+        h.AddParameter(cmd, "@zero", SqlDbType.Int, 0, ParameterDirection.Input, 0)
+        Assert.Equal(0, cmd.Parameters("@zero").Value)
 
         Dim dims As New JournalDetailAttributeCollection
         dims.AddNew("DEP", "Dept", "D1", "", "", False, 1)

@@ -14,12 +14,17 @@ Public Class SqlTextTests
         ' Commas inside quotes and nested calls stay inside their argument; starts on a column appends %.
         Assert.Equal("c.Name LIKE 'x, y%'  AND  c.X IN (max(1,2), 3)  AND  c.Code LIKE c.Prefix + '%'",
                      CommonRes.FormulaToSQL("starts(c.Name, ""x, y"") & in(c.X, max(1,2), 3) & starts(c.Code, c.Prefix)"))
+        ' An attribute ID with a hyphen; the attribute's type is looked up in the database.
+        TestServer.InitGlobalHelpers()
+        Assert.Equal("(SELECT TOP 1 Value FROM exact.ComponentAttr WHERE ComponentID=c.ID AND AttrID='NO-SUCH') > 2",
+                     CommonRes.FormulaToSQL("attrvalue(""NO-SUCH"") > 2"))
     End Sub
 
     <Fact>
     Public Sub CrystalFormulaAndExtraJoins()
         Assert.Equal("(Orders.[Date] >=  '01/05/2024' and Orders.[Date] <= '02/15/2024' ) and Orders.[Cust] = 'AB'",
                      CommonRes.CrystalToSQL("({Orders.Date} in [date(2024,01,05) to date(2024,02,15)]) and {Orders.Cust} = ""AB"""))
+        Assert.Equal("Orders.[Date] = '1/5/2024'", CommonRes.CrystalToSQL("{Orders.Date} = date(2024,1,5)"))
         Dim joinB = "SELECT * FROM A LEFT JOIN B ON A.x=B.x"
         Assert.Equal("LEFT JOIN C ON C.y=A.y", CommonRes.ExtraSQL(joinB, joinB & " LEFT JOIN C ON C.y=A.y"))
         Assert.Equal("", CommonRes.ExtraSQL(joinB, joinB))
@@ -37,10 +42,15 @@ Public Class SqlTextTests
         Assert.Equal("T.[Name]=@PARAM1 AND T.[Note] is null AND T.[Qty]>=@PARAM2 AND T.[Qty]<=@PARAM3 AND T.[Day] BETWEEN @PARAM4 AND @PARAM5 AND T.[Grp]]x] in (@PARAM6,@PARAM7,@PARAM8)",
                      CommonRes.BuildWhereClause(filters, params))
         Assert.Equal(New Object() {"O'Neil", 5, 50, #1/1/2024#, #1/31/2024#, 1, 2, 3}, params.Cast(Of Object).ToArray())
-        ' A range with one value gives no clause at all.
+        ' A range with one value gives no clause at all, and a query definition none either; the
+        ' other filters stay.
         Dim bad As New Collection
         bad.Add(Filter("Range", "Day", 1))
         Assert.Equal("", CommonRes.BuildWhereClause(bad, New Collection))
+        bad.Add(Filter("<=", "Qty", 5))
+        bad.Add(Filter("Query_Def", "Qty"))
+        bad.Add(Filter(">=", "Qty", 1))
+        Assert.Equal("T.[Qty]<=@PARAM1 AND T.[Qty]>=@PARAM2", CommonRes.BuildWhereClause(bad, New Collection))
     End Sub
 
     <Fact>

@@ -18,6 +18,14 @@ Public Class XmlExtentionsTests
         el.SetDouble("Width", width)
         Assert.Equal(42, rows.Value)
         Assert.Equal(1234.5, width.Value)
+        ' A missing attribute gives the default, also to a holder that is still Nothing.
+        Dim typed As XmlAttributeValue(Of String) = Nothing, loose As Object = Nothing
+        el.SetString("Missing", typed, "none")
+        el.SetString("Missing", loose, "none")
+        Assert.Equal("none|none", typed.Value & "|" & loose.Value)
+        ' Signs and exponents read back; text that is no number gives the default.
+        Dim signed = XElement.Parse("<Column Low=""-2"" Tiny=""1E-05""/>")
+        Assert.Equal({-2, 0.00001, 5}, {signed.GetDouble("Low"), signed.GetDouble("Tiny"), el.GetDouble("Bad", 5)})
         Dim written As New XElement("Column")
         written.AddAttribute("Title", "Total")
         written.AddAttribute("Empty", "")

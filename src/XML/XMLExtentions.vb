@@ -47,12 +47,12 @@ Namespace XML
         <System.Runtime.CompilerServices.Extension>
         Public Sub SetString(element As XElement, attributeName As String, ByRef value As XmlAttributeValue(Of String), Optional defaultValue As String = "")
             ' Formula keeps the full prefixed text, so the source expression survives after Value
-            ' is resolved. The object is created only when the attribute exists. Unlike GetString,
-            ' literals go through CommonRes.GetStr.
+            ' is resolved. The object is created when it is missing. Unlike GetString, literals go
+            ' through CommonRes.GetStr.
+            If value Is Nothing Then
+                value = New XmlAttributeValue(Of String)
+            End If
             If element.Attribute(attributeName) IsNot Nothing Then
-                If value Is Nothing Then
-                    value = New XmlAttributeValue(Of String)
-                End If
                 Dim sValue As String = element.Attribute(attributeName).Value
                 If sValue.StartsWith("!") Then
                     value.Formula = sValue
@@ -73,10 +73,10 @@ Namespace XML
         Public Sub SetString(element As XElement, attributeName As String, ByRef value As Object, Optional defaultValue As String = "")
             ' Same steps as the typed overload, but Formula and Value are reached by late binding,
             ' so any object exposing both members is accepted.
+            If value Is Nothing Then
+                value = New XmlAttributeValue(Of String)
+            End If
             If element.Attribute(attributeName) IsNot Nothing Then
-                If value Is Nothing Then
-                    value = New XmlAttributeValue(Of String)
-                End If
                 Dim sValue As String = element.Attribute(attributeName).Value
                 If sValue.StartsWith("!") Then
                     value.Formula = sValue
@@ -157,9 +157,9 @@ Namespace XML
                 ' becomes "1234.5" and parses as 1234.5. Text with both marks, like "1,234.5",
                 ' becomes "1.234.5" and does not parse.
                 value = value.Replace(",", ".").Replace(" ", "")
-                ' AllowDecimalPoint alone accepts only digits and one point, so a sign or an
-                ' exponent, as in "-2" or "1e3", fails the parse.
-                Double.TryParse(value, Globalization.NumberStyles.AllowDecimalPoint, Globalization.CultureInfo.InvariantCulture, dblValue)
+                ' A sign and an exponent are accepted, as in "-2" or "1E-06"; text that does not
+                ' parse gives the default.
+                If Not Double.TryParse(value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, dblValue) Then dblValue = defaultValue
             End If
             Return dblValue
         End Function
