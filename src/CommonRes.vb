@@ -382,18 +382,18 @@ ORDER BY Serial"
     End Function
 
     Public Sub UpdateLocalLog(mDS As TelvaRaDataSet)
-        For Each mDT As DataTable In mDS.Tables
-            If mDT.ExtendedProperties.ContainsKey("FirstMaster") AndAlso GetStr(mDT.ExtendedProperties("FirstMaster")) = "True" Then
+        For Each table As DataTable In mDS.Tables
+            If table.ExtendedProperties.ContainsKey("FirstMaster") AndAlso GetStr(table.ExtendedProperties("FirstMaster")) = "True" Then
                 Dim pkFieldName As String = String.Empty
                 Dim recordID As Object = Nothing
-                If mDT.ExtendedProperties.ContainsKey("DataTablePK") Then
-                    pkFieldName = GetStr(mDT.ExtendedProperties("DataTablePK"))
+                If table.ExtendedProperties.ContainsKey("DataTablePK") Then
+                    pkFieldName = GetStr(table.ExtendedProperties("DataTablePK"))
                 End If
-                If Not String.IsNullOrEmpty(pkFieldName) AndAlso mDT.Rows.Count > 0 AndAlso mDT.Columns.Contains(pkFieldName) Then
-                    recordID = mDT.Rows(0)(pkFieldName)
+                If Not String.IsNullOrEmpty(pkFieldName) AndAlso table.Rows.Count > 0 AndAlso table.Columns.Contains(pkFieldName) Then
+                    recordID = table.Rows(0)(pkFieldName)
                 End If
                 If Not String.IsNullOrEmpty(pkFieldName) AndAlso recordID IsNot Nothing Then
-                    UpdateTableLocalLog(mDT.TableName, pkFieldName, recordID)
+                    UpdateTableLocalLog(table.TableName, pkFieldName, recordID)
                 End If
             End If
         Next
@@ -463,7 +463,7 @@ ADD {columnName} {dataType} NULL"
     Public Function LoadAssembly(moduleName As String, projectName As String, isProgram As Boolean, ByRef assemblyDir As String) As System.Reflection.Assembly
         Dim viewsPath As String = ConfigStr("ViewsPath", "")
         Dim altViewsPath As String = ConfigStr("AltViewsPath", "")
-        Dim mCustomProjectPath As String = ConfigStr($"{moduleName}.{projectName}", "")
+        Dim customProjectPath As String = ConfigStr($"{moduleName}.{projectName}", "")
         Dim cloudClient As String = ConfigStr("CloudClient", "")
 
         If Not String.IsNullOrEmpty(cloudClient) Then
@@ -485,13 +485,13 @@ ADD {columnName} {dataType} NULL"
             Else
                 Throw New IO.FileNotFoundException($"File {assemblyFileName} not found!")
             End If
-        ElseIf Not String.IsNullOrEmpty(mCustomProjectPath) Then
-            assemblyDir = mCustomProjectPath
-            Dim assemblyFileName = System.IO.Path.Combine(System.IO.Path.Combine(mCustomProjectPath, "bin"), projectName & ".dll")
+        ElseIf Not String.IsNullOrEmpty(customProjectPath) Then
+            assemblyDir = customProjectPath
+            Dim assemblyFileName = System.IO.Path.Combine(System.IO.Path.Combine(customProjectPath, "bin"), projectName & ".dll")
             If FileExistsOrLoaded(assemblyFileName) Then
                 Return Reflection.Assembly.LoadFrom(assemblyFileName)
             Else
-                assemblyDir = System.IO.Path.Combine(mCustomProjectPath, moduleName)
+                assemblyDir = System.IO.Path.Combine(customProjectPath, moduleName)
                 If isProgram Then
                     assemblyDir = System.IO.Path.Combine(assemblyDir, "Programs")
                 End If
@@ -504,7 +504,7 @@ ADD {columnName} {dataType} NULL"
                 End If
             End If
         Else
-            Dim mBackupAssemblyDir As String = assemblyDir
+            Dim backupAssemblyDir As String = assemblyDir
             If Not String.IsNullOrEmpty(viewsPath) Then
                 If String.IsNullOrEmpty(assemblyDir) Then
                     assemblyDir = System.IO.Path.Combine(viewsPath, moduleName)
@@ -521,7 +521,7 @@ ADD {columnName} {dataType} NULL"
                 End If
             End If
 
-            assemblyDir = mBackupAssemblyDir
+            assemblyDir = backupAssemblyDir
             If Not String.IsNullOrEmpty(altViewsPath) Then
                 If String.IsNullOrEmpty(assemblyDir) Then
                     assemblyDir = System.IO.Path.Combine(altViewsPath, moduleName)
@@ -543,8 +543,8 @@ ADD {columnName} {dataType} NULL"
     End Function
 
     Public Function SafeFileName(fileName As String) As String
-        Dim mInvalidChars() As Char = IO.Path.GetInvalidFileNameChars
-        For Each c As Char In mInvalidChars
+        Dim invalidChars() As Char = IO.Path.GetInvalidFileNameChars
+        For Each c As Char In invalidChars
             fileName = fileName.Replace(c, "-"c)
         Next
         Return fileName
@@ -577,8 +577,8 @@ ADD {columnName} {dataType} NULL"
 
     Private Function ParseAttrValueFormula(formula As String) As String
         Dim attrValueFormula As New System.Text.RegularExpressions.Regex("attrvalue\(""(?<AttrValue>[\w/\-_\s]+)""\)", Text.RegularExpressions.RegexOptions.IgnoreCase Or Text.RegularExpressions.RegexOptions.Compiled)
-        For Each mMatch As System.Text.RegularExpressions.Match In attrValueFormula.Matches(formula)
-            Dim attrID As String = mMatch.Groups("AttrValue").Value
+        For Each attrMatch As System.Text.RegularExpressions.Match In attrValueFormula.Matches(formula)
+            Dim attrID As String = attrMatch.Groups("AttrValue").Value
             Dim attrDataType As String = CStr(MSSqlHelper.GlobalMSSqlHelper.ExecuteScalar("SELECT DataType FROM Attributes WHERE ID=@PARAM0", attrID))
             Dim toDecimal As Boolean = False
             If attrDataType = "int" OrElse attrDataType = "float" OrElse attrDataType = "dbl" Then
@@ -590,7 +590,7 @@ ADD {columnName} {dataType} NULL"
             Else
                 newFormulaPart = $"(SELECT TOP 1 Value FROM exact.ComponentAttr WHERE ComponentID=c.ID AND AttrID='{attrID}')"
             End If
-            formula = formula.Replace(mMatch.Value, newFormulaPart)
+            formula = formula.Replace(attrMatch.Value, newFormulaPart)
         Next
         Return formula
     End Function
