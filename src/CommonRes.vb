@@ -427,8 +427,8 @@ WHERE TABLE_NAME = @PARAM0"
             sql = "SELECT COLUMN_NAME FROM   INFORMATION_SCHEMA.COLUMNS
 WHERE  TABLE_NAME = @PARAM0
 AND COLUMN_NAME IN ('CreatedBy', 'CreatedOn', 'LastEditBy', 'LastEditOn')"
-            Dim dtColums As DataTable = MSSqlHelper.GlobalMSSqlHelper.LoadDataTableFromCache(sql, 0, tableName)
-            Dim dv As New DataView(dtColums, "", "COLUMN_NAME", DataViewRowState.CurrentRows)
+            Dim dtColumns As DataTable = MSSqlHelper.GlobalMSSqlHelper.LoadDataTableFromCache(sql, 0, tableName)
+            Dim dv As New DataView(dtColumns, "", "COLUMN_NAME", DataViewRowState.CurrentRows)
             If dv.Find("CreatedBy") < 0 Then
                 CreateColumn(tableName, "CreatedBy", "INT")
             End If
@@ -550,12 +550,12 @@ ADD {columnName} {dataType} NULL"
         Return fileName
     End Function
 
-    Private mLoadedAsseblyFiles As List(Of String)
+    Private mLoadedAssemblyFiles As List(Of String)
     Private Function FileExistsOrLoaded(fileName As String) As Boolean
-        If mLoadedAsseblyFiles Is Nothing Then mLoadedAsseblyFiles = New List(Of String)
-        If mLoadedAsseblyFiles.Contains(fileName) Then Return True
+        If mLoadedAssemblyFiles Is Nothing Then mLoadedAssemblyFiles = New List(Of String)
+        If mLoadedAssemblyFiles.Contains(fileName) Then Return True
         If IO.File.Exists(fileName) Then
-            mLoadedAsseblyFiles.Add(fileName)
+            mLoadedAssemblyFiles.Add(fileName)
             Return True
         End If
         Return False
