@@ -17,12 +17,12 @@ JOIN SystemModule sm ON sm.ID=rma.SystemItemID
 WHERE sm.ID=@PARAM0
 AND exact.IsInRole(@PARAM1, er.Code, 0)=1"
 		Dim tb As DataTable = MSSqlHelper.GlobalMSSqlHelper.LoadDataTable(qs, False, moduleID, CurrentUser.EmployeeID)
-		Dim allow, ddeny As Integer
+		Dim allow, deny As Integer
 		For Each row As DataRow In tb.Rows
 			allow = allow Or GetInt(row("Allow"))
-			ddeny = ddeny Or GetInt(row("Deny"))
+			deny = deny Or GetInt(row("Deny"))
 		Next
-		allow = allow And Not (ddeny)
+		allow = allow And Not (deny)
 		Select Case allow
 			Case 0
 				Return "N"
@@ -376,18 +376,18 @@ AND exact.IsInRole(@PARAM1, er.Code, 0)=1"
 #End Region
 #End Region
 	Public Function ExtraSQL(qs1 As String, qs2 As String) As String
-		Dim p, p0 As Integer
-		p0 = -1
-		Dim f As Boolean
+		Dim joinStart, joinEnd As Integer
+		joinEnd = -1
+		Dim alreadyJoined As Boolean
 		Do
-			p = qs2.ToUpper.IndexOf("LEFT JOIN", p + 1)
-			p0 = qs2.ToUpper.IndexOf("LEFT JOIN", p + 1)
-			If p < 0 Then Return ""
-			If p >= 0 And p0 < 0 Then p0 = qs2.Length
-			Dim s As String = qs2.ToUpper.Substring(p, p0 - p).Trim
-			f = qs1.ToUpper.IndexOf(s) >= 0
-		Loop While p > -1 And f
-		Return qs2.Substring(p)
+			joinStart = qs2.ToUpper.IndexOf("LEFT JOIN", joinStart + 1)
+			joinEnd = qs2.ToUpper.IndexOf("LEFT JOIN", joinStart + 1)
+			If joinStart < 0 Then Return ""
+			If joinStart >= 0 And joinEnd < 0 Then joinEnd = qs2.Length
+			Dim joinClause As String = qs2.ToUpper.Substring(joinStart, joinEnd - joinStart).Trim
+			alreadyJoined = qs1.ToUpper.IndexOf(joinClause) >= 0
+		Loop While joinStart > -1 And alreadyJoined
+		Return qs2.Substring(joinStart)
 	End Function
 	Public Function SystemToSQLType(strType As String) As SqlDbType
 		Select Case strType
@@ -408,7 +408,7 @@ AND exact.IsInRole(@PARAM1, er.Code, 0)=1"
 		End Select
 	End Function
 	Public Function ReportCheckQuery(strReport As String, strSelectionFormula As String, ByRef SuppressFlag As Boolean, Conn As SqlConnection) As Integer
-		Dim cmd As New SqlCommand, ret As Integer, strQ As String, bFlag As Boolean
+		Dim cmd As New SqlCommand, ret As Integer, strQ As String, openedHere As Boolean
 		Dim maxRecords As Integer
 		Try
 			cmd.CommandText = "select CheckQuery,SuppressMsg,MaxRecords from tblSys_CheckQueries where ReportName=@ReportName"
@@ -417,7 +417,7 @@ AND exact.IsInRole(@PARAM1, er.Code, 0)=1"
 			cmd.Connection = Conn
 			If cmd.Connection.State <> ConnectionState.Open Then
 				cmd.Connection.Open()
-				bFlag = True
+				openedHere = True
 			End If
 			ret = -1
 			Dim rdr As SqlDataReader = cmd.ExecuteReader
@@ -444,7 +444,7 @@ AND exact.IsInRole(@PARAM1, er.Code, 0)=1"
 		Catch ex As SqlException
 			MsgBox(ex.Message, , "CheckQuery")
 		Finally
-			If bFlag Then Conn.Close()
+			If openedHere Then Conn.Close()
 		End Try
 
 		Return ret
@@ -461,16 +461,16 @@ AND exact.IsInRole(@PARAM1, er.Code, 0)=1"
 			Dim splDate() As String = m.Value.Substring(5, m.Value.Length - 6).Split(",")
 			s = s.Replace(m.Value, "'" + splDate(1) + "/" + splDate(2) + "/" + splDate(0) + "'")
 		Next
-		Dim p1, p2 As Integer
-		Dim s1 As String
-		p1 = s.IndexOf(" in ")
-		p2 = s.IndexOf(" to ")
-		If p1 >= 0 And p2 >= 0 Then
-			s1 = Trim(s.Substring(1, p1 - 1))
-			s = Left(s, p1) & Replace(s, " in ", " >= ", p1 + 1, 1, CompareMethod.Text)
-			s = Left(s, p2) & Replace(s, " to ", " and " & s1 & " <= ", p2 + 1, 1, CompareMethod.Text)
-			s = Left(s, p1) & Replace(s, "(", " ", p1 + 1, 1, CompareMethod.Text)
-			s = Left(s, p1) & Replace(s, ")", " ", p1 + 1, 1, CompareMethod.Text)
+		Dim inPos, toPos As Integer
+		Dim fieldName As String
+		inPos = s.IndexOf(" in ")
+		toPos = s.IndexOf(" to ")
+		If inPos >= 0 And toPos >= 0 Then
+			fieldName = Trim(s.Substring(1, inPos - 1))
+			s = Left(s, inPos) & Replace(s, " in ", " >= ", inPos + 1, 1, CompareMethod.Text)
+			s = Left(s, toPos) & Replace(s, " to ", " and " & fieldName & " <= ", toPos + 1, 1, CompareMethod.Text)
+			s = Left(s, inPos) & Replace(s, "(", " ", inPos + 1, 1, CompareMethod.Text)
+			s = Left(s, inPos) & Replace(s, ")", " ", inPos + 1, 1, CompareMethod.Text)
 		End If
 		Return s
 	End Function
