@@ -554,16 +554,14 @@ Partial Public Module CommonRes
             CheckRole(roleCode)
             ' The order of the SQL parameters is employee, role code, then default. The default is
             ' passed to the database function, which decides when to use it.
-            Dim result As Boolean = GetBool(GlobalMSSqlHelper.ExecuteScalar("SELECT exact.IsInRole(@PARAM0, @PARAM1, @PARAM2)", employeeID, roleCode, defaultVal))
-            Return result
+            Return GetBool(GlobalMSSqlHelper.ExecuteScalar("SELECT exact.IsInRole(@PARAM0, @PARAM1, @PARAM2)", employeeID, roleCode, defaultVal))
         End Function
 
         Public Function IsInRole(roleCode As String, Optional defaultVal As Boolean = False) As Boolean
             CheckRole(roleCode)
             ' Uses the current user's employee, converted with GetInt, not this instance's
             ' EmployeeID.
-            Dim result As Boolean = GetBool(GlobalMSSqlHelper.ExecuteScalar("SELECT exact.IsInRole(@PARAM0, @PARAM1, @PARAM2)", GetInt(CurrentUser.EmployeeID), roleCode, defaultVal))
-            Return result
+            Return GetBool(GlobalMSSqlHelper.ExecuteScalar("SELECT exact.IsInRole(@PARAM0, @PARAM1, @PARAM2)", GetInt(CurrentUser.EmployeeID), roleCode, defaultVal))
         End Function
 
         Public Function RoleNotes(roleCode As String) As List(Of String)
@@ -580,8 +578,7 @@ Partial Public Module CommonRes
         End Function
 
         Private Function CheckRole(roleCode As String) As Boolean
-            Dim result As Boolean = True
-            Return result
+            Return True
         End Function
 
         Public Function RoleExists(roleCode As String) As Boolean
