@@ -139,9 +139,9 @@ Partial Public Module CommonRes
         '
         ' Analyze the number according to its numeric chars
 
-        Dim charecter As String = MyNumber.Substring(0, 1)
-        If charecter <> "0" Then
-            Select Case charecter
+        Dim hundredsDigit As String = MyNumber.Substring(0, 1)
+        If hundredsDigit <> "0" Then
+            Select Case hundredsDigit
                 Case "1"
                     FullNumberString = "сто "
                 Case "2"
