@@ -883,7 +883,7 @@ Partial Public Module CommonRes
 
     Public Class ListItem2
         Private strItemText As String
-        Private iItemVal() As Object
+        Private itemValues() As Object
         Public Property ItemText As String
             Get
                 ItemText = strItemText
@@ -895,18 +895,18 @@ Partial Public Module CommonRes
 
         Public Property ItemVal As Object
             Get
-                Return iItemVal
+                Return itemValues
             End Get
             Set(value As Object)
                 ' The value is converted to Object(), so anything that is not an array throws.
-                iItemVal = value
+                itemValues = value
             End Set
         End Property
 
         Public Sub New(iSize As Integer)
             ' Makes an array with iSize slots, indexed 0 to iSize - 1. An iSize of 0 gives an
             ' empty array, and a negative iSize throws.
-            ReDim iItemVal(iSize - 1)
+            ReDim itemValues(iSize - 1)
         End Sub
     End Class
 
