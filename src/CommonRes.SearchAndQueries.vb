@@ -75,7 +75,7 @@ Partial Public Module CommonRes
         '2)   do  while idx1-1 的值=s, 修改idx1  idx1=idx1-1
         '3)   idx1就是第一个符合条件的地址
         '初始化Dim
-        Dim found, first, last, midpoint, compareValue1, compareValue2, compareValue3, SortOrder As Integer
+        Dim found, first, last, midpoint, compareFirst, compareMid, compareLast, SortOrder As Integer
 
         's =0一定在dw中没有找到
         If CStr(s) = "" Then Return -1
@@ -95,7 +95,7 @@ Partial Public Module CommonRes
         'Get sort order
         If UCase(Right(dw.Sort, 5)) = " DESC" Then SortOrder = -1
 
-        '比较first、last的结果compareValue1、compareValue2
+        '比较first、last的结果compareFirst、compareLast
 
         Do
             ' E.g. first 0 and last 9 give midpoint 0 + Int(4.5) = 4. The loop stops once first
@@ -106,17 +106,17 @@ Partial Public Module CommonRes
 
             Select Case strType
                 Case "String"
-                    compareValue1 = String.Compare(GetStr(dw.Item(first).Row.Item(SortColumn)), s, True)
-                    compareValue2 = String.Compare(GetStr(dw.Item(midpoint).Row.Item(SortColumn)), s, True)
-                    compareValue3 = String.Compare(GetStr(dw.Item(last).Row.Item(SortColumn)), s, True)
+                    compareFirst = String.Compare(GetStr(dw.Item(first).Row.Item(SortColumn)), s, True)
+                    compareMid = String.Compare(GetStr(dw.Item(midpoint).Row.Item(SortColumn)), s, True)
+                    compareLast = String.Compare(GetStr(dw.Item(last).Row.Item(SortColumn)), s, True)
 
                 Case "DateTime"
                     'Add check to ensure search value is also of type date
                     If Not CommonRes.CheckForDate(s) Then Return -1
                     Try
-                        compareValue1 = Date.Compare(CommonRes.GetDate(dw.Item(first).Row.Item(SortColumn)), s)
-                        compareValue2 = Date.Compare(CommonRes.GetDate(dw.Item(midpoint).Row.Item(SortColumn)), s)
-                        compareValue3 = Date.Compare(CommonRes.GetDate(dw.Item(last).Row.Item(SortColumn)), s)
+                        compareFirst = Date.Compare(CommonRes.GetDate(dw.Item(first).Row.Item(SortColumn)), s)
+                        compareMid = Date.Compare(CommonRes.GetDate(dw.Item(midpoint).Row.Item(SortColumn)), s)
+                        compareLast = Date.Compare(CommonRes.GetDate(dw.Item(last).Row.Item(SortColumn)), s)
                     Catch
                         Return -1
                     End Try
@@ -127,55 +127,55 @@ Partial Public Module CommonRes
 
                     'Value One
                     If CommonRes.GetDbl(dw.Item(first).Row.Item(SortColumn)) > s Then
-                        compareValue1 = 1
+                        compareFirst = 1
                     Else
                         If CommonRes.GetDbl(dw.Item(first).Row.Item(SortColumn)) < s Then
-                            compareValue1 = -1
+                            compareFirst = -1
                         Else
-                            compareValue1 = 0
+                            compareFirst = 0
                         End If
                     End If
 
 
                     'Value Two
                     If CommonRes.GetDbl(dw.Item(midpoint).Row.Item(SortColumn)) > s Then
-                        compareValue2 = 1
+                        compareMid = 1
                     Else
                         If CommonRes.GetDbl(dw.Item(midpoint).Row.Item(SortColumn)) < s Then
-                            compareValue2 = -1
+                            compareMid = -1
                         Else
-                            compareValue2 = 0
+                            compareMid = 0
                         End If
                     End If
 
 
                     'Value Three
                     If CommonRes.GetDbl(dw.Item(last).Row.Item(SortColumn)) > s Then
-                        compareValue3 = 1
+                        compareLast = 1
                     Else
                         If CommonRes.GetDbl(dw.Item(last).Row.Item(SortColumn)) < s Then
-                            compareValue3 = -1
+                            compareLast = -1
                         Else
-                            compareValue3 = 0
+                            compareLast = 0
                         End If
                     End If
             End Select
 
 
-            '3者，compareValue1，compareValue2，compareValue3，
-            If (compareValue1 * SortOrder <= 0) And (compareValue2 * SortOrder >= 0) Then
+            '3者，compareFirst，compareMid，compareLast，
+            If (compareFirst * SortOrder <= 0) And (compareMid * SortOrder >= 0) Then
                 '第一种情况，小于S值的只有第一个值
                 last = midpoint
 
-            ElseIf (compareValue2 * SortOrder <= 0) And (compareValue3 * SortOrder >= 0) Then
+            ElseIf (compareMid * SortOrder <= 0) And (compareLast * SortOrder >= 0) Then
                 '第二种情况，小于S值的只有第二个值
                 first = midpoint
 
-            ElseIf (compareValue1 * SortOrder < 0) And (compareValue3 * SortOrder < 0) Then
+            ElseIf (compareFirst * SortOrder < 0) And (compareLast * SortOrder < 0) Then
                 '第三种情况，3者都小于S值
                 first = last
 
-            ElseIf (compareValue1 * SortOrder > 0) And (compareValue3 * SortOrder > 0) Then
+            ElseIf (compareFirst * SortOrder > 0) And (compareLast * SortOrder > 0) Then
                 '第四种情况，3者都大于S值
 
                 last = first
@@ -221,17 +221,17 @@ Partial Public Module CommonRes
 
         Else
             '子选场（当3者都大于S值，地址就是第一个值的地址）
-            If compareValue1 = 0 Then
+            If compareFirst = 0 Then
                 found = first
             Else
-                If compareValue3 = 0 Then
+                If compareLast = 0 Then
                     found = last
                 Else
                     '子选场，如果3者都大于S，找到第一个
-                    If (compareValue1 * SortOrder) = 1 And (compareValue3 * SortOrder) = 1 Then
+                    If (compareFirst * SortOrder) = 1 And (compareLast * SortOrder) = 1 Then
                         found = first
                     Else
-                        If (compareValue1 * SortOrder) = -1 And (compareValue3 * SortOrder) = -1 Then
+                        If (compareFirst * SortOrder) = -1 And (compareLast * SortOrder) = -1 Then
                             found = last
                         Else
                             '子选场，地址就是找的地址
@@ -276,11 +276,11 @@ Partial Public Module CommonRes
         Dim c1, c2 As Char
         Dim i, j, Comparison As Integer
         'en-US culture, s1 = s2 in ordinary terms
-        Dim foo As New System.Globalization.CultureInfo("en-US", False)
+        Dim enUS As New System.Globalization.CultureInfo("en-US", False)
 
         ' The en-US comparison decides equality first; the loop below only fixes the order when
         ' they differ.
-        If foo.CompareInfo.Compare(s1, s2, System.Globalization.CompareOptions.IgnoreCase) = 0 Then
+        If enUS.CompareInfo.Compare(s1, s2, System.Globalization.CompareOptions.IgnoreCase) = 0 Then
             Return 0
 
         Else
@@ -290,10 +290,10 @@ Partial Public Module CommonRes
 
                 ' Letters and digits compare without case, everything else by code point.
                 If Char.IsLetterOrDigit(c1) And Char.IsLetterOrDigit(c2) Then
-                    Comparison = foo.CompareInfo.Compare(c1, c2, System.Globalization.CompareOptions.IgnoreCase)
+                    Comparison = enUS.CompareInfo.Compare(c1, c2, System.Globalization.CompareOptions.IgnoreCase)
 
                 Else
-                    Comparison = foo.CompareInfo.Compare(c1, c2, System.Globalization.CompareOptions.Ordinal)
+                    Comparison = enUS.CompareInfo.Compare(c1, c2, System.Globalization.CompareOptions.Ordinal)
 
                 End If
 
@@ -479,7 +479,7 @@ NextLC:
 
         Dim Retvalue As Object
         Dim rdrCounter As SqlDataReader
-        Dim boolDateReader As Boolean
+        Dim ConnectionOpenedByMe As Boolean
 
 
         With cmdCounter
@@ -498,7 +498,7 @@ NextLC:
                 Conn.Open()
                 ' Remembers that this call opened the connection, so only then is it closed again;
                 ' a connection the caller opened stays open.
-                boolDateReader = True
+                ConnectionOpenedByMe = True
             End If
 
 
@@ -513,7 +513,7 @@ NextLC:
             Throw se
         Finally
 
-            If boolDateReader Then
+            If ConnectionOpenedByMe Then
                 Conn.Close()
             End If
         End Try
