@@ -67,9 +67,9 @@ Partial Public Module CommonRes
         End If
         ' Val reads only the leading number, so "12 kg" compares as 12 and text with no leading
         ' digits as 0.
-        If CDbl(Val(x)) > Val(y) Then
+        If Val(x) > Val(y) Then
             Return 1
-        ElseIf CDbl(Val(x)) < Val(y) Then
+        ElseIf Val(x) < Val(y) Then
             Return -1
         Else
             Return 0
@@ -126,7 +126,7 @@ Partial Public Module CommonRes
     Public Function CalculateAggregate(ByVal columnName As String, ByVal formula As String, ByVal items As List(Of DataRowView)) As Object
         Dim AggrSum As Double = 0
         Dim AggrSumWavg As Double = 0
-        Dim Wavg As Double = 0
+        Dim WeightSum As Double = 0
         Dim WeightedFields As String = String.Empty
         Dim DSumValues As New Dictionary(Of String, Double)
         Dim DsumAdded As Double = 0
@@ -194,7 +194,7 @@ Partial Public Module CommonRes
                                         ' A missing weight column makes the whole result Nothing.
                                         If Not Row.DataView.Table.Columns.Contains(WeightedFields) Then Return Nothing
                                         AggrSumWavg += (GetDbl(Row(columnName))) * GetDbl(Row(WeightedFields))
-                                        Wavg += GetDbl(Row(WeightedFields))
+                                        WeightSum += GetDbl(Row(WeightedFields))
                                     End If
 
                                     ' Only the first row of each distinct key text is added: keys
@@ -230,7 +230,7 @@ Partial Public Module CommonRes
                     Case "NZCOUNT" : Return RowNZCnt
                     ' Values 10 and 20 with weights 1 and 3 give (10 + 60) / 4 = 17.5; a weight
                     ' total of 0 or less returns 0.
-                    Case "WAVG" : If Wavg > 0 Then Return (AggrSumWavg / Wavg) Else Return 0
+                    Case "WAVG" : If WeightSum > 0 Then Return (AggrSumWavg / WeightSum) Else Return 0
                     Case "DSUM" : Return DsumAdded
                     Case "MIN" : Return AggrMin
                     Case "MAX" : Return AggrMax
@@ -246,9 +246,9 @@ Partial Public Module CommonRes
     Public Function CalculateRowAggregate(ByVal columnsNamePattern As String, ByVal formula As String, ByVal row As DataRow) As Object
         Dim AggrSum As Double = 0
         Dim AggrSumWavg As Double = 0
-        Dim Wavg As Double = 0
+        Dim WeightSum As Double = 0
         Dim WeightedFields As String = String.Empty
-        Dim PivotColumnName As String = String.Empty
+        Dim WeightColumnName As String = String.Empty
         Dim DSumValues As New Dictionary(Of String, Double)
         Dim DsumAdded As Double = 0
         Dim ColumnsForAggregate As New List(Of String)
@@ -315,12 +315,12 @@ Partial Public Module CommonRes
                                     ' column with the same suffix; other columns share the weight
                                     ' column as named.
                                     If column.StartsWith("_PivotColumn_") Then
-                                        PivotColumnName = "_PivotColumn_" & WeightedFields & "_" & column.Substring(column.LastIndexOf("_") + 1)
+                                        WeightColumnName = "_PivotColumn_" & WeightedFields & "_" & column.Substring(column.LastIndexOf("_") + 1)
                                     Else
-                                        PivotColumnName = WeightedFields
+                                        WeightColumnName = WeightedFields
                                     End If
-                                    AggrSumWavg += (GetDbl(row.Item(column))) * GetDbl(row.Item(PivotColumnName))
-                                    Wavg += GetDbl(row.Item(PivotColumnName))
+                                    AggrSumWavg += (GetDbl(row.Item(column))) * GetDbl(row.Item(WeightColumnName))
+                                    WeightSum += GetDbl(row.Item(WeightColumnName))
                                 End If
                                 ' The key comes from the same row for every column, so only the
                                 ' first finite value is added.
@@ -349,7 +349,7 @@ Partial Public Module CommonRes
                     Case "COUNT" : Return RowCnt
                     Case "DCOUNT" : Throw New NotImplementedException("DCOUNT is not implemented for row aggregates")
                     Case "NZCOUNT" : Return RowNZCnt
-                    Case "WAVG" : If Wavg > 0 Then Return (AggrSumWavg / Wavg) Else Return 0
+                    Case "WAVG" : If WeightSum > 0 Then Return (AggrSumWavg / WeightSum) Else Return 0
                     Case "DSUM" : Return DsumAdded
                     Case "MIN" : Return AggrMin
                     Case "MAX" : Return AggrMax
