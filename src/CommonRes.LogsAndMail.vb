@@ -28,7 +28,7 @@ Partial Public Module CommonRes
     ByVal Tran As Data.SqlClient.SqlTransaction)
 
         Dim cm As New SqlClient.SqlCommand("ReturnTableCounters")
-        Dim NoRows As Integer
+        Dim rowsAffected As Integer
         Dim ConnectionOpenedByMe As Boolean
 
         cm.CommandType = CommandType.StoredProcedure
@@ -50,7 +50,7 @@ Partial Public Module CommonRes
                 ConnectionOpenedByMe = True
             End If
 
-            NoRows = cm.ExecuteNonQuery()
+            rowsAffected = cm.ExecuteNonQuery()
 
         Catch SqlExc As System.Data.SqlClient.SqlException
             MsgBox(SqlExc.Message, , "ReturnTableCounter")
@@ -81,7 +81,7 @@ Partial Public Module CommonRes
         Dim SDay As Integer
         Dim SMonth As Integer
         Dim SYear As Integer
-        Dim tempBegDate As Date
+        Dim anniversaryDate As Date
 
         Dim yy As Integer
         Dim mm As Integer
@@ -106,18 +106,18 @@ Partial Public Module CommonRes
         ' it. Without this, New Date would throw for 29 February of that year.
         If SMonth = 2 And SDay = 29 Then
             If (Date.IsLeapYear(EYear)) Then
-                tempBegDate = New Date(EYear, SMonth, SDay) 'current leap year
+                anniversaryDate = New Date(EYear, SMonth, SDay) 'current leap year
             Else
-                tempBegDate = New Date(EYear, 3, 1) ' assuming we are calculating differnce in years in future. March 1 for leap to non-leap case
+                anniversaryDate = New Date(EYear, 3, 1) ' assuming we are calculating differnce in years in future. March 1 for leap to non-leap case
             End If
         Else
-            tempBegDate = New Date(EYear, SMonth, SDay)
+            anniversaryDate = New Date(EYear, SMonth, SDay)
         End If
 
         ' The anniversary of BegDate in EndDate's year is not yet reached, so one year is borrowed
         ' and the months wrap by 12. Example: 2019-05-10 to 2021-03-05 gives yy = 1, mm = 12 + (3
         ' - 5) - 1 = 9, dd = 28 - 10 + 5 = 23, so the result is "01 09 23".
-        If EndDate < tempBegDate Then
+        If EndDate < anniversaryDate Then
             yy = EYear - SYear - 1
 
             If EDay < SDay Then
@@ -157,10 +157,7 @@ Partial Public Module CommonRes
             End If
         End If
 
-        Dim res As String
-        res = yy.ToString("00") + " " + mm.ToString("00") + " " + dd.ToString("00")
-
-        Return res
+        Return yy.ToString("00") + " " + mm.ToString("00") + " " + dd.ToString("00")
     End Function
 
     ''' <summary>
@@ -530,26 +527,26 @@ Partial Public Module CommonRes
 
     Public Sub ExportToExcelSimple(ByVal file As String, ByVal data As System.Data.DataTable)
         Dim sql As String
-        Dim s As String = ""
-        Dim v As String = ""
-        Dim d As String = ""
+        Dim columnDefs As String = ""
+        Dim placeholders As String = ""
+        Dim separator As String = ""
         Using conn As New OleDbConnection("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" + file + ";Extended Properties=Excel 8.0;")
             conn.Open()
             Try
                 For Each dc As DataColumn In data.Columns
-                    s = s + d + "[" + dc.ColumnName + "] " + If(dc.DataType.Name.StartsWith("Int"), "INTEGER", dc.DataType.Name)
-                    v = v + d + "?"
-                    d = ","
+                    columnDefs = columnDefs + separator + "[" + dc.ColumnName + "] " + If(dc.DataType.Name.StartsWith("Int"), "INTEGER", dc.DataType.Name)
+                    placeholders = placeholders + separator + "?"
+                    separator = ","
                 Next
 
                 ' CREATE TABLE writes the column names as a header row of a sheet named Sheet1.
                 ' Column types are .NET type names such as String or Double, and INTEGER for the
                 ' integer types. This fails if the workbook already has that sheet.
-                sql = "CREATE TABLE Sheet1 (" + s + ")"
+                sql = "CREATE TABLE Sheet1 (" + columnDefs + ")"
                 Using comm = conn.CreateCommand
                     comm.CommandText = sql
                     comm.ExecuteNonQuery()
-                    sql = "INSERT INTO [Sheet1$] VALUES (" + v + ")"
+                    sql = "INSERT INTO [Sheet1$] VALUES (" + placeholders + ")"
                     comm.CommandText = sql
                     For Each dr As DataRow In data.Rows
                         comm.Parameters.Clear()
@@ -620,7 +617,7 @@ Partial Public Module CommonRes
             Dim action As String
             Dim pk As String
             Dim pkVal As Object
-            Dim lx As List(Of KeyValuePair(Of String, String))
+            Dim columnChanges As List(Of KeyValuePair(Of String, String))
             strSQL = "insert into LogChanges(curruser, currvalue, NEWVALUE, TABLENAME, VIEWNAME, FIELDNAME, MasterPKValue, DATE, Operation, NOTE, datamodel) VALUES(@PARAM0, @PARAM1, @PARAM2, @PARAM3, @PARAM4, @PARAM5, @PARAM6, @PARAM7, @PARAM8, @PARAM9, @PARAM10);SELECT @@IDENTITY"
 
             ' Logging happens only when the table carries the extended property "LogChanges" set
@@ -657,8 +654,8 @@ Partial Public Module CommonRes
                     ' are left null; per-column values go to LogChangesDetail.
                     newId = GetLong(MSSqlHelper.GlobalMSSqlHelper.ExecuteScalar(strSQL, CurrentUser.EmployeeID, DBNull.Value, DBNull.Value, ds.Tables(tableName).TableName, viewName, pk, pkVal, Date.Now, action, ds.ChangeDescription, source))
                     If newId > 0 Then
-                        lx = GetRowDescription(row, action)
-                        For Each item In lx
+                        columnChanges = GetRowDescription(row, action)
+                        For Each item In columnChanges
                             MSSqlHelper.GlobalMSSqlHelper.ExecuteNonQuery("INSERT INTO LogChangesDetail VALUES(@PARAM0, @PARAM1, @PARAM2)", newId, item.Key, item.Value)
                         Next
                     End If
@@ -716,7 +713,6 @@ Partial Public Module CommonRes
 
     Private Function GetTablePK(ByVal tableName As String) As String
         Dim strSQL As String
-        Dim pk As String
         ' TOP 1 without ORDER BY returns a single column of a composite key, with no defined
         ' choice. With no primary key the result is "", and pkVal stays DBNull.
         strSQL = "SELECT TOP 1 COL_NAME(ic.OBJECT_ID,ic.column_id) AS ColumnName
@@ -724,8 +720,7 @@ FROM    sys.indexes AS i INNER JOIN
         sys.index_columns AS ic ON  i.OBJECT_ID = ic.OBJECT_ID
                                 AND i.index_id = ic.index_id
 WHERE   i.is_primary_key = 1 AND OBJECT_NAME(ic.OBJECT_ID)=@PARAM0"
-        pk = GetStr(MSSqlHelper.GlobalMSSqlHelper.ExecuteScalar(strSQL, tableName))
-        Return pk
+        Return GetStr(MSSqlHelper.GlobalMSSqlHelper.ExecuteScalar(strSQL, tableName))
     End Function
 
     Public Sub LogAccess(ByVal ActionType As String, ByVal ObjectID As String, Optional EmployeeID As Integer = 0)
@@ -737,38 +732,38 @@ WHERE   i.is_primary_key = 1 AND OBJECT_NAME(ic.OBJECT_ID)=@PARAM0"
             Dim strSQL As String
             Dim fields As String = "ActionTime,EmployeeID,ActionType,ObjectName"
             Dim params As String = "@PARAM0, @PARAM1, @PARAM2, @PARAM3"
-            Dim lx As New List(Of Object)
+            Dim paramValues As New List(Of Object)
 
             ' An EmployeeID of 0 means the current user.
             If EmployeeID = 0 Then
                 EmployeeID = CurrentUser.EmployeeID
             End If
-            lx.Add(GetServerDate)
-            lx.Add(EmployeeID)
-            lx.Add(ActionType)
-            lx.Add(ObjectID)
+            paramValues.Add(GetServerDate)
+            paramValues.Add(EmployeeID)
+            paramValues.Add(ActionType)
+            paramValues.Add(ObjectID)
             If ColumnExists("LogAccess", "OSVersion") Then
                 fields &= ", OSVersion"
-                ' The parameter index is taken from lx.Count before the value is added, so names
+                ' The parameter index is taken from paramValues.Count before the value is added, so names
                 ' and positions stay aligned. With OSVersion and ComputerName present they become
                 ' @PARAM4 and @PARAM5. Optional columns are written only if the table has them.
-                params &= ", @PARAM" & lx.Count
-                lx.Add(Environment.OSVersion.VersionString)
+                params &= ", @PARAM" & paramValues.Count
+                paramValues.Add(Environment.OSVersion.VersionString)
             End If
             If ColumnExists("LogAccess", "ComputerName") Then
                 fields &= ", ComputerName"
-                params &= ", @PARAM" & lx.Count
-                lx.Add(My.Computer.Name)
+                params &= ", @PARAM" & paramValues.Count
+                paramValues.Add(My.Computer.Name)
             End If
             If ColumnExists("LogAccess", "MainResolution") Then
                 fields &= ", MainResolution"
-                params &= ", @PARAM" & lx.Count
-                lx.Add(String.Format("{0}x{1}", Screen.PrimaryScreen.Bounds.Width, Screen.PrimaryScreen.Bounds.Height))
+                params &= ", @PARAM" & paramValues.Count
+                paramValues.Add(String.Format("{0}x{1}", Screen.PrimaryScreen.Bounds.Width, Screen.PrimaryScreen.Bounds.Height))
             End If
 
             strSQL = String.Format("insert into LogAccess ({0}) values({1})", fields, params)
 
-            MSSqlHelper.GlobalMSSqlHelper.ExecuteNonQuery(strSQL, lx.ToArray)
+            MSSqlHelper.GlobalMSSqlHelper.ExecuteNonQuery(strSQL, paramValues.ToArray)
         Catch ex As Exception
         End Try
     End Sub
@@ -797,13 +792,13 @@ WHERE   i.is_primary_key = 1 AND OBJECT_NAME(ic.OBJECT_ID)=@PARAM0"
     End Sub
 
     Public Function CalculateAggregate(ByVal columnName As String, ByVal formula As String, ByVal data As DataTable) As Double?
-        Dim lx As New List(Of DataRowView)
+        Dim rows As New List(Of DataRowView)
         ' Rows come from DefaultView, so its current filter and sort decide which rows are
         ' aggregated.
         For Each item As DataRowView In data.DefaultView
-            lx.Add(item)
+            rows.Add(item)
         Next
-        Return GetDbl(CalculateAggregate(columnName, formula, lx))
+        Return GetDbl(CalculateAggregate(columnName, formula, rows))
     End Function
 
 End Module
