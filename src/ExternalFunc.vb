@@ -1,5 +1,5 @@
 Option Compare Text
-Imports System.Data.Sqlclient
+Imports System.Data.SqlClient
 Public Module ExternalFunc
     Public WebFlag As Boolean
 
@@ -17,15 +17,15 @@ Public Module ExternalFunc
 
     Public Function ExecuteSqlFunc(qs As String, Parameters As Collection) As Object
 
-        Dim Flag As Boolean
+        Dim ConnectionOpenedByMe As Boolean
         Dim DBcmd = New SqlClient.SqlCommand(qs, mConn)
         Try
-            ' Flag records that this call opened the connection, so the Finally block closes only
+            ' ConnectionOpenedByMe records that this call opened the connection, so the Finally block closes only
             ' a connection it opened. A connection the caller left open, for example under a
             ' transaction, stays open.
             If mConn.State <> ConnectionState.Open Then
                 mConn.Open()
-                Flag = True
+                ConnectionOpenedByMe = True
             End If
             ' SqlClient rejects a command on a connection with a pending local transaction unless
             ' the command is enlisted in it.
@@ -42,7 +42,7 @@ Public Module ExternalFunc
         Catch ex As SqlClient.SqlException
             MsgBox(ex.Message, , "ExecuteSqlFunc")
         Finally
-            If mConn.State = ConnectionState.Open And Flag Then
+            If mConn.State = ConnectionState.Open And ConnectionOpenedByMe Then
                 mConn.Close()
             End If
         End Try
@@ -271,23 +271,23 @@ Public Module ExternalFunc
     Public Function afTrim(StrExpression As Object) As String
 
         Dim i As Integer
-        Dim afResult As String, StrTranslate As String
-        Dim NoFirstBlank As Boolean
+        Dim afResult As String, ch As String
+        Dim afterNonBlank As Boolean
 
         StrExpression = Trim(StrExpression)
         afResult = ""
 
         If Len(StrExpression) > 0 Then
             For i = 1 To Len(StrExpression)
-                StrTranslate = Mid(StrExpression, i, 1)
-                ' NoFirstBlank is set after a non-space character, so only the first space of a
+                ch = Mid(StrExpression, i, 1)
+                ' afterNonBlank is set after a non-space character, so only the first space of a
                 ' run is kept.
-                If StrTranslate <> " " Or NoFirstBlank Then
-                    afResult = afResult & StrTranslate
-                    If StrTranslate = " " Then
-                        NoFirstBlank = False
+                If ch <> " " Or afterNonBlank Then
+                    afResult = afResult & ch
+                    If ch = " " Then
+                        afterNonBlank = False
                     Else
-                        NoFirstBlank = True
+                        afterNonBlank = True
                     End If
                 End If
             Next
