@@ -73,8 +73,8 @@ Public Class SpreadsheetML
         doc.LoadXml(baseXML)
         ' baseXML holds exactly one Table, so index 0 is always that one.
         Dim table = DirectCast(doc.GetElementsByTagName("Table", uri)(0), XmlElement)
-        Dim row As XmlElement, i As Integer, c As Integer, s As Integer, l As Integer
-        Dim Str As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZ"
+        Dim row As XmlElement, i As Integer, c As Integer, rowStyle As Integer, colIndex As Integer
+        Dim letters As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZ"
         'Setting page orientation
         row = DirectCast(doc.GetElementsByTagName("Layout")(0), XmlElement)
         ' Any other enum value keeps the Portrait layout from baseXML.
@@ -119,15 +119,15 @@ Public Class SpreadsheetML
         c = i
         ' c starts at i and grows once per data row, so c - i ends up as the number of data rows.
         For Each r As DataGridViewRow In dg.Rows
-            s = 0
+            rowStyle = 0
             If Not r.DefaultCellStyle Is Nothing _
                             AndAlso Not r.DefaultCellStyle.Font Is Nothing Then
                 ' Bold rows in the grid map to style 1. All other rows get no style.
-                s = IIf(r.DefaultCellStyle.Font.Bold, 1, 0)
+                rowStyle = IIf(r.DefaultCellStyle.Font.Bold, 1, 0)
 
             End If
             c += 1
-            row = AddRow(doc, table, s)
+            row = AddRow(doc, table, rowStyle)
             For Each cl As DataGridViewCell In r.Cells
                 ' Combo box cells export the displayed text rather than the stored value.
                 If cl.EditType Is GetType(DataGridViewComboBoxEditingControl) Then
@@ -139,12 +139,12 @@ Public Class SpreadsheetML
         Next
         'Total Row
         row = AddRow(doc, table, 1)
-        l = 0
+        colIndex = 0
         For Each col As DataGridViewColumn In dg.Columns
             ' Option Compare Text makes this match "sum" in any case. A column with no Tag gets an
             ' empty cell.
             If col.Tag = "SUM" Then
-                Dim t As String = If(l >= 26, Str(l \ 26 - 1), "") & Str(l Mod 26)
+                Dim columnLetter As String = If(colIndex >= 26, letters(colIndex \ 26 - 1), "") & letters(colIndex Mod 26)
                 ' The relative R1C1 range covers exactly the data rows above the total row. With 5
                 ' data rows it becomes =SUM(R[-5]C:R[-1]C). The 0 is only the stored value, and
                 ' Excel shows the formula result.
@@ -152,7 +152,7 @@ Public Class SpreadsheetML
             Else
                 AddCell(doc, row, String.Empty, GetType(String))
             End If
-            l += 1
+            colIndex += 1
         Next
         Return doc
     End Function
@@ -169,7 +169,7 @@ Public Class SpreadsheetML
         ElseIf pageOrientation = OrientationEnum.Landscape Then
             row.Attributes("Orientation").Value = "Landscape"
         End If
-        Dim s, i, c As Integer
+        Dim rowStyle, i, c As Integer
 
         For Each col As DataColumn In dt.Columns
             ' Option Compare Text does not apply to String.EndsWith, so this suffix match is
@@ -217,10 +217,10 @@ Public Class SpreadsheetML
         'Rows
         c = i
         For Each r As DataRow In dt.Rows
-            s = 0
+            rowStyle = 0
             c += 1
-            ' DataTable rows are never bold, because s stays 0.
-            row = AddRow(doc, table, s)
+            ' DataTable rows are never bold, because rowStyle stays 0.
+            row = AddRow(doc, table, rowStyle)
             For Each col As DataColumn In dt.Columns
                 AddCell(doc, row, r.Item(col.ColumnName), col.DataType)
             Next
@@ -308,13 +308,13 @@ Public Class SpreadsheetML
     ''' </summary>
     Private Shared Function AddCell(doc As XmlDocument, row As XmlElement, value As Object, valueType As Type, Optional formula As String = "") As XmlElement
         Dim cell As XmlElement
-        Dim dta As XmlElement
-        Dim style As XmlAttribute
+        Dim dataElement As XmlElement
+        Dim styleAttr As XmlAttribute
         Dim typeAttr As XmlAttribute
         Dim formulaAttr As XmlAttribute
 
         cell = doc.CreateElement(pref, "Cell", uri)
-        dta = doc.CreateElement(pref, "Data", uri)
+        dataElement = doc.CreateElement(pref, "Data", uri)
         typeAttr = doc.CreateAttribute(pref, "Type", uri)
         formulaAttr = doc.CreateAttribute(pref, "Formula", uri)
 
@@ -323,39 +323,39 @@ Public Class SpreadsheetML
         If valueType.ToString = "System.DateTime" Then
             typeAttr.Value = "String"
             If Not value Is Nothing And value IsNot DBNull.Value Then
-                dta.InnerText = CDate(value).ToString("d")
+                dataElement.InnerText = CDate(value).ToString("d")
             End If
         ElseIf valueType.ToString = "System.Int32" Then
             ' Only Int32 and Double count as numbers. Int64, Decimal and Single fall through to
             ' the String branch.
             typeAttr.Value = "Number"
             If Not value Is Nothing And value IsNot DBNull.Value Then
-                dta.InnerText = value.ToString()
+                dataElement.InnerText = value.ToString()
             End If
         ElseIf valueType.ToString = "System.Double" Then
             typeAttr.Value = "Number"
             ' Doubles get style 2 (#,##0.00), so they display with two decimals whatever their
             ' stored precision.
-            style = doc.CreateAttribute(pref, "StyleID", uri)
-            style.Value = 2
-            cell.Attributes.Append(style)
+            styleAttr = doc.CreateAttribute(pref, "StyleID", uri)
+            styleAttr.Value = 2
+            cell.Attributes.Append(styleAttr)
             If Not value Is Nothing And value IsNot DBNull.Value Then
-                dta.InnerText = System.Convert.ToString(value, formatProvider)
+                dataElement.InnerText = System.Convert.ToString(value, formatProvider)
             End If
         Else
             typeAttr.Value = "String"
             If Not value Is Nothing And value IsNot DBNull.Value Then
-                dta.InnerText = value.ToString()
+                dataElement.InnerText = value.ToString()
             End If
         End If
-        dta.Attributes.Append(typeAttr)
+        dataElement.Attributes.Append(typeAttr)
         ' The Formula attribute is attached only when a formula is given. Excel then shows the
         ' formula result in place of the Data value.
         If Not String.IsNullOrEmpty(formula) Then
             formulaAttr.Value = formula
             cell.Attributes.Append(formulaAttr)
         End If
-        cell.AppendChild(dta)
+        cell.AppendChild(dataElement)
         row.AppendChild(cell)
         Return cell
     End Function
