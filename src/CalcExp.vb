@@ -375,15 +375,15 @@ Public Class CalcExp
 		' replaces it, and re_evaluate reads whatever the last call left.
 		m_str_variables.Clear()
 
-		Dim q As Boolean
+		Dim isQuote As Boolean
 		Dim inString As Boolean
-		Dim i, b, e, l, index As Integer
+		Dim i, literalStart, literalLength, index As Integer
 		Dim value, varName As String
 
 		While i < sb.Length
-			q = (sb.Chars(i) = """"c)
+			isQuote = (sb.Chars(i) = """"c)
 
-			If q AndAlso inString Then        ' закрывающая двойная кавычка
+			If isQuote AndAlso inString Then        ' закрывающая двойная кавычка
 				' Escaping ("")
 				If i + 1 < sb.Length AndAlso sb.Chars(i + 1) = """"c Then 'Skip doubles
 					' A doubled quote inside a literal is an escaped quote; both are skipped so it
@@ -392,27 +392,27 @@ Public Class CalcExp
 				Else
 					index += 1
 					' длина строки вместе с кавычками
-					l = (i - b) + 1
+					literalLength = (i - literalStart) + 1
 					' Example: x="a""b" becomes x=_1 with _1 holding a"b. The leading underscore
 					' makes the placeholder scan as a single identifier.
 					varName = String.Format("_{0}", index)
-					value = sb.ToString(b + 1, l - 2).Replace("""""", """")
+					value = sb.ToString(literalStart + 1, literalLength - 2).Replace("""""", """")
 
-					sb.Remove(b, l)
-					sb.Insert(b, varName)
+					sb.Remove(literalStart, literalLength)
+					sb.Insert(literalStart, varName)
 
 					' сохраняем строку 
 					m_str_variables.Add(varName, value)
 					' пропускаем 
-					i = (b + varName.Length) - 1
+					i = (literalStart + varName.Length) - 1
 					inString = False
 				End If
-			ElseIf q Then
+			ElseIf isQuote Then
 				' начало строки
 				inString = True
 				' If no closing quote follows, nothing is replaced and the quote stays in the
 				' expression.
-				b = i
+				literalStart = i
 			End If
 
 			i += 1
@@ -822,48 +822,48 @@ Public Class CalcExp
 
 		Dim offset As Integer = 0    ' смещение символа
 		Dim i As Integer = 0        ' Индекс входной строки
-		Dim c As Integer            ' Classification
-		Dim n As Integer = 1        ' State number
+		Dim charClass As Integer     ' Classification
+		Dim state As Integer = 1     ' State number
 		Dim hasAlpha As Boolean = False
 
 		' The appended space makes the last identifier or number reach an end state and be
 		' emitted.
 		While i <= line.Length - 1
 			' искать классификацию входного символа
-			c = m_colstring.IndexOf(line(i)) + 3
+			charClass = m_colstring.IndexOf(line(i)) + 3
 
 			' Columns: 1 letter (or a digit after a letter), 2 digit, 3 tab, 4 space, 5 dot, 6 any
 			' other character such as a comma, 7 bracket or operator. Characters missing from
 			' m_colstring give -1 + 3 = 2, and brackets and operators land above 5 and fold into
 			' 7.
-			Select Case c
+			Select Case charClass
 				Case 2 ' Not in the column string: letters, digits or other
 					If ALPHA.IndexOf(Char.ToUpper(line(i))) >= 0 Then
 						'----------- Letter
-						If n = 1 Then
+						If state = 1 Then
 							hasAlpha = True
 						End If
 
-						c = 1
+						charClass = 1
 					ElseIf DIGITS.IndexOf(Char.ToUpper(line(i))) >= 0 Then
 						'----------- Digit (part of an identifier after a letter)
 						If hasAlpha Then
-							c = 1
+							charClass = 1
 						Else
-							c = 2
+							charClass = 2
 						End If
 					Else
 						' Если иное не буква или цифра
-						c = 6
+						charClass = 6
 					End If
 				Case Is > 5
 					'-------------------------------------- Assume all else are operators
-					c = 7
+					charClass = 7
 			End Select
 
 			' Matrix for state change
-			n = m_State(n - 1, c - 1)
-			Select Case n
+			state = m_State(state - 1, charClass - 1)
+			Select Case state
 				Case 3  'End of keyword/identifier/function
 					Dim symbol As New mcSymbol
 					symbol.Token = line.Substring(offset, i - offset).ToLower()
@@ -873,7 +873,7 @@ Public Class CalcExp
 						symbol.Cls = TOKENCLASS.IDENTIFIER
 					End If
 					symbols.Enqueue(symbol)
-					n = 1
+					state = 1
 					' Step back so the character that ended the token is classified again from
 					' state 1.
 					i = i - 1
@@ -883,7 +883,7 @@ Public Class CalcExp
 					symbol.Token = line.Substring(offset, i - offset)
 					symbol.Cls = TOKENCLASS.NUMBER
 					symbols.Enqueue(symbol)
-					n = 1
+					state = 1
 					i = i - 1
 
 				Case 6  'punctuation
@@ -891,20 +891,20 @@ Public Class CalcExp
 					symbol.Token = line.Substring(offset, i - offset + 1)
 					symbol.Cls = TOKENCLASS.PUNCTUATION
 					symbols.Enqueue(symbol)
-					n = 1
+					state = 1
 
 				Case 7  'Operator
 					Dim symbol As New mcSymbol
 					symbol.Token = line.Substring(offset, i - offset + 1).ToLower()
 					symbol.Cls = TOKENCLASS.OPERATOR
 					symbols.Enqueue(symbol)
-					n = 1
+					state = 1
 
 			End Select
 
 			i = i + 1
 
-			If n = 1 Then
+			If state = 1 Then
 				' Set new offset
 				offset = i
 				' Сброс флага наличия буквы
