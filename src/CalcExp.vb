@@ -626,8 +626,7 @@ Public Class CalcExp
 					Next
 					Return String.Concat(array)
 				Case "replace"
-					Dim input As String = CStr_(args(0))
-					Return input.Replace(CStr_(args(1)), CStr_(args(2)))
+					Return CStr_(args(0)).Replace(CStr_(args(1)), CStr_(args(2)))
 				Case "len"
 					Return CStr_(args(0)).Length
 				Case "mid"
@@ -928,7 +927,7 @@ Public Class CalcExp
 		m_State = State
 
 		' Классы символов: табуляция, пробел, точка, скобки и операторы
-		m_colstring = (ChrW(9) & " " & ".()")
+		m_colstring = (vbTab & " " & ".()")
 		' Positions 0-4 fix the tab, space, dot and bracket classes; every operator appended after
 		' them maps to class 7. Repeated tokens do no harm because IndexOf finds the first.
 		For Each token In m_operators
@@ -947,11 +946,7 @@ Public Class CalcExp
 	' Рекурсивный спуск
 	'
 	Private Function level0(ByRef tokens As Queue(Of mcSymbol)) As Object
-		Dim result As Object
-
-		result = level1(tokens)
-
-		Return result
+		Return level1(tokens)
 	End Function
 
 	' - operator +, -
