@@ -874,12 +874,12 @@ Public Class TelvaRaDataSet
         For Each m As Match In rgx.Matches(compute)
             'get master table and file
             Dim masterTable As String = m.Groups("Table").Value
-            Dim masterFileld As String = m.Groups("Field").Value
-            If (From dp In mLocalDependancies Where dp.MasterTable = masterTable AndAlso dp.MasterFiled = masterFileld AndAlso dp.SlaveTable = slaveTable AndAlso dp.SlaveField = slaveField).Count = 0 Then
-                If (From dp In dependancies Where dp.MasterTable = masterTable AndAlso dp.MasterFiled = masterFileld AndAlso dp.SlaveTable = slaveTable AndAlso dp.SlaveField = slaveField).Count = 0 Then
+            Dim masterField As String = m.Groups("Field").Value
+            If (From dp In mLocalDependancies Where dp.MasterTable = masterTable AndAlso dp.MasterField = masterField AndAlso dp.SlaveTable = slaveTable AndAlso dp.SlaveField = slaveField).Count = 0 Then
+                If (From dp In dependancies Where dp.MasterTable = masterTable AndAlso dp.MasterField = masterField AndAlso dp.SlaveTable = slaveTable AndAlso dp.SlaveField = slaveField).Count = 0 Then
                     dependancy = New DependancyObject
                     dependancy.MasterTable = masterTable
-                    dependancy.MasterFiled = masterFileld
+                    dependancy.MasterField = masterField
                     dependancy.SlaveField = slaveField
                     dependancy.SlaveTable = slaveTable
                     dependancy.IsAttached = isAttached
@@ -889,10 +889,10 @@ Public Class TelvaRaDataSet
                     ' [T].[B] registered as "[T].[A]*2", adding C as "[T].[B]+1" stores
                     ' "([T].[A]*2)+1". Only formulas registered earlier are inlined, so register
                     ' dependencies in calculation order.
-                    For Each d In (From dp In mLocalDependancies Where (dp.SlaveTable = masterTable AndAlso dp.SlaveField = masterFileld))
-                        compute = compute.Replace(String.Format("[{0}].[{1}]", masterTable, masterFileld), "(" & d.Compute & ")")
+                    For Each d In (From dp In mLocalDependancies Where (dp.SlaveTable = masterTable AndAlso dp.SlaveField = masterField))
+                        compute = compute.Replace(String.Format("[{0}].[{1}]", masterTable, masterField), "(" & d.Compute & ")")
                         ' The inlined formula reads d's master, so the new field depends on it too.
-                        If (From dp In dependancies Where dp.MasterTable = d.MasterTable AndAlso dp.MasterFiled = d.MasterFiled).Count = 0 Then dependancies.Add(New DependancyObject With {.MasterTable = d.MasterTable, .MasterFiled = d.MasterFiled, .SlaveTable = slaveTable, .SlaveField = slaveField, .IsAttached = isAttached})
+                        If (From dp In dependancies Where dp.MasterTable = d.MasterTable AndAlso dp.MasterField = d.MasterField).Count = 0 Then dependancies.Add(New DependancyObject With {.MasterTable = d.MasterTable, .MasterField = d.MasterField, .SlaveTable = slaveTable, .SlaveField = slaveField, .IsAttached = isAttached})
                     Next
                     dependancies.Add(dependancy)
                 End If
@@ -982,7 +982,7 @@ Public Class TelvaRaDataSet
 
         ' This pass covers only dependants in the changed field's own table. Each expression is
         ' aliased '[Slave].[Field]' so the result columns map back to slave fields.
-        For Each d In (From l In mLocalDependancies Where (l.MasterTable = masterTable AndAlso l.MasterFiled = masterField AndAlso l.MasterTable = l.SlaveTable))
+        For Each d In (From l In mLocalDependancies Where (l.MasterTable = masterTable AndAlso l.MasterField = masterField AndAlso l.MasterTable = l.SlaveTable))
             d.SQL = String.Format("({0})", d.Compute)
             sqlSelect = String.Concat(sqlSelect, sqlFrom, String.Format("({0}) AS '[{1}].[{2}]'", d.Compute, d.SlaveTable, d.SlaveField))
             sqlFrom = ", "
@@ -1046,7 +1046,7 @@ Public Class TelvaRaDataSet
 FORCELOOP:
         ' Dependants in other tables are grouped by slave table, and each row of that table gets
         ' one query.
-        dependencyGroups = (From d In mLocalDependancies Where d.MasterTable = masterTable AndAlso d.MasterFiled = masterField AndAlso d.MasterTable <> d.SlaveTable).GroupBy(Function(d) d.SlaveTable).ToList
+        dependencyGroups = (From d In mLocalDependancies Where d.MasterTable = masterTable AndAlso d.MasterField = masterField AndAlso d.MasterTable <> d.SlaveTable).GroupBy(Function(d) d.SlaveTable).ToList
 
         ' Unlike the earlier pattern, this one does not match references enclosed in single
         ' quotes, such as the '[T].[F]' aliases already in the query text.
@@ -1152,7 +1152,7 @@ NEXTROW:
     ''' </summary>
     Private Class DependancyObject
         Private _MasterTable As String
-        Private _MasterFiled As String
+        Private _MasterField As String
         Private _SlaveTable As String
         Private _SlaveField As String
         Private _Compute As String
@@ -1173,12 +1173,12 @@ NEXTROW:
             End Set
         End Property
 
-        Public Property MasterFiled() As String
+        Public Property MasterField() As String
             Get
-                Return _MasterFiled
+                Return _MasterField
             End Get
             Set(ByVal value As String)
-                _MasterFiled = value
+                _MasterField = value
             End Set
         End Property
 
