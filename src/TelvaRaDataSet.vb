@@ -531,12 +531,12 @@ Public Class TelvaRaDataSet
             End If
         Next
 
-        Dim cts As Collection = mParent.GetTableCounters(dt)
-        For Each cts_counters As CommonRes.DBCounter In cts
-            dr(cts_counters.CounterName) = cts_counters.CounterVal
+        Dim counters As Collection = mParent.GetTableCounters(dt)
+        For Each counter As CommonRes.DBCounter In counters
+            dr(counter.CounterName) = counter.CounterVal
         Next
         ' The counter collection is kept on the table, replacing any earlier one.
-        dr.Table.ExtendedProperties("Counters") = cts
+        dr.Table.ExtendedProperties("Counters") = counters
 
         Dim element As XmlElement
         ' Only the first Relation element counts. Its DetailFld is copied from the first row of
@@ -651,11 +651,11 @@ Public Class TelvaRaDataSet
                 ' 3, and also for -1 when the table has no Relation element, but not for relType
                 ' 0.
                 If mWindowsForms And relType Then
-                    Dim cts As Collection = mParent.GetTableCounters(e.Row.Table)
-                    For Each cts_counters As CommonRes.DBCounter In cts
-                        e.Row(cts_counters.CounterName) = cts_counters.CounterVal
+                    Dim counters As Collection = mParent.GetTableCounters(e.Row.Table)
+                    For Each counter As CommonRes.DBCounter In counters
+                        e.Row(counter.CounterName) = counter.CounterVal
                     Next
-                    e.Row.Table.ExtendedProperties("Counters") = cts
+                    e.Row.Table.ExtendedProperties("Counters") = counters
                 End If
 
 
@@ -780,9 +780,9 @@ Public Class TelvaRaDataSet
     ''' When several relations share this child table, the first in Relations wins.
     ''' </summary>
     Public Function FindRelationByChild(ByVal TableName As String) As DataRelation
-        For Each dataR As DataRelation In Relations
-            If dataR.ChildTable.TableName = TableName Then
-                Return dataR
+        For Each relation As DataRelation In Relations
+            If relation.ChildTable.TableName = TableName Then
+                Return relation
             End If
         Next
 
@@ -796,18 +796,18 @@ Public Class TelvaRaDataSet
     ''' </summary>
     Public Function TableRelState(ByVal TableName As String) As DataRow()
         Dim r As DataRow = CurrentRow(TableName)
-        Dim dr_state() As DataRow
+        Dim liveRows() As DataRow
 
 
         If r Is Nothing Then
             Exit Function
         End If
 
-        Dim dr_rel As DataRelation
+        Dim relation As DataRelation
         Dim relfound As Boolean
 
-        For Each dr_rel In Relations
-            If dr_rel.ChildTable.TableName = TableName Then
+        For Each relation In Relations
+            If relation.ChildTable.TableName = TableName Then
                 relfound = True
                 Exit For
             End If
@@ -815,32 +815,32 @@ Public Class TelvaRaDataSet
 
         If Not relfound Then Exit Function
 
-        If r.GetParentRow(dr_rel) IsNot Nothing Then
-            Dim dra() As DataRow
+        If r.GetParentRow(relation) IsNot Nothing Then
+            Dim childRows() As DataRow
 
-            dra = r.GetParentRow(dr_rel).GetChildRows(dr_rel)
+            childRows = r.GetParentRow(relation).GetChildRows(relation)
 
             Dim m As Integer = -1
             Dim i As Integer
-            For i = 0 To dra.Length - 1
-                If Not dra(i).RowState = DataRowState.Deleted Then
+            For i = 0 To childRows.Length - 1
+                If Not childRows(i).RowState = DataRowState.Deleted Then
                     m = m + 1
-                    ReDim Preserve dr_state(m)
-                    dr_state(m) = dra(i)
+                    ReDim Preserve liveRows(m)
+                    liveRows(m) = childRows(i)
                 End If
             Next
         Else
             Dim m As Integer = -1
-            For Each dr_1 As DataRow In Tables(TableName).Rows
-                If Not dr_1.RowState = DataRowState.Deleted Then
+            For Each row As DataRow In Tables(TableName).Rows
+                If Not row.RowState = DataRowState.Deleted Then
                     m = m + 1
-                    ReDim Preserve dr_state(m)
-                    dr_state(m) = dr_1
+                    ReDim Preserve liveRows(m)
+                    liveRows(m) = row
                 End If
             Next
 
         End If
-        Return dr_state
+        Return liveRows
 
     End Function
 
@@ -952,7 +952,7 @@ Public Class TelvaRaDataSet
     Public Sub UpdateLocalDependancies(ByVal masterTable As String, ByVal masterField As String, ByVal r As DataRow)
         Dim rgx As Regex
         Dim lstParams As List(Of Object)
-        Dim lstToBeUpdated As List(Of Object)
+        Dim rowParams As List(Of Object)
         Dim lstKeys As List(Of String)
 
         Dim field As String
@@ -960,7 +960,7 @@ Public Class TelvaRaDataSet
         Dim sql As String
 
         Dim sqlSelect As String
-        Dim sqlFrom As String
+        Dim separator As String
 
         Dim dt As DataTable
         Dim tableFound As String
@@ -974,18 +974,18 @@ Public Class TelvaRaDataSet
         rgx = New Regex("\[(?<Table>\w+)\]\.\[(?<Field>\w+)\]")
 
         lstParams = New List(Of Object)
-        lstToBeUpdated = New List(Of Object)
+        rowParams = New List(Of Object)
         lstKeys = New List(Of String)
 
         sqlSelect = String.Empty
-        sqlFrom = String.Empty
+        separator = String.Empty
 
         ' This pass covers only dependants in the changed field's own table. Each expression is
         ' aliased '[Slave].[Field]' so the result columns map back to slave fields.
         For Each d In (From l In mLocalDependancies Where (l.MasterTable = masterTable AndAlso l.MasterField = masterField AndAlso l.MasterTable = l.SlaveTable))
             d.SQL = String.Format("({0})", d.Compute)
-            sqlSelect = String.Concat(sqlSelect, sqlFrom, String.Format("({0}) AS '[{1}].[{2}]'", d.Compute, d.SlaveTable, d.SlaveField))
-            sqlFrom = ", "
+            sqlSelect = String.Concat(sqlSelect, separator, String.Format("({0}) AS '[{1}].[{2}]'", d.Compute, d.SlaveTable, d.SlaveField))
+            separator = ", "
             For Each m As Match In rgx.Matches(d.Compute)
                 field = m.Groups("Field").Value
                 table = m.Groups("Table").Value
@@ -1052,14 +1052,14 @@ FORCELOOP:
         ' quotes, such as the '[T].[F]' aliases already in the query text.
         rgx = New Regex("((?!\'[\w\s]*[\\']*[\w\s]*)\[(?<Table>\w+)\]\.\[(?<Field>\w+)\](?![\w\s]*[\\']*[\w\s]*\'))")
 
-        ' sqlSelect, sqlFrom and lstParams carry over from earlier passes, so each per-row query
+        ' sqlSelect, separator and lstParams carry over from earlier passes, so each per-row query
         ' also repeats those expressions with their parameter numbers.
         For Each dependencyGroup In dependencyGroups
 
             For Each d In dependencyGroup
                 d.SQL = String.Format("({0})", d.Compute)
-                sqlSelect = String.Concat(sqlSelect, sqlFrom, String.Format("({0}) AS '[{1}].[{2}]'", d.Compute, d.SlaveTable, d.SlaveField))
-                sqlFrom = ", "
+                sqlSelect = String.Concat(sqlSelect, separator, String.Format("({0}) AS '[{1}].[{2}]'", d.Compute, d.SlaveTable, d.SlaveField))
+                separator = ", "
                 For Each m As Match In rgx.Matches(d.Compute)
                     field = m.Groups("Field").Value
                     table = m.Groups("Table").Value
@@ -1081,16 +1081,16 @@ FORCELOOP:
             For Each row As DataRow In Tables(dependencyGroup.Key).Rows
                 If Not row.RowState = DataRowState.Deleted Then
                     sqlSelect = sql
-                    lstToBeUpdated.Clear()
+                    rowParams.Clear()
                     ' Each row starts from the shared parameters, so its own values are numbered
                     ' from lstParams.Count on.
-                    lstToBeUpdated.AddRange(lstParams)
+                    rowParams.AddRange(lstParams)
                     For Each m As Match In rgx.Matches(sqlSelect)
                         field = m.Groups("Field").Value
                         table = m.Groups("Table").Value
                         If table = dependencyGroup.Key AndAlso row.Table.Columns.Contains(field) Then
-                            sqlSelect = sqlSelect.Replace(String.Format("[{0}].[{1}]", table, field), String.Format("@PARAM{0}", lstToBeUpdated.Count))
-                            lstToBeUpdated.Add(row.Item(field))
+                            sqlSelect = sqlSelect.Replace(String.Format("[{0}].[{1}]", table, field), String.Format("@PARAM{0}", rowParams.Count))
+                            rowParams.Add(row.Item(field))
                             lstKeys.Add(String.Format("[{0}].[{1}]", table, field))
                         End If
                     Next
@@ -1102,7 +1102,7 @@ FORCELOOP:
 
                     ' The prefix is added only when the same-table pass has not added it already.
                     If Not sqlSelect.StartsWith("SELECT") Then sqlSelect = "SELECT " & sqlSelect
-                    dt = MSSqlHelper.GlobalMSSqlHelper.LoadDataTable(sqlSelect, False, lstToBeUpdated.ToArray)
+                    dt = MSSqlHelper.GlobalMSSqlHelper.LoadDataTable(sqlSelect, False, rowParams.ToArray)
 
                     tableFound = String.Empty
                     colFound = String.Empty
