@@ -1133,7 +1133,6 @@ NEXTROW:
     ''' "([T].[A]*2)". Any other field comes back as the plain reference, e.g. "[T].[X]".
     ''' </summary>
     Public Function GetDependancySQL(ByVal tableName As String, ByVal fieldName As String) As String
-        Dim rgx As New Regex("\[(?<Table>\w+)\]\.\[(?<Field>\w+)\]")
         Dim d As DependancyObject
 
         If mLocalDependancies IsNot Nothing Then
