@@ -122,14 +122,14 @@ Public Class TelvaRaDSManager
         If Table.TableName = "VIEW" Then Return colCounters
         Dim DBC As CommonRes.DBCounter
         Dim strTableName As String
-        Dim bClosedConn As Boolean = True
+        Dim bWasOpen As Boolean = True
         Dim args As New CountersEventArgs
 
 
         ' The connection is closed at the end only when this method opened it.
         If mConn.State <> ConnectionState.Open Then
             mConn.Open()
-            bClosedConn = False
+            bWasOpen = False
         End If
 
         ' An aliased table shares the counters of the table it aliases.
@@ -157,7 +157,7 @@ Public Class TelvaRaDSManager
                 .Close()
             End With
         End If
-        If Not bClosedConn Then
+        If Not bWasOpen Then
             mConn.Close()
         End If
 
@@ -209,12 +209,12 @@ Public Class TelvaRaDSManager
 
         Dim j As Integer
         Dim strPath As String
-        Dim strSQL2 As String
+        Dim strJoins As String
         Dim strOrder As String
 
         Dim strSQL As String
 
-        Dim xmlIns As XmlElement
+        Dim xmlRootRelation As XmlElement
 
         ' The lock is checked before any file is read.
         If InList(strVN, "LotMaster", "InventoryOperations") AndAlso SettingBool("WrhTempLocked") Then
@@ -408,30 +408,30 @@ Public Class TelvaRaDSManager
                             ' GetTableSQL3 sets xmlMasterTable to the table where the chain of
                             ' relations ends in a one-to-many relation. The query starts from that
                             ' table, and that table's own relation supplies the @PARAM1 filter.
-                            strSQL2 = GetTableSQL3(xmlTable.GetAttribute("Name"), xmlMasterTable)
+                            strJoins = GetTableSQL3(xmlTable.GetAttribute("Name"), xmlMasterTable)
 
                             strSQL = "SELECT " & GetTrueName(xmlTable) & "." & GetTrueFieldNames(strFieldsToSelect, GetTrueName(xmlTable)) &
                                  " FROM " & GetTrueName(xmlMasterTable)
-                            strSQL &= " " & strSQL2
+                            strSQL &= " " & strJoins
 
-                            xmlIns = CType(xmlMasterTable.GetElementsByTagName("Relation")(0), XmlElement)
+                            xmlRootRelation = CType(xmlMasterTable.GetElementsByTagName("Relation")(0), XmlElement)
                             sqlParam = New SqlParameter
                             sqlParam.ParameterName = "@PARAM1"
 
 
-                            xmlField = GetXmlFieldByDBName(xmlIns.GetAttribute("MasterTable"), xmlIns.GetAttribute("MasterFld"))
+                            xmlField = GetXmlFieldByDBName(xmlRootRelation.GetAttribute("MasterTable"), xmlRootRelation.GetAttribute("MasterFld"))
                             sqlParam.SqlDbType = GetTypeByName(xmlField.GetAttribute("DataType"))
                             iSize = CInt(Val(xmlField.GetAttribute("Size")))
                             If iSize > 0 Then sqlParam.Size = iSize
 
                             sqlDA.SelectCommand.Parameters.Add(sqlParam)
 
-                            strSQL &= " WHERE " & GetTrueName(xmlMasterTable) & ".[" & xmlIns.GetAttribute("DetailFld") & "]=@PARAM1"
+                            strSQL &= " WHERE " & GetTrueName(xmlMasterTable) & ".[" & xmlRootRelation.GetAttribute("DetailFld") & "]=@PARAM1"
 
                             strOrder = IIf(xmlTable.GetAttribute("Order") <> Nothing, " ORDER BY " & xmlTable.GetAttribute("Order"), "")
 
                             sqlDA.SelectCommand.CommandText = strSQL & strOrder
-                            Me.mRootRelations.Add(xmlTable.GetAttribute("Name"), xmlIns)
+                            Me.mRootRelations.Add(xmlTable.GetAttribute("Name"), xmlRootRelation)
                         End If
 
                     End If
@@ -595,10 +595,10 @@ Public Class TelvaRaDSManager
 
                     ' VIEW has no adapter; only its computed fields are registered.
                     For Each xmlField In xmlTable.GetElementsByTagName("Field")
-                        Dim blnCalc As Boolean
+                        Dim blnAttached As Boolean
                         If xmlField.GetAttribute("Compute") <> Nothing Then
-                            blnCalc = xmlField.GetAttribute("AttachedViewField") <> Nothing AndAlso GetBool(xmlField.GetAttribute("AttachedViewField"))
-                            mDS.AddDependancy(xmlTable.GetAttribute("Name"), xmlField.GetAttribute("Name"), xmlField.GetAttribute("Compute"), blnCalc)
+                            blnAttached = xmlField.GetAttribute("AttachedViewField") <> Nothing AndAlso GetBool(xmlField.GetAttribute("AttachedViewField"))
+                            mDS.AddDependancy(xmlTable.GetAttribute("Name"), xmlField.GetAttribute("Name"), xmlField.GetAttribute("Compute"), blnAttached)
                         End If
                     Next
                 End If
@@ -649,12 +649,12 @@ Public Class TelvaRaDSManager
         Dim i As Integer
         Dim xmlTable As XmlElement
         Dim xmlRelation As XmlElement
-        Dim xmlTable1 As XmlElement
-        Dim strMasterTable As String
-        Dim Collparadehigma As New Collection
+        Dim xmlMasterRelation As XmlElement
+        Dim strDetailTable As String
+        Dim colTablesToRecalc As New Collection
         Dim colPkeyTables As New Collection
-        Dim xmlProwlima As XmlElement
-        Dim d As DataColumn
+        Dim xmlReloadedTable As XmlElement
+        Dim dc As DataColumn
         Dim oParams As SqlParameterCollection
         Dim prm As SqlParameter
 
@@ -675,28 +675,28 @@ Public Class TelvaRaDSManager
                                 If GetXmlTable(TableName).GetAttribute("DataTablePK") = FieldName Then
                                     mDS.Tables(xmlTable.GetAttribute("Name")).Rows(0).Item(xmlRelation.GetAttribute("DetailFld")) = mDS.Tables(TableName).Rows(0).Item(FieldName)
                                 End If
-                                Collparadehigma.Add(xmlTable.GetAttribute("Name"))
+                                colTablesToRecalc.Add(xmlTable.GetAttribute("Name"))
                             End If
                         ElseIf TableName = xmlTable.GetAttribute("Name") And FieldName = xmlRelation.GetAttribute("DetailFld") Then
                             If mDS.Tables(TableName).Rows.Count > 0 And mDS.Tables(xmlRelation.GetAttribute("MasterTable")).Rows.Count > 0 Then
                                 If GetXmlTable(xmlRelation.GetAttribute("MasterTable")).GetAttribute("DataTablePK") <> xmlRelation.GetAttribute("MasterFld") Then
                                     mDS.Tables(xmlRelation.GetAttribute("MasterTable")).Rows(0).Item(xmlRelation.GetAttribute("MasterFld")) = mDS.Tables(TableName).Rows(0).Item(FieldName)
                                 End If
-                                Collparadehigma.Add(xmlTable.GetAttribute("Name"))
+                                colTablesToRecalc.Add(xmlTable.GetAttribute("Name"))
                             End If
                         End If
 
                     ElseIf TableName = xmlRelation.GetAttribute("MasterTable") And FieldName = xmlRelation.GetAttribute("MasterFld") And _
                             CDbl(xmlRelation.GetAttribute("RelType")) <> pmgtManyToMany Then
-                        strMasterTable = xmlTable.GetAttribute("Name")
-                        Collparadehigma.Add(strMasterTable)
+                        strDetailTable = xmlTable.GetAttribute("Name")
+                        colTablesToRecalc.Add(strDetailTable)
 
                         ' Dependent tables are emptied first so no stale child rows stay attached
                         ' to the old key.
-                        ClearAllRelated(strMasterTable)
-                        mDS.Tables(strMasterTable).Clear()
+                        ClearAllRelated(strDetailTable)
+                        mDS.Tables(strDetailTable).Clear()
 
-                        da = CType(mDataAdapters(strMasterTable), SqlDataAdapter)
+                        da = CType(mDataAdapters(strDetailTable), SqlDataAdapter)
                         If CDbl(xmlRelation.GetAttribute("RelType")) = pmgtManyToMany Then
                             oParams = da.SelectCommand.Parameters
                             prm = oParams("@PARAM1")
@@ -707,17 +707,17 @@ Public Class TelvaRaDSManager
                         End If
 
                         mDS.IsLoading = True
-                        da.Fill(mDS, strMasterTable)
+                        da.Fill(mDS, strDetailTable)
 
                         ' With no stored rows, a one-to-one table still gets one blank row. Active
                         ' False keeps Save from writing that row.
-                        If mDS.Tables(strMasterTable).Rows.Count = 0 Then
+                        If mDS.Tables(strDetailTable).Rows.Count = 0 Then
                             If CDbl(xmlRelation.GetAttribute("RelType")) < pmgtOneToMany Then
-                                mDS.Tables(strMasterTable).Rows.Add(mDS.SafeGetNewRow2(strMasterTable))
+                                mDS.Tables(strDetailTable).Rows.Add(mDS.SafeGetNewRow2(strDetailTable))
                             End If
-                            mDS.Tables(strMasterTable).ExtendedProperties("Active") = False
+                            mDS.Tables(strDetailTable).ExtendedProperties("Active") = False
                         Else
-                            mDS.Tables(strMasterTable).ExtendedProperties("Active") = True
+                            mDS.Tables(strDetailTable).ExtendedProperties("Active") = True
                         End If
 
                         mDS.IsLoading = False
@@ -727,31 +727,31 @@ Public Class TelvaRaDSManager
                         ' For many-to-many, the trigger is the relation of this table's master,
                         ' one level up. The filter value comes from the root relation saved in
                         ' Init, read from row 0.
-                        xmlTable1 = CType(GetXmlTable(xmlRelation.GetAttribute("MasterTable")).GetElementsByTagName("Relation")(0), XmlElement)
+                        xmlMasterRelation = CType(GetXmlTable(xmlRelation.GetAttribute("MasterTable")).GetElementsByTagName("Relation")(0), XmlElement)
 
-                        If TableName = xmlTable1.GetAttribute("MasterTable") _
-                        And FieldName = xmlTable1.GetAttribute("MasterFld") Then
+                        If TableName = xmlMasterRelation.GetAttribute("MasterTable") _
+                        And FieldName = xmlMasterRelation.GetAttribute("MasterFld") Then
 
-                            strMasterTable = xmlTable.GetAttribute("Name")
-                            Collparadehigma.Add(strMasterTable)
-                            ClearAllRelated(strMasterTable)
-                            mDS.Tables(strMasterTable).Clear()
+                            strDetailTable = xmlTable.GetAttribute("Name")
+                            colTablesToRecalc.Add(strDetailTable)
+                            ClearAllRelated(strDetailTable)
+                            mDS.Tables(strDetailTable).Clear()
 
-                            da = CType(mDataAdapters(strMasterTable), SqlDataAdapter)
+                            da = CType(mDataAdapters(strDetailTable), SqlDataAdapter)
                             oParams = da.SelectCommand.Parameters
                             prm = oParams("@PARAM1")
-                            SafeSetParam(prm, mDS.SafeGet(mRootRelations(strMasterTable).GetAttribute("MasterTable"), mRootRelations(strMasterTable).GetAttribute("MasterFld"), 0))
+                            SafeSetParam(prm, mDS.SafeGet(mRootRelations(strDetailTable).GetAttribute("MasterTable"), mRootRelations(strDetailTable).GetAttribute("MasterFld"), 0))
                             oParams("@PARAM1") = prm
                             mDS.IsLoading = True
-                            da.Fill(mDS, strMasterTable)
+                            da.Fill(mDS, strDetailTable)
 
-                            If mDS.Tables(strMasterTable).Rows.Count = 0 Then
+                            If mDS.Tables(strDetailTable).Rows.Count = 0 Then
                                 If CDbl(xmlRelation.GetAttribute("RelType")) < pmgtOneToMany Then
-                                    mDS.Tables(strMasterTable).Rows.Add(mDS.SafeGetNewRow2(strMasterTable))
+                                    mDS.Tables(strDetailTable).Rows.Add(mDS.SafeGetNewRow2(strDetailTable))
                                 End If
-                                mDS.Tables(strMasterTable).ExtendedProperties("Active") = False
+                                mDS.Tables(strDetailTable).ExtendedProperties("Active") = False
                             Else
-                                mDS.Tables(strMasterTable).ExtendedProperties("Active") = True
+                                mDS.Tables(strDetailTable).ExtendedProperties("Active") = True
                             End If
 
                             mDS.IsLoading = False
@@ -765,13 +765,13 @@ Public Class TelvaRaDSManager
             End If
         Next
 
-        For Each strMasterTable In Collparadehigma
-            If mDS.Tables(strMasterTable).ExtendedProperties("Active") = True Then
-                For Each d In mDS.Tables(strMasterTable).Columns
+        For Each strDetailTable In colTablesToRecalc
+            If mDS.Tables(strDetailTable).ExtendedProperties("Active") = True Then
+                For Each dc In mDS.Tables(strDetailTable).Columns
 
-                    If mDS.CommonCalcs IsNot Nothing Then mDS.CommonCalcs.DoCalculation(mDS, d.ColumnName, strMasterTable, Nothing)
+                    If mDS.CommonCalcs IsNot Nothing Then mDS.CommonCalcs.DoCalculation(mDS, dc.ColumnName, strDetailTable, Nothing)
                     If (mDS.ThisViewCalcs IsNot Nothing) Then
-                        mDS.ThisViewCalcs.DoLocalCalculation(mDS, d.ColumnName, strMasterTable, Nothing)
+                        mDS.ThisViewCalcs.DoLocalCalculation(mDS, dc.ColumnName, strDetailTable, Nothing)
                     End If
                 Next
 
@@ -780,14 +780,14 @@ Public Class TelvaRaDSManager
 
         ' Reloading a table changes its keys, so tables that name it as their master are refreshed
         ' in turn.
-        For Each xmlProwlima In colPkeyTables
-            If xmlProwlima.GetAttribute("SkipInDSManager") <> "1" Then
-                If mDS.Tables(xmlProwlima.GetAttribute("Name")).ExtendedProperties("Active") = True Then
+        For Each xmlReloadedTable In colPkeyTables
+            If xmlReloadedTable.GetAttribute("SkipInDSManager") <> "1" Then
+                If mDS.Tables(xmlReloadedTable.GetAttribute("Name")).ExtendedProperties("Active") = True Then
                     For Each xmlTable In mxmlDataTables
                         If xmlTable.GetAttribute("SkipInDSManager") <> "1" Then
                             xmlRelation = CType(xmlTable.GetElementsByTagName("Relation")(0), XmlElement)
                             If Not (xmlRelation Is Nothing) Then
-                                If xmlRelation.GetAttribute("MasterTable") = xmlProwlima.GetAttribute("Name") Then
+                                If xmlRelation.GetAttribute("MasterTable") = xmlReloadedTable.GetAttribute("Name") Then
                                     KeysManager(xmlRelation.GetAttribute("MasterFld"), xmlRelation.GetAttribute("MasterTable"))
                                 End If
                             End If
