@@ -811,8 +811,8 @@ Public Class TelvaRaDSManager
         Dim xmlTable As XmlElement
         Dim xmlDetTable As XmlElement
         Dim sqlDA As SqlDataAdapter
-        Dim xmlRow As XmlElement
-        Dim xmlPrevRel As XmlElement
+        Dim xmlField As XmlElement
+        Dim xmlRelation As XmlElement
         Dim strLParentKey() As String
         Dim strLChildKey() As String
         Dim lParent(), lChild() As DataColumn
@@ -850,29 +850,29 @@ Public Class TelvaRaDSManager
                 If strTable <> "VIEW" Then
                     sqlDA = CType(mDataAdapters(strTable), SqlDataAdapter)
 
-                    xmlPrevRel = CType(xmlDetTable.GetElementsByTagName("Relation").Item(0), XmlElement)
+                    xmlRelation = CType(xmlDetTable.GetElementsByTagName("Relation").Item(0), XmlElement)
 
 
                     ' Details read their key from row 0 of their MasterTable, so every table must
                     ' come after its master in the data model.
-                    If CDbl(xmlPrevRel.GetAttribute("RelType")) <= pmgtOneToMany Then
+                    If CDbl(xmlRelation.GetAttribute("RelType")) <= pmgtOneToMany Then
                         If Not blnEmptyRecord Then
 
                             oParams = sqlDA.SelectCommand.Parameters
                             prm = oParams("@PARAM1")
-                            Me.SafeSetParam(prm, mDS.Tables(xmlPrevRel.GetAttribute("MasterTable")).Rows(0).Item(xmlPrevRel.GetAttribute("MasterFld")))
+                            Me.SafeSetParam(prm, mDS.Tables(xmlRelation.GetAttribute("MasterTable")).Rows(0).Item(xmlRelation.GetAttribute("MasterFld")))
                             oParams("@PARAM1") = prm
 
                         Else
                             sqlDA.SelectCommand.Parameters("@PARAM1").Value = DBNull.Value
                         End If
-                        AddMasterFieldParams(sqlDA.SelectCommand, xmlPrevRel.GetAttribute("MasterTable"))
-                    ElseIf CDbl(xmlPrevRel.GetAttribute("RelType")) > pmgtOneToMany And Not blnEmptyRecord Then
+                        AddMasterFieldParams(sqlDA.SelectCommand, xmlRelation.GetAttribute("MasterTable"))
+                    ElseIf CDbl(xmlRelation.GetAttribute("RelType")) > pmgtOneToMany And Not blnEmptyRecord Then
                         oParams = sqlDA.SelectCommand.Parameters
                         prm = oParams("@PARAM1")
                         ' Many-to-many tables reuse the @PARAM1 value already set on their
                         ' master's adapter, so that master must be loaded earlier in this pass.
-                        Me.SafeSetParam(prm, mDataAdapters.Item(xmlPrevRel.GetAttribute("MasterTable")).SelectCommand.Parameters.Item("@PARAM1").Value)
+                        Me.SafeSetParam(prm, mDataAdapters.Item(xmlRelation.GetAttribute("MasterTable")).SelectCommand.Parameters.Item("@PARAM1").Value)
                         oParams("@PARAM1") = prm
 
                     ElseIf blnEmptyRecord Then
@@ -894,16 +894,16 @@ Public Class TelvaRaDSManager
                     ' detail table is saved. The relation is added only on the first call, only
                     ' for updatable tables with RelType up to pmgtOneToMany, and only when the
                     ' master's key field is marked AutoIncrement.
-                    If IsTableKeyAutoIncrement(Me.xmlDataTables, GetTableNameNoOwner(xmlPrevRel.GetAttribute("MasterTable"))) Then
+                    If IsTableKeyAutoIncrement(Me.xmlDataTables, GetTableNameNoOwner(xmlRelation.GetAttribute("MasterTable"))) Then
                         If IsFirstCall AndAlso
-                         CDbl(xmlPrevRel.GetAttribute("RelType")) <= pmgtOneToMany AndAlso
+                         CDbl(xmlRelation.GetAttribute("RelType")) <= pmgtOneToMany AndAlso
                          xmlDetTable.GetAttribute("Updatable") <> Nothing AndAlso
                          xmlDetTable.GetAttribute("Updatable").ToLower = "true" Then
-                            Dim relationName As String = $"{GetTableNameNoOwner(xmlPrevRel.GetAttribute("MasterTable"))}To{GetTableNameNoOwner(strTable)}"
+                            Dim relationName As String = $"{GetTableNameNoOwner(xmlRelation.GetAttribute("MasterTable"))}To{GetTableNameNoOwner(strTable)}"
                             If Not mDS.Relations.Contains(relationName) Then
                                 mDS.Relations.Add(relationName,
-                                        mDS.Tables(xmlPrevRel.GetAttribute("MasterTable")).Columns(xmlPrevRel.GetAttribute("MasterFld")),
-                                        mDS.Tables(strTable).Columns(xmlPrevRel.GetAttribute("DetailFld")), True)
+                                        mDS.Tables(xmlRelation.GetAttribute("MasterTable")).Columns(xmlRelation.GetAttribute("MasterFld")),
+                                        mDS.Tables(strTable).Columns(xmlRelation.GetAttribute("DetailFld")), True)
                             End If
 
                         End If
@@ -913,7 +913,7 @@ Public Class TelvaRaDSManager
                     If Not mDS.Tables(strTable).ExtendedProperties.Contains("Counters") Then mDS.Tables(strTable).ExtendedProperties.Add("Counters", Nothing)
 
                     If mDS.Tables(strTable).Rows.Count = 0 Then
-                        If CDbl(xmlPrevRel.GetAttribute("RelType")) < pmgtOneToMany Then
+                        If CDbl(xmlRelation.GetAttribute("RelType")) < pmgtOneToMany Then
                             mDS.Tables(strTable).Rows.Add(mDS.SafeGetNewRow2(strTable))
                         End If
                         mDS.Tables(strTable).ExtendedProperties("Active") = False
@@ -923,32 +923,32 @@ Public Class TelvaRaDSManager
 
                     ' Attached view fields are not selected, so their columns are added here for
                     ' one-to-many and many-to-many tables.
-                    If CDbl(xmlPrevRel.GetAttribute("RelType")) >= pmgtOneToMany And IsFirstCall Then
+                    If CDbl(xmlRelation.GetAttribute("RelType")) >= pmgtOneToMany And IsFirstCall Then
 
-                        For Each xmlRow In xmlDetTable.GetElementsByTagName("Field")
-                            If Not (xmlRow.GetAttributeNode("AttachedViewField") Is Nothing) AndAlso CBool(xmlRow.GetAttributeNode("AttachedViewField").Value) Then
-                                If Not mDS.Tables(strTable).Columns.Contains(xmlRow.GetAttribute("Name")) Then
-                                    mDS.Tables(strTable).Columns.Add(xmlRow.GetAttribute("Name"), SqlToSystemType(xmlRow.GetAttribute("DataType")))
+                        For Each xmlField In xmlDetTable.GetElementsByTagName("Field")
+                            If Not (xmlField.GetAttributeNode("AttachedViewField") Is Nothing) AndAlso CBool(xmlField.GetAttributeNode("AttachedViewField").Value) Then
+                                If Not mDS.Tables(strTable).Columns.Contains(xmlField.GetAttribute("Name")) Then
+                                    mDS.Tables(strTable).Columns.Add(xmlField.GetAttribute("Name"), SqlToSystemType(xmlField.GetAttribute("DataType")))
                                 End If
                             End If
                         Next
 
                         ' Composite keys are comma-separated and paired by position. DetailFld
                         ' needs at least as many entries as MasterFld.
-                        If CDbl(xmlPrevRel.GetAttribute("RelType")) = pmgtManyToMany Then
-                            strLParentKey = xmlPrevRel.GetAttribute("MasterFld").Split(CChar(","))
-                            strLChildKey = xmlPrevRel.GetAttribute("DetailFld").Split(CChar(","))
+                        If CDbl(xmlRelation.GetAttribute("RelType")) = pmgtManyToMany Then
+                            strLParentKey = xmlRelation.GetAttribute("MasterFld").Split(CChar(","))
+                            strLChildKey = xmlRelation.GetAttribute("DetailFld").Split(CChar(","))
                             ReDim lParent(strLParentKey.Length - 1)
                             ReDim lChild(strLParentKey.Length - 1)
 
                             Dim iCols As Integer
                             For iCols = 0 To strLParentKey.Length - 1
-                                lParent(iCols) = mDS.Tables(xmlPrevRel.GetAttribute("MasterTable")).Columns(strLParentKey(iCols))
+                                lParent(iCols) = mDS.Tables(xmlRelation.GetAttribute("MasterTable")).Columns(strLParentKey(iCols))
                                 lChild(iCols) = mDS.Tables(strTable).Columns(strLChildKey(iCols))
                             Next
 
 
-                            mDS.Relations.Add(GetTableNameNoOwner(xmlPrevRel.GetAttribute("MasterTable")) & "To" & GetTableNameNoOwner(strTable), lParent, lChild, True)
+                            mDS.Relations.Add(GetTableNameNoOwner(xmlRelation.GetAttribute("MasterTable")) & "To" & GetTableNameNoOwner(strTable), lParent, lChild, True)
                             mDS.Relations(mDS.Relations.Count - 1).Nested = True
                         End If
 
@@ -958,8 +958,8 @@ Public Class TelvaRaDSManager
                     ' row to it.
                     If mDS.Tables("VIEW") Is Nothing Then
                         mDS.Tables.Add(strTable)
-                        For Each xmlRow In xmlDetTable.GetElementsByTagName("Field")
-                            mDS.Tables(strTable).Columns.Add(xmlRow.GetAttribute("Name"), SqlToSystemType(xmlRow.GetAttribute("DataType")))
+                        For Each xmlField In xmlDetTable.GetElementsByTagName("Field")
+                            mDS.Tables(strTable).Columns.Add(xmlField.GetAttribute("Name"), SqlToSystemType(xmlField.GetAttribute("DataType")))
                         Next
                     End If
                     mDS.Tables(strTable).Rows.Add(mDS.Tables(strTable).NewRow)
@@ -1031,23 +1031,23 @@ Public Class TelvaRaDSManager
         Dim fieldType As String
         Dim CompanyVal As String = SettingStr("Company").ToLower
 
-        For Each dataTables As XElement In dm.Elements("DataTable")
-            dt = New DataTable(CStr(dataTables.Attribute("Name")))
+        For Each xTable As XElement In dm.Elements("DataTable")
+            dt = New DataTable(CStr(xTable.Attribute("Name")))
 
-            For Each fields As XElement In dataTables.Elements("Field")
-                If fields.Attribute("ForCompany") Is Nothing OrElse fields.Attribute("ForCompany").Value.ToLower.Contains(CompanyVal) Then
-                    fieldType = fields.Attribute("DataType").Value
+            For Each xField As XElement In xTable.Elements("Field")
+                If xField.Attribute("ForCompany") Is Nothing OrElse xField.Attribute("ForCompany").Value.ToLower.Contains(CompanyVal) Then
+                    fieldType = xField.Attribute("DataType").Value
                     Select Case fieldType
                         Case "int"
-                            dt.Columns.Add(fields.Attribute("Name").Value, GetType(Integer))
+                            dt.Columns.Add(xField.Attribute("Name").Value, GetType(Integer))
                         Case "bigint"
-                            dt.Columns.Add(fields.Attribute("Name").Value, GetType(Long))
+                            dt.Columns.Add(xField.Attribute("Name").Value, GetType(Long))
                         Case "varchar"
-                            dt.Columns.Add(fields.Attribute("Name").Value, GetType(String))
+                            dt.Columns.Add(xField.Attribute("Name").Value, GetType(String))
                         Case "float", "double"
-                            dt.Columns.Add(fields.Attribute("Name").Value, GetType(Double))
+                            dt.Columns.Add(xField.Attribute("Name").Value, GetType(Double))
                         Case "datetime"
-                            dt.Columns.Add(fields.Attribute("Name").Value, GetType(DateTime))
+                            dt.Columns.Add(xField.Attribute("Name").Value, GetType(DateTime))
                     End Select
                 End If
             Next
@@ -1253,7 +1253,7 @@ Public Class TelvaRaDSManager
 
         mDS.DataSetMode = TelvaRaDataSet.TelvaRaDataSetModes.DataSetModeInsert
         Dim dr As DataRow
-        Dim xmlTable, xmlIns As XmlElement
+        Dim xmlTable, xmlRelation As XmlElement
 
         For Each xmlTable In mxmlDataTables
             If xmlTable.GetAttribute("SkipInDSManager") <> "1" Then
@@ -1265,13 +1265,13 @@ Public Class TelvaRaDSManager
                     mDS.Tables(xmlTable.GetAttribute("Name")).Rows.Add(dr)
 
                 Else
-                    xmlIns = CType(xmlTable.GetElementsByTagName("Relation")(0), XmlElement)
+                    xmlRelation = CType(xmlTable.GetElementsByTagName("Relation")(0), XmlElement)
 
                     If xmlTable.GetAttribute("Name") = "VIEW" Then
                         dr = mDS.Tables(xmlTable.GetAttribute("Name")).NewRow
                         mDS.Tables(xmlTable.GetAttribute("Name")).Rows.Add(dr)
-                    ElseIf Val(xmlIns.GetAttribute("RelType")) < pmgtOneToMany Then
-                        If Val(xmlIns.GetAttribute("RelType")) = pmgtOneToOneIns Then
+                    ElseIf Val(xmlRelation.GetAttribute("RelType")) < pmgtOneToMany Then
+                        If Val(xmlRelation.GetAttribute("RelType")) = pmgtOneToOneIns Then
                             If mDS.Tables(xmlTable.GetAttribute("Name")).Rows.Count > 0 Then
                                 mDS.Tables(xmlTable.GetAttribute("Name")).Rows.Clear()
                             End If
@@ -1383,7 +1383,7 @@ Public Class TelvaRaDSManager
         Dim xmlRel As XmlElement
 
         Dim strMasterTable As String
-        Dim sParentTable As String
+        Dim strDetailTable As String
 
         Dim strLParentKey() As String
         Dim strLChildKey() As String
@@ -1396,7 +1396,7 @@ Public Class TelvaRaDSManager
             xmlRel = CType(xmlDetTable.GetElementsByTagName("Relation")(0), XmlElement)
 
             strMasterTable = xmlRel.GetAttribute("MasterTable")
-            sParentTable = GetTrueName(xmlDetTable)
+            strDetailTable = GetTrueName(xmlDetTable)
 
             xmlFirstParent = GetXmlTable(strMasterTable)
 
@@ -1404,13 +1404,13 @@ Public Class TelvaRaDSManager
                 xmlFirstParent = xmlDetTable
                 Return SQLstr
             Else
-                SQL = " JOIN " & sParentTable & " ON "
+                SQL = " JOIN " & strDetailTable & " ON "
                 strLParentKey = xmlRel.GetAttribute("MasterFld").Split(CChar(","))
                 strLChildKey = xmlRel.GetAttribute("DetailFld").Split(CChar(","))
 
                 For i = 0 To strLChildKey.Length - 1
                     SQL &= strMasterTable & ".[" & strLParentKey(i) &
-                             "]=" & sParentTable & ".[" & strLChildKey(i) & "] AND "
+                             "]=" & strDetailTable & ".[" & strLChildKey(i) & "] AND "
                 Next
 
                 ' Drops the trailing "AND " (four characters), leaving the space.
@@ -1488,8 +1488,8 @@ Public Class TelvaRaDSManager
     ''' <summary>
     ''' Types not listed become String.
     ''' </summary>
-    Private Function SqlToSystemType(ByVal s As String) As Type
-        Select Case LCase(s)
+    Private Function SqlToSystemType(ByVal strType As String) As Type
+        Select Case LCase(strType)
             Case "bigint"
                 Return Type.GetType("System.Int64")
             Case "int", "smallint"
