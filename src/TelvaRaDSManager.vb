@@ -1060,7 +1060,7 @@ Public Class TelvaRaDSManager
             If xDT.Attribute("SkipInDSManager") Is Nothing OrElse xDT.Attribute("SkipInDSManager").Value <> "1" Then
                 SetDefaultValues(xDT)
                 If Not xDT.Attribute("AliasOf") Is Nothing Then
-                    Me.mDS.Tables(CStr(xDT.Attribute("Name").Value)).ExtendedProperties("AliasOf") = CStr(xDT.Attribute("AliasOf").Value)
+                    Me.mDS.Tables(xDT.Attribute("Name").Value).ExtendedProperties("AliasOf") = xDT.Attribute("AliasOf").Value
                 End If
             End If
         Next
@@ -1282,7 +1282,7 @@ Public Class TelvaRaDSManager
                         Else
 
                             If mDS.Tables(xmlTable.GetAttribute("Name")).Rows.Count = 0 Then
-                                mDS.Tables(xmlTable.GetAttribute("Name")).Rows.Add(mDS.SafeGetNewRow2(CStr(xmlTable.GetAttribute("Name"))))
+                                mDS.Tables(xmlTable.GetAttribute("Name")).Rows.Add(mDS.SafeGetNewRow2(xmlTable.GetAttribute("Name")))
                             End If
 
                             mDS.Tables(xmlTable.GetAttribute("Name")).ExtendedProperties("Active") = False
@@ -1377,7 +1377,7 @@ Public Class TelvaRaDSManager
     ''' B.[Id]=C.[BId] ", with C written as GetTrueName gives it, and xmlFirstParent is B.
     ''' </summary>
     Public Function GetTableSQL3(ByVal TableName As String, ByRef xmlFirstParent As XmlElement) As String
-        Dim SQLstr, SQL As String
+        Dim SQL As String
         Dim xmlDetTable As XmlElement
 
         Dim xmlRel As XmlElement
@@ -1402,7 +1402,7 @@ Public Class TelvaRaDSManager
 
             If CDbl(xmlRel.GetAttribute("RelType")) = pmgtOneToMany Then
                 xmlFirstParent = xmlDetTable
-                Return SQLstr
+                Return Nothing
             Else
                 SQL = " JOIN " & strDetailTable & " ON "
                 strLParentKey = xmlRel.GetAttribute("MasterFld").Split(CChar(","))
