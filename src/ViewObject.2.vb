@@ -145,38 +145,38 @@ Public Class ViewObject : Inherits DynamicObject : Implements IEnumerable
                         ' A missing RelType counts as 0 and gives a single-row child.
                         If elem.FirstChild.Attributes("RelType") IsNot Nothing Then relType = GetInt(elem.FirstChild.Attributes("RelType").Value)
 
-                        Dim whre As String
+                        Dim filter As String
                         Dim detailTable As DataTable = Manager.DS.Tables(binder.Name)
-                        Dim cell As ViewObject
+                        Dim vo As ViewObject
 
 
                         ' Builds a Select filter, e.g. OrderID=42, or Name='O''Brien' with quotes
                         ' doubled for string keys.
                         If relType = 2 Or relType = 3 Then
                             If detailTable.Columns(detailFld).DataType Is GetType(String) AndAlso Not DataRow.IsNull(masterFld) Then
-                                whre = String.Format("{0}='{1}'", detailFld, Convert.ToString(DataRow(masterFld)).Replace("'", "''"))
+                                filter = String.Format("{0}='{1}'", detailFld, Convert.ToString(DataRow(masterFld)).Replace("'", "''"))
                             Else
                                 'Проверка не NULL (NULL возможен при выборки через DataView)
                                 If Not DataRow.IsNull(masterFld) Then
-                                    whre = String.Format("{0}={1}", detailFld, DataRow(masterFld))
+                                    filter = String.Format("{0}={1}", detailFld, DataRow(masterFld))
                                 Else
                                     ' A null key gives an expression that matches nothing, so the
                                     ' result is an empty list.
-                                    whre = "1=0"
+                                    filter = "1=0"
                                 End If
                             End If
-                            cell = New ViewObject(Manager, detailTable)
-                            cell.DataRows = detailTable.Select(whre)
-                            cell.DataRow = cell.DataRows.FirstOrDefault()
+                            vo = New ViewObject(Manager, detailTable)
+                            vo.DataRows = detailTable.Select(filter)
+                            vo.DataRow = vo.DataRows.FirstOrDefault()
                             ' Kept so the child can reach back through the parent table's name.
-                            cell.ParentRow = DataRow
-                            result = cell
+                            vo.ParentRow = DataRow
+                            result = vo
                         Else
                             ' Wraps the first detail row, or no row when the detail table is
                             ' empty.
-                            cell = New ViewObject(Manager, detailTable)
-                            cell.ParentRow = DataRow
-                            result = cell
+                            vo = New ViewObject(Manager, detailTable)
+                            vo.ParentRow = DataRow
+                            result = vo
                         End If
 
                         Return True
@@ -196,16 +196,16 @@ Public Class ViewObject : Inherits DynamicObject : Implements IEnumerable
     ''' Only the first index is used, and the child keeps this object's parent row.
     ''' </summary>
     Public Overrides Function TryGetIndex(ByVal binder As System.Dynamic.GetIndexBinder, ByVal indexes() As Object, ByRef result As Object) As Boolean
-        Dim cell As ViewObject
+        Dim vo As ViewObject
         If DataRows IsNot Nothing Then
-            cell = New ViewObject(Manager, DataTable, DataRows(indexes(0)))
-            cell.ParentRow = ParentRow
-            result = cell
+            vo = New ViewObject(Manager, DataTable, DataRows(indexes(0)))
+            vo.ParentRow = ParentRow
+            result = vo
             Return True
         ElseIf DataTable IsNot Nothing Then
-            cell = New ViewObject(Manager, DataTable, DataTable.Rows(indexes(0)))
-            cell.ParentRow = ParentRow
-            result = cell
+            vo = New ViewObject(Manager, DataTable, DataTable.Rows(indexes(0)))
+            vo.ParentRow = ParentRow
+            result = vo
             Return True
         Else
             Return False
@@ -227,9 +227,9 @@ Public Class ViewObject : Inherits DynamicObject : Implements IEnumerable
             ' The row is added to the whole table; this object's filtered DataRows is not changed.
             Dim row As DataRow = DataTable.NewRow()
             DataTable.Rows.Add(row)
-            Dim cell As New ViewObject(Manager, DataTable, row)
-            cell.ParentRow = ParentRow
-            result = cell
+            Dim vo As New ViewObject(Manager, DataTable, row)
+            vo.ParentRow = ParentRow
+            result = vo
             Return True
         Else
             Return MyBase.TryInvokeMember(binder, args, result)
@@ -269,16 +269,16 @@ Public Class ViewObject : Inherits DynamicObject : Implements IEnumerable
         ''' </summary>
         Public ReadOnly Property Current() As Object Implements System.Collections.IEnumerator.Current
             Get
-                Dim cell As ViewObject
+                Dim vo As ViewObject
                 ' Only a DataRowCollection or a DataRow array is expected here.
                 If TypeOf _rows Is DataRowCollection Then
-                    cell = New ViewObject(_manager, _table, DirectCast(_rows, DataRowCollection)(_current))
+                    vo = New ViewObject(_manager, _table, DirectCast(_rows, DataRowCollection)(_current))
                 Else
-                    cell = New ViewObject(_manager, _table, DirectCast(_rows, DataRow())(_current))
+                    vo = New ViewObject(_manager, _table, DirectCast(_rows, DataRow())(_current))
                 End If
 
-                cell.ParentRow = _parentRow
-                Return cell
+                vo.ParentRow = _parentRow
+                Return vo
             End Get
         End Property
 

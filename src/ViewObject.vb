@@ -37,14 +37,14 @@ Public Class ViewObject
             Get
                 ' Each read builds a new wrapper carrying the parent row, so two reads of
                 ' Current are different objects.
-                Dim row As ViewObject
+                Dim vo As ViewObject
                 If TypeOf _rows Is DataRowCollection Then
-                    row = New ViewObject(_manager, _table, DirectCast(_rows, DataRowCollection)(_current))
+                    vo = New ViewObject(_manager, _table, DirectCast(_rows, DataRowCollection)(_current))
                 Else
-                    row = New ViewObject(_manager, _table, DirectCast(_rows, DataRow())(_current))
+                    vo = New ViewObject(_manager, _table, DirectCast(_rows, DataRow())(_current))
                 End If
-                row.ParentRow = _parentRow
-                Return row
+                vo.ParentRow = _parentRow
+                Return vo
             End Get
         End Property
 
