@@ -206,7 +206,7 @@ Public Class ViewObject
 
         If DataTable.Columns.Contains(binder.Name) Then
             If DataRow IsNot Nothing Then
-                ' Reads go through DataSet.SafeGet, while writes at 591 assign directly.
+                ' Reads go through DataSet.SafeGet, while writes in TrySetMember assign directly.
                 result = DataSet.SafeGet(binder.Name, DataRow)
                 Return True
             Else
