@@ -40,8 +40,6 @@ Public Class ModelCollection(Of T As {ModelItem, New})
     End Function
 
     Public Sub CopyTo(array() As T, arrayIndex As Integer) Implements ICollection(Of T).CopyTo
-        Dim lst As New List(Of T)
-
         ' Copies Count models starting at arrayIndex. For example, arrayIndex 2 and Count 3 fill
         ' array(2) through array(4).
         For i = arrayIndex To arrayIndex + Count - 1
@@ -131,20 +129,20 @@ Public Class ModelCollection(Of T As {ModelItem, New})
     Public Iterator Function GetEnumerator() As IEnumerator(Of T) Implements IEnumerable(Of T).GetEnumerator
         If DataTable IsNot Nothing Then
             For Each r As DataRow In DataTable.Rows
-                Dim d As New T
-                d.DataRow = r
-                Yield d
+                Dim model As New T
+                model.DataRow = r
+                Yield model
             Next
         ElseIf DataRows IsNot Nothing Then
             For Each r As DataRow In DataRows
-                Dim d As New T
-                d.DataRow = r
-                Yield d
+                Dim model As New T
+                model.DataRow = r
+                Yield model
             Next
         ElseIf DataRow IsNot Nothing Then
-            Dim d As New T
-            d.DataRow = DataRow
-            Yield d
+            Dim model As New T
+            model.DataRow = DataRow
+            Yield model
         End If
     End Function
 
@@ -154,20 +152,20 @@ Public Class ModelCollection(Of T As {ModelItem, New})
     Public Iterator Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
         If DataTable IsNot Nothing Then
             For Each r As DataRow In DataTable.Rows
-                Dim d As New T
-                d.DataRow = r
-                Yield d
+                Dim model As New T
+                model.DataRow = r
+                Yield model
             Next
         ElseIf DataRows IsNot Nothing Then
             For Each r As DataRow In DataRows
-                Dim d As New T
-                d.DataRow = r
-                Yield d
+                Dim model As New T
+                model.DataRow = r
+                Yield model
             Next
         ElseIf DataRow IsNot Nothing Then
-            Dim d As New T
-            d.DataRow = DataRow
-            Yield d
+            Dim model As New T
+            model.DataRow = DataRow
+            Yield model
         End If
     End Function
 End Class
