@@ -152,7 +152,7 @@ Public Class ViewObject : Inherits DynamicObject : Implements IEnumerable
 
                         ' Builds a Select filter, e.g. OrderID=42, or Name='O''Brien' with quotes
                         ' doubled for string keys.
-                        If relType = 2 Or relType = 3 Then
+                        If relType = TelvaRaDSManager.pmgtOneToMany Or relType = TelvaRaDSManager.pmgtManyToMany Then
                             If detailTable.Columns(detailFld).DataType Is GetType(String) AndAlso Not DataRow.IsNull(masterFld) Then
                                 filter = String.Format("{0}='{1}'", detailFld, Convert.ToString(DataRow(masterFld)).Replace("'", "''"))
                             Else

@@ -129,7 +129,7 @@ Public Class ViewObject
                         Dim dt As DataTable = Manager.DS.Tables(binder.Name)
                         ' Only RelType 2 and 3 give a filtered set of detail rows. Any other
                         ' value, or none, gives a view of row 0 of the related table.
-                        If relType = 2 Or relType = 3 Then
+                        If relType = TelvaRaDSManager.pmgtOneToMany Or relType = TelvaRaDSManager.pmgtManyToMany Then
                             If dt.Columns(detailFld).DataType Is GetType(String) AndAlso Not DataRow.IsNull(masterFld) Then
                                 ' Quotes are doubled for the Select expression, e.g. O'Hara
                                 ' becomes 'O''Hara'.

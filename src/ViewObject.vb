@@ -234,7 +234,7 @@ Public Class ViewObject
                     ' RelType 2 or 3 yields the filtered detail rows. A string key A'B gives
                     ' CODE='A''B', a number 5 gives ID=5, and a null key gives "1=0", an
                     ' empty set.
-                    If RelType = 2 Or RelType = 3 Then
+                    If RelType = TelvaRaDSManager.pmgtOneToMany Or RelType = TelvaRaDSManager.pmgtManyToMany Then
                         If DetailTable.Columns(detailColName).DataType Is GetType(String) AndAlso Not DataRow.IsNull(masterColName) Then
                             dtRowFilter = String.Format("{0}='{1}'", detailColName, DataRow(masterColName).ToString().Replace("'", "''"))
                         ElseIf Not DataRow.IsNull(masterColName) Then
