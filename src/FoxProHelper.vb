@@ -245,26 +245,26 @@ Public Class FoxProHelper
     ''' <param name="params">optional parameters</param>
     ''' <returns>value</returns>
     Public Function ExecuteScalar(ByVal odbc As String, ParamArray params() As Object) As Object Implements IDbHelper.ExecuteScalar
-        Dim con As Boolean
+        Dim connectionOpened As Boolean
 
         Try
             ' The connection is opened only if it was closed, and closed again only if this call
             ' opened it. Inside a transaction it therefore stays open.
-            con = OpenConnection()
+            connectionOpened = OpenConnection()
             PrepareSelectCommand(odbc, params)
             Return odbcSelectCommand.ExecuteScalar()
         Catch ex As Exception
             Throw ex
         Finally
-            If (con) Then CloseConnection()
+            If (connectionOpened) Then CloseConnection()
         End Try
     End Function
 
     Public Overloads Function ExecuteNonQuery(ByVal odbc As String, ParamArray params() As Object) As Integer Implements IDbHelper.ExecuteNonQuery
-        Dim con As Boolean
+        Dim connectionOpened As Boolean
 
         Try
-            con = OpenConnection()
+            connectionOpened = OpenConnection()
             ' Non-queries reuse the select command, so they share its 120-second timeout and
             ' replace its text and parameters.
             PrepareSelectCommand(odbc, params)
@@ -272,20 +272,20 @@ Public Class FoxProHelper
         Catch ex As Exception
             Throw ex
         Finally
-            If (con) Then CloseConnection()
+            If (connectionOpened) Then CloseConnection()
         End Try
     End Function
 
     Public Overloads Function ExecuteNonQuery(command As IDbCommand) As Integer Implements IDbHelper.ExecuteNonQuery
-        Dim con As Boolean
+        Dim connectionOpened As Boolean
 
         Try
-            con = OpenConnection()
+            connectionOpened = OpenConnection()
             Return command.ExecuteNonQuery()
         Catch ex As Exception
             Throw ex
         Finally
-            If (con) Then CloseConnection()
+            If (connectionOpened) Then CloseConnection()
         End Try
     End Function
 

@@ -329,16 +329,16 @@ Public Class MSSqlHelper
     ''' Returns Nothing when the query gives no rows, and DBNull when the first value is NULL.
     ''' </summary>
     Public Function ExecuteScalar(ByVal sql As String, ByVal ParamArray params() As Object) As Object
-        Dim isConn As Boolean
+        Dim connectionOpened As Boolean
         Try
 
-            isConn = OpenConnection()
+            connectionOpened = OpenConnection()
             PrepareSelectCommand(sql, params)
             Return sqlSelectCommand.ExecuteScalar()
         Catch ex As Exception
             Throw (ex)
         Finally
-            If isConn Then CloseConnection()
+            If connectionOpened Then CloseConnection()
         End Try
     End Function
     Private Batch As List(Of BatchCommand)
@@ -406,11 +406,11 @@ Public Class MSSqlHelper
     ''' <remarks>Batchi käskude jada täiedetud ja tühja. Seega ei pea
     ''' mustandiks läinud jada parast eraldi tyhendama</remarks>
     Public Sub ExecteBatch(ByVal callback As Action(Of Object, Object))
-        Dim isConn As Boolean
+        Dim connectionOpened As Boolean
         Dim i As Integer
         Try
             If Batch Is Nothing OrElse Batch.Count = 0 Then Return
-            isConn = OpenConnection()
+            connectionOpened = OpenConnection()
             ' All batched statements run in one round trip. Result set i is paired with Batch(i),
             ' so the pairing holds only if every statement returns exactly one result set.
             Dim reader = sqlBatchSelectCommand.ExecuteReader
@@ -429,7 +429,7 @@ Public Class MSSqlHelper
         Catch ex As Exception
             Throw ex
         Finally
-            If isConn Then CloseConnection()
+            If connectionOpened Then CloseConnection()
             ' This runs even after an error or the early Return, so a failed batch is never
             ' replayed by the next ExecteBatch.
             Batch = New List(Of BatchCommand)
@@ -443,11 +443,11 @@ Public Class MSSqlHelper
     ''' Reference is a DataRow. Other references still use up their result set.
     ''' </summary>
     Public Sub ExecteBatch(ByVal fieldToSet As String)
-        Dim isConn As Boolean
+        Dim connectionOpened As Boolean
         Dim i As Integer
         Try
             If Batch Is Nothing OrElse Batch.Count = 0 Then Return
-            isConn = OpenConnection()
+            connectionOpened = OpenConnection()
             Dim reader = sqlBatchSelectCommand.ExecuteReader
             Using reader
                 Do
@@ -463,7 +463,7 @@ Public Class MSSqlHelper
         Catch ex As Exception
             Throw ex
         Finally
-            If isConn Then CloseConnection()
+            If connectionOpened Then CloseConnection()
             Batch = New List(Of BatchCommand)
             sqlBatchSelectCommand.Parameters.Clear()
             sqlBatchSelectCommand.CommandType = CommandType.Text
@@ -471,21 +471,21 @@ Public Class MSSqlHelper
         End Try
     End Sub
     Public Function ExecuteNonQuery(ByVal sql As String, ByVal ParamArray params() As Object) As Integer
-        Dim isConn As Boolean
+        Dim connectionOpened As Boolean
         Try
-            isConn = OpenConnection()
+            connectionOpened = OpenConnection()
             PrepareSelectCommand(sql, params)
             Return sqlSelectCommand.ExecuteNonQuery()
         Catch ex As Exception
             Throw (ex)
         Finally
-            If isConn Then CloseConnection()
+            If connectionOpened Then CloseConnection()
         End Try
     End Function
     Public Function ExecuteNonQuery(ByVal command As SqlClient.SqlCommand) As Integer
-        Dim isConn As Boolean
+        Dim connectionOpened As Boolean
         Try
-            isConn = OpenConnection()
+            connectionOpened = OpenConnection()
             Dim res As Integer = command.ExecuteNonQuery
             ' Logged only after the command succeeds.
             InsertLogRow("qry", command)
@@ -493,7 +493,7 @@ Public Class MSSqlHelper
         Catch ex As Exception
             Throw (ex)
         Finally
-            If isConn Then CloseConnection()
+            If connectionOpened Then CloseConnection()
         End Try
     End Function
 

@@ -343,18 +343,18 @@ Public Class MSExcelHelper : Implements IDisposable
     ''' <param name="params">Ïàðàìåòðû êîìàíäû.</param>
     ''' <returns>Âîçâðàùàåò çíà÷åíèå åäèíñòâåííîãî ïîëÿ âîçâðàùàåìîãî êîìàíäîé.</returns>
     Public Function ExecuteScalar(ByVal oleDb As String, ByVal ParamArray params() As Object) As Object Implements IDbHelper.ExecuteScalar
-        Dim isConnectionOpen As Boolean
+        Dim connectionOpened As Boolean
 
         Try
             ' If the connection is already open, it is left open afterwards; it is closed only
             ' when this call opened it.
-            isConnectionOpen = OpenConnection()
+            connectionOpened = OpenConnection()
             PrepareSelectCommand(oleDb, params)
             Return oleDbSelectCommand.ExecuteScalar()
         Catch ex As Exception
             Throw (ex)
         Finally
-            If isConnectionOpen Then
+            If connectionOpened Then
                 CloseConnection()
             End If
         End Try
@@ -367,16 +367,16 @@ Public Class MSExcelHelper : Implements IDisposable
     ''' <param name="params">Ïàðàìåòðû êîìàíäû.</param>
     ''' <returns>Âîçâðàùàåò êîëè÷åñòâî çàòðîíóòûõ çàïèñåé.</returns>
     Public Function ExecuteNonQuery(ByVal oleDb As String, ByVal ParamArray params() As Object) As Integer Implements IDbHelper.ExecuteNonQuery
-        Dim isConnectionOpen As Boolean
+        Dim connectionOpened As Boolean
 
         Try
-            isConnectionOpen = OpenConnection()
+            connectionOpened = OpenConnection()
             PrepareSelectCommand(oleDb, params)
             Return oleDbSelectCommand.ExecuteNonQuery()
         Catch ex As Exception
             Throw ex
         Finally
-            If (isConnectionOpen) Then
+            If (connectionOpened) Then
                 CloseConnection()
             End If
         End Try
@@ -388,17 +388,17 @@ Public Class MSExcelHelper : Implements IDisposable
     ''' <param name="command">Êîìàíäà.</param>
     ''' <returns>Âîçâðàùàåò êîëè÷åñòâî çàòðîíóòûõ çàïèñåé.</returns>
     Public Function ExecuteNonQuery(ByVal command As IDbCommand) As Integer Implements IDbHelper.ExecuteNonQuery
-        Dim isConnectionOpen As Boolean
+        Dim connectionOpened As Boolean
 
         Try
             ' The command is run as given. It is not tied to this helper's connection or
             ' transaction, so the caller must set both up.
-            isConnectionOpen = OpenConnection()
+            connectionOpened = OpenConnection()
             Return command.ExecuteNonQuery()
         Catch ex As Exception
             Throw ex
         Finally
-            If (isConnectionOpen) Then
+            If (connectionOpened) Then
                 CloseConnection()
             End If
         End Try
@@ -424,12 +424,12 @@ Public Class MSExcelHelper : Implements IDisposable
     ''' <param name="sheetIndex"></param>
     ''' <returns></returns>
     Public Function LoadSheet(sheetIndex As Integer) As DataTable
-        Dim isConnectionOpen As Boolean
+        Dim connectionOpened As Boolean
 
         Try
             ' Keeping the connection open here lets the schema read and the sheet load below share
             ' a single open.
-            isConnectionOpen = OpenConnection()
+            connectionOpened = OpenConnection()
             Dim SheetData As New DataTable
             ' The index counts rows of the table schema rowset, starting at 0; an index at or past
             ' the row count throws.
@@ -443,7 +443,7 @@ Public Class MSExcelHelper : Implements IDisposable
         Catch ex As Exception
             Throw (ex)
         Finally
-            If isConnectionOpen Then
+            If connectionOpened Then
                 CloseConnection()
             End If
         End Try
@@ -455,10 +455,10 @@ Public Class MSExcelHelper : Implements IDisposable
     ''' <param name="sheetName"></param>
     ''' <returns></returns>
     Public Function LoadSheet(sheetName As String) As DataTable
-        Dim isConnectionOpen As Boolean
+        Dim connectionOpened As Boolean
 
         Try
-            isConnectionOpen = OpenConnection()
+            connectionOpened = OpenConnection()
             Dim SheetData As New DataTable
             Dim sheetIndex As Integer = -1
             Dim SchemaTable As DataTable = oleDbConnection.GetOleDbSchemaTable(Data.OleDb.OleDbSchemaGuid.Tables, New Object() {Nothing, Nothing, Nothing, "TABLE"})
@@ -477,7 +477,7 @@ Public Class MSExcelHelper : Implements IDisposable
         Catch ex As Exception
             Throw (ex)
         Finally
-            If isConnectionOpen Then
+            If connectionOpened Then
                 CloseConnection()
             End If
         End Try
@@ -488,16 +488,16 @@ Public Class MSExcelHelper : Implements IDisposable
     ''' </summary>
     ''' <returns></returns>
     Public Function GetTables() As DataTable
-        Dim isConnectionOpen As Boolean
+        Dim connectionOpened As Boolean
 
         Try
-            isConnectionOpen = OpenConnection()
+            connectionOpened = OpenConnection()
             ' The connection is closed again before the schema table is returned to the caller.
             GetTables = oleDbConnection.GetOleDbSchemaTable(Data.OleDb.OleDbSchemaGuid.Tables, New Object() {Nothing, Nothing, Nothing, "TABLE"})
         Catch ex As Exception
             Throw (ex)
         Finally
-            If isConnectionOpen Then
+            If connectionOpened Then
                 CloseConnection()
             End If
         End Try

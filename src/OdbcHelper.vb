@@ -247,10 +247,10 @@ Public Class OdbcHelper
     ''' this call opened it.
     ''' </summary>
     Public Function ExecuteScalar(ByVal odbc As String, ByVal ParamArray params() As Object) As Object Implements IDbHelper.ExecuteScalar
-        Dim connIsOpen As Boolean
+        Dim connectionOpened As Boolean
 
         Try
-            connIsOpen = OpenConnection()
+            connectionOpened = OpenConnection()
 
             PrepareSelectCommand(odbc, params)
 
@@ -258,17 +258,17 @@ Public Class OdbcHelper
         Catch ex As Exception
             Throw ex
         Finally
-            If connIsOpen Then
+            If connectionOpened Then
                 CloseConnection()
             End If
         End Try
     End Function
 
     Public Function ExecuteNonQuery(ByVal odbc As String, ByVal ParamArray params() As Object) As Integer Implements IDbHelper.ExecuteNonQuery
-        Dim connIsOpen As Boolean
+        Dim connectionOpened As Boolean
 
         Try
-            connIsOpen = OpenConnection()
+            connectionOpened = OpenConnection()
 
             PrepareSelectCommand(odbc, params)
 
@@ -276,7 +276,7 @@ Public Class OdbcHelper
         Catch ex As Exception
             Throw ex
         Finally
-            If connIsOpen Then
+            If connectionOpened Then
                 CloseConnection()
             End If
         End Try
@@ -287,16 +287,16 @@ Public Class OdbcHelper
     ''' only that connection is opened here.
     ''' </summary>
     Public Function ExecuteNonQuery(ByVal command As System.Data.IDbCommand) As Integer Implements IDbHelper.ExecuteNonQuery
-        Dim connIsOpen As Boolean
+        Dim connectionOpened As Boolean
 
         Try
-            connIsOpen = OpenConnection()
+            connectionOpened = OpenConnection()
 
             Return command.ExecuteNonQuery()
         Catch ex As Exception
             Throw ex
         Finally
-            If connIsOpen Then
+            If connectionOpened Then
                 CloseConnection()
             End If
         End Try
