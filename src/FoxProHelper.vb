@@ -20,7 +20,7 @@ Public Class FoxProHelper
     Private odbcDeleteCommand As OdbcCommand
 
     Private isMyConnection As Boolean = True
-    Private isConnectionOpen As Boolean = False
+    Private transactionOpenedConnection As Boolean = False
 
     Private Shared globalHelper As FoxProHelper
 
@@ -173,7 +173,7 @@ Public Class FoxProHelper
         Try
             ' The flag is cleared before closing, and close errors are swallowed, so callers never
             ' fail on cleanup.
-            isConnectionOpen = False
+            transactionOpenedConnection = False
             If (odbcConnection.State <> ConnectionState.Closed) Then
                 odbcConnection.Close()
             End If
@@ -185,7 +185,7 @@ Public Class FoxProHelper
     Public Function BeginTransaction() As IDbTransaction Implements IDbHelper.BeginTransaction
         ' This records whether the call opened the connection, so that Commit and Rollback close
         ' it only in that case and a connection the caller opened stays open.
-        isConnectionOpen = OpenConnection()
+        transactionOpenedConnection = OpenConnection()
         ' ReadUncommitted lets reads inside the transaction see uncommitted changes.
         odbcTransaction = odbcConnection.BeginTransaction(System.Data.IsolationLevel.ReadUncommitted)
         ' Every command on the connection must carry the pending transaction, otherwise executing
@@ -199,7 +199,7 @@ Public Class FoxProHelper
 
     Public Sub CommitTransaction() Implements IDbHelper.CommitTransaction
         odbcTransaction.Commit()
-        If (isConnectionOpen) Then
+        If (transactionOpenedConnection) Then
             CloseConnection()
         End If
     End Sub
@@ -211,7 +211,7 @@ Public Class FoxProHelper
         Catch
 
         Finally
-            If (isConnectionOpen) Then
+            If (transactionOpenedConnection) Then
                 CloseConnection()
             End If
         End Try

@@ -49,7 +49,7 @@ Public Class MSAccessHelper
     ''' <summary>
     ''' Indicate if connection needs to be closed by this component after each method
     ''' </summary>
-    Private mIsConnectionOpen As Boolean = False
+    Private mTransactionOpenedConnection As Boolean = False
     ''' <summary>
     ''' Autonumber (autoincrement) field
     ''' </summary>
@@ -274,7 +274,7 @@ Public Class MSAccessHelper
         ' never told whether Close succeeded.
         Try
             ' Indicate that next command will open connection
-            mIsConnectionOpen = False
+            mTransactionOpenedConnection = False
             ' Close connection only if it is not closed
             If mConnection.State <> ConnectionState.Closed Then
                 mConnection.Close()
@@ -294,7 +294,7 @@ Public Class MSAccessHelper
     ''' </summary>
     Function BeginTransaction() As System.Data.IDbTransaction Implements IDbHelper.BeginTransaction
         ' Indicate that next command will open connection (and close it)
-        mIsConnectionOpen = OpenConnection()
+        mTransactionOpenedConnection = OpenConnection()
         ' Start database transaction
         mTransaction = mConnection.BeginTransaction
         ' Add transaction object to all commands
@@ -315,7 +315,7 @@ Public Class MSAccessHelper
         '  Commit transaction
         mTransaction.Commit()
         ' Close connection if it was opened by this instance
-        If mIsConnectionOpen Then
+        If mTransactionOpenedConnection Then
             ' Closes only when BeginTransaction opened the connection; a connection that was
             ' already open stays open.
             CloseConnection()
@@ -335,7 +335,7 @@ Public Class MSAccessHelper
             '(currently need for silent rollback, to work properly still try close connection.)
         Finally
             ' Close connection if it was opened by this instance
-            If mIsConnectionOpen Then
+            If mTransactionOpenedConnection Then
                 CloseConnection()
             End If
         End Try

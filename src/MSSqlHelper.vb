@@ -151,7 +151,7 @@ Public Class MSSqlHelper
     Private sqlUpdateCommand As SqlCommand
     Private sqlDeleteCommand As SqlCommand
     Private isMyConnection As Boolean = True
-    Private isConnectionOpen As Boolean = False
+    Private transactionOpenedConnection As Boolean = False
 
     Public ReadOnly Property Connection() As SqlConnection
         Get
@@ -250,7 +250,7 @@ Public Class MSSqlHelper
     Public Sub CloseConnection()
         Try
             ' Errors from Close are swallowed, so this can be called from cleanup code.
-            isConnectionOpen = False
+            transactionOpenedConnection = False
             If sqlConnection.State <> ConnectionState.Closed Then sqlConnection.Close()
         Catch
         End Try
@@ -261,7 +261,7 @@ Public Class MSSqlHelper
     Public Function BeginTransaction() As SqlTransaction
         ' Records whether the transaction opened the connection, so Commit and Rollback close it
         ' only in that case.
-        isConnectionOpen = OpenConnection()
+        transactionOpenedConnection = OpenConnection()
         sqlTransaction = sqlConnection.BeginTransaction(IsolationLevel.ReadUncommitted)
         ' SqlClient requires every command on a connection with a pending local transaction to
         ' carry that transaction, so all five commands get it.
@@ -277,7 +277,7 @@ Public Class MSSqlHelper
     Public Sub CommitTransaction()
         sqlTransaction.Commit()
         InsertLogRow("cmd", "Commit")
-        If isConnectionOpen Then CloseConnection()
+        If transactionOpenedConnection Then CloseConnection()
     End Sub
 
     ''' <summary>
@@ -291,7 +291,7 @@ Public Class MSSqlHelper
             ' don't throw if the rollback fails
             ' most likely reason: the SQL Server has rolled back the transaction on its own (i.e. in case of deadlock)
         Finally
-            If isConnectionOpen Then CloseConnection()
+            If transactionOpenedConnection Then CloseConnection()
         End Try
     End Sub
 #End Region

@@ -27,7 +27,7 @@ Public Class MSExcelHelper : Implements IDisposable
     ''' Set only by BeginTransaction and reset by CloseConnection; Commit and Rollback close the
     ''' connection only if it is True.
     ''' </summary>
-    Private isConnectionOpen As Boolean = False
+    Private transactionOpenedConnection As Boolean = False
     Private Shared globalHelper As MSExcelHelper
     Public Shared ReadOnly Property GlobalOleDbHelper As MSExcelHelper
         Get
@@ -244,7 +244,7 @@ Public Class MSExcelHelper : Implements IDisposable
     ''' </summary>
     Public Sub CloseConnection() Implements IDbHelper.CloseConnection
         Try
-            isConnectionOpen = False
+            transactionOpenedConnection = False
             ' Any error from Close is swallowed, so this method never throws.
             If Not (oleDbConnection.State = ConnectionState.Closed) Then
                 oleDbConnection.Close()
@@ -261,7 +261,7 @@ Public Class MSExcelHelper : Implements IDisposable
 
         ' The flag records whether this call opened the connection, so the matching Commit or
         ' Rollback closes it only then.
-        isConnectionOpen = OpenConnection()
+        transactionOpenedConnection = OpenConnection()
         oleDbTransaction = oleDbConnection.BeginTransaction(IsolationLevel.ReadUncommitted)
         ' Each command must carry the transaction explicitly, or commands run on the connection
         ' while it is pending fail.
@@ -279,7 +279,7 @@ Public Class MSExcelHelper : Implements IDisposable
     ''' </summary>
     Public Sub CommitTransaction() Implements IDbHelper.CommitTransaction
         oleDbTransaction.Commit()
-        If isConnectionOpen Then
+        If transactionOpenedConnection Then
             CloseConnection()
         End If
     End Sub
@@ -294,7 +294,7 @@ Public Class MSExcelHelper : Implements IDisposable
             oleDbTransaction.Rollback()
         Catch
         Finally
-            If isConnectionOpen Then
+            If transactionOpenedConnection Then
                 CloseConnection()
             End If
         End Try

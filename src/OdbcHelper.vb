@@ -26,7 +26,7 @@ Public Class OdbcHelper
     ''' True only when BeginTransaction opened the connection. Commit and rollback then close only a
     ''' connection they opened.
     ''' </summary>
-    Private isConnectionOpen As Boolean = False
+    Private transactionOpenedConnection As Boolean = False
 
     ''' <summary>
     ''' Always throws, so a connection or connection string must be supplied.
@@ -166,7 +166,7 @@ Public Class OdbcHelper
         Try
             ' The flag is cleared first, so a later commit or rollback does not close the
             ' connection again.
-            isConnectionOpen = False
+            transactionOpenedConnection = False
 
             If odbcConnection.State <> ConnectionState.Closed Then
                 odbcConnection.Close()
@@ -180,7 +180,7 @@ Public Class OdbcHelper
     ''' All four commands are enlisted, so queries and adapter updates run inside it.
     ''' </summary>
     Public Function BeginTransaction() As System.Data.IDbTransaction Implements IDbHelper.BeginTransaction
-        isConnectionOpen = OpenConnection()
+        transactionOpenedConnection = OpenConnection()
         odbcTransaction = odbcConnection.BeginTransaction(IsolationLevel.ReadUncommitted)
 
         odbcSelectCommand.Transaction = odbcTransaction
@@ -197,7 +197,7 @@ Public Class OdbcHelper
     Public Sub CommitTransaction() Implements IDbHelper.CommitTransaction
         odbcTransaction.Commit()
 
-        If isConnectionOpen Then
+        If transactionOpenedConnection Then
             CloseConnection()
         End If
     End Sub
@@ -210,7 +210,7 @@ Public Class OdbcHelper
             odbcTransaction.Rollback()
         Catch ex2 As Exception
         Finally
-            If isConnectionOpen Then
+            If transactionOpenedConnection Then
                 CloseConnection()
             End If
         End Try
