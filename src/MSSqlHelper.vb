@@ -373,11 +373,11 @@ Public Class MSSqlHelper
             If Batch Is Nothing Then
                 BeginBatch()
             End If
-            Dim c As New BatchCommand
-            c.QueryString = sql
-            c.Reference = reference
-            c.Parameters = params
-            Batch.Add(c)
+            Dim batchCommand As New BatchCommand
+            batchCommand.QueryString = sql
+            batchCommand.Reference = reference
+            batchCommand.Parameters = params
+            Batch.Add(batchCommand)
             ' Each command's @PARAM names get its 1-based position in the batch so that names from
             ' different commands cannot clash in the one combined command. For example, "@PARAM0"
             ' in the second command becomes "@PARAM_2_0".
@@ -522,15 +522,15 @@ Public Class MSSqlHelper
     ''' <remarks>Cache-meetod kontrollib ka, kas Parameters objektid on identsed</remarks>
     Public Function LoadDataTableFromCache(ByVal sql As String, ByVal validateSql As String, ByVal ParamArray params() As Object) As DataTable
 
-        Dim tmp As New DataCacheItem
-        tmp.QueryString = sql
-        tmp.Parameters.AddRange(params)
+        Dim newItem As New DataCacheItem
+        newItem.QueryString = sql
+        newItem.Parameters.AddRange(params)
 
         Dim item As DataCacheItem = Nothing
         ' Only the newest entry equal to the query and its parameters is used.
-        For Each i In DataCache.GlobaDataCache.OrderByDescending(Function(c) c.LoadTime)
-            If i.Equals(tmp) Then
-                item = i
+        For Each cached In DataCache.GlobaDataCache.OrderByDescending(Function(c) c.LoadTime)
+            If cached.Equals(newItem) Then
+                item = cached
                 Exit For
             End If
         Next
@@ -550,21 +550,21 @@ Public Class MSSqlHelper
         End If
         Dim dt As New DataTable
         FillDataTable(dt, sql, False, params)
-        tmp.Data = dt.Copy
-        tmp.LoadTime = Date.Now
-        DataCache.GlobaDataCache.Insert(0, tmp)
+        newItem.Data = dt.Copy
+        newItem.LoadTime = Date.Now
+        DataCache.GlobaDataCache.Insert(0, newItem)
         Return dt
     End Function
 
     Public Function LoadDataTableFromCache(ByVal sql As String, ByVal cacheTimeoutSeconds As Integer, ByVal ParamArray params() As Object) As DataTable
-        Dim tmp As New DataCacheItem
-        tmp.QueryString = sql
-        tmp.Parameters.AddRange(params)
+        Dim newItem As New DataCacheItem
+        newItem.QueryString = sql
+        newItem.Parameters.AddRange(params)
 
         Dim item As DataCacheItem = Nothing
-        For Each i In DataCache.GlobaDataCache.OrderByDescending(Function(c) c.LoadTime)
-            If i.Equals(tmp) Then
-                item = i
+        For Each cached In DataCache.GlobaDataCache.OrderByDescending(Function(c) c.LoadTime)
+            If cached.Equals(newItem) Then
+                item = cached
                 Exit For
             End If
         Next
@@ -579,9 +579,9 @@ Public Class MSSqlHelper
         End If
         Dim dt As New DataTable
         FillDataTable(dt, sql, False, params)
-        tmp.Data = dt.Copy
-        tmp.LoadTime = Date.Now
-        DataCache.GlobaDataCache.Insert(0, tmp)
+        newItem.Data = dt.Copy
+        newItem.LoadTime = Date.Now
+        DataCache.GlobaDataCache.Insert(0, newItem)
         Return dt
     End Function
 
@@ -683,7 +683,7 @@ Public Class MSSqlHelper
         ' Builds T-SQL DECLARE text with literal values, used only for the returned text and never
         ' sent as a parameter. For 5 at index 1 it returns "DECLARE @PARAM1 INT = 5". A null value
         ' or an unlisted type returns Nothing.
-        Dim sqlType As String
+        Dim declaration As String
         Dim sqlParameterName As String
         If TypeOf (value) Is TelvaRaSqlParameter Then
             sqlParameterName = $"@{CType(value, TelvaRaSqlParameter).Name}"
@@ -693,52 +693,52 @@ Public Class MSSqlHelper
 
 
         If TypeOf (value) Is Date Then
-            sqlType = $"DECLARE {sqlParameterName} DATETIME"
+            declaration = $"DECLARE {sqlParameterName} DATETIME"
             ' Only the date part is written, so the time of day is lost in this text.
-            If Not value Is Nothing Then sqlType &= $" = '{value:yyyy-MM-dd}'"
+            If Not value Is Nothing Then declaration &= $" = '{value:yyyy-MM-dd}'"
         ElseIf TypeOf (value) Is Integer OrElse TypeOf (value) Is Short OrElse TypeOf (value) Is Byte Then
-            sqlType = $"DECLARE {sqlParameterName} INT"
-            If Not value Is Nothing Then sqlType &= $" = {value}"
+            declaration = $"DECLARE {sqlParameterName} INT"
+            If Not value Is Nothing Then declaration &= $" = {value}"
         ElseIf TypeOf (value) Is Long Then
-            sqlType = $"DECLARE {sqlParameterName} BIGINT"
-            If Not value Is Nothing Then sqlType &= $" = {value}"
+            declaration = $"DECLARE {sqlParameterName} BIGINT"
+            If Not value Is Nothing Then declaration &= $" = {value}"
         ElseIf TypeOf (value) Is Single OrElse TypeOf (value) Is Double Then
-            sqlType = $"DECLARE {sqlParameterName} FLOAT"
+            declaration = $"DECLARE {sqlParameterName} FLOAT"
             ' Commas become dots and spaces are dropped, so cultures that use "," as the decimal
             ' separator still give a valid SQL literal.
-            If Not value Is Nothing Then sqlType &= $" = {value.ToString.Replace(",", ".").Replace(" ", "")}"
+            If Not value Is Nothing Then declaration &= $" = {value.ToString.Replace(",", ".").Replace(" ", "")}"
         ElseIf TypeOf (value) Is Decimal Then
-            sqlType = $"DECLARE {sqlParameterName} DECIMAL(10,8)"
-            If Not value Is Nothing Then sqlType &= $" = {value.ToString.Replace(",", ".").Replace(" ", "")}"
+            declaration = $"DECLARE {sqlParameterName} DECIMAL(10,8)"
+            If Not value Is Nothing Then declaration &= $" = {value.ToString.Replace(",", ".").Replace(" ", "")}"
         ElseIf TypeOf (value) Is Boolean Then
-            sqlType = $"DECLARE {sqlParameterName} INT"
+            declaration = $"DECLARE {sqlParameterName} INT"
             If Not value Is Nothing Then
                 If value Then
-                    sqlType &= " = 1"
+                    declaration &= " = 1"
                 Else
-                    sqlType &= " = 0"
+                    declaration &= " = 0"
                 End If
             End If
         ElseIf TypeOf (value) Is String OrElse TypeOf (value) Is StringAsVarChar Then
-            sqlType = $"DECLARE {sqlParameterName} VARCHAR(MAX)"
-            If Not value Is Nothing Then sqlType &= $" = '{value}'"
+            declaration = $"DECLARE {sqlParameterName} VARCHAR(MAX)"
+            If Not value Is Nothing Then declaration &= $" = '{value}'"
         ElseIf TypeOf (value) Is Char Then
-            sqlType = $"DECLARE {sqlParameterName} CHAR"
-            If Not value Is Nothing Then sqlType &= $" = '{value}'"
+            declaration = $"DECLARE {sqlParameterName} CHAR"
+            If Not value Is Nothing Then declaration &= $" = '{value}'"
         ElseIf TypeOf (value) Is JournalDetailAttributeCollection Then
-            sqlType = $"DECLARE {sqlParameterName} exact.DimensionsTableType"
+            declaration = $"DECLARE {sqlParameterName} exact.DimensionsTableType"
             If Not value Is Nothing Then
                 For Each v As JournalDetailAttribute In CType(value, JournalDetailAttributeCollection)
-                    sqlType &= Environment.NewLine
-                    sqlType &= $"INSERT INTO {sqlParameterName}"
-                    sqlType &= Environment.NewLine
-                    sqlType &= $"VALUES('{v.AttrID}','{v.Value}')"
-                    sqlType &= Environment.NewLine
+                    declaration &= Environment.NewLine
+                    declaration &= $"INSERT INTO {sqlParameterName}"
+                    declaration &= Environment.NewLine
+                    declaration &= $"VALUES('{v.AttrID}','{v.Value}')"
+                    declaration &= Environment.NewLine
                 Next
             End If
         End If
 
-        Return sqlType
+        Return declaration
     End Function
     Private Sub PrepareBatchSelectCommand(ByVal sql As String, ByVal ParamArray params() As Object)
         sqlSelectCommand.Parameters.Clear()
@@ -757,7 +757,7 @@ Public Class MSSqlHelper
     Private Sub PrepareUpdateCommand(ByVal dataTable As DataTable)
         Dim updateSql As String = "update [" & dataTable.TableName & "] set "
         Dim whereSql As String = ""
-        Dim someFields As String = ""
+        Dim fieldSeparator As String = ""
         Dim parameter As IDataParameter
         Dim parameterName As String
         sqlUpdateCommand.Parameters.Clear()
@@ -779,8 +779,8 @@ Public Class MSSqlHelper
 
                 sqlUpdateCommand.Parameters.Add(parameter)
 
-                updateSql = updateSql & someFields & "[" & column.ColumnName & "]=" & parameterName
-                someFields = ","
+                updateSql = updateSql & fieldSeparator & "[" & column.ColumnName & "]=" & parameterName
+                fieldSeparator = ","
             End If
         Next
 
@@ -814,8 +814,8 @@ Public Class MSSqlHelper
         Dim insertSql As String = "insert into [" & dataTable.TableName & "]"
         Dim fields As String = ""
         Dim parameters As String = ""
-        Dim someFields As String = ""
-        Dim someParams As String = ""
+        Dim fieldSeparator As String = ""
+        Dim paramSeparator As String = ""
         Dim autoIncrementColumn As String = ""
         Dim parameter As IDataParameter
         Dim parameterName As String
@@ -838,10 +838,10 @@ Public Class MSSqlHelper
                     SetSqlDbType(parameter, column)
 
                     sqlInsertCommand.Parameters.Add(parameter)
-                    fields = fields & someFields & "[" & column.ColumnName & "]"
-                    parameters = parameters & someParams & parameterName
-                    someParams = ","
-                    someFields = ","
+                    fields = fields & fieldSeparator & "[" & column.ColumnName & "]"
+                    parameters = parameters & paramSeparator & parameterName
+                    paramSeparator = ","
+                    fieldSeparator = ","
                 End If
             End If
         Next
@@ -852,7 +852,7 @@ Public Class MSSqlHelper
             ' the server-generated identity and stored values into the DataRow. Example: "insert
             ' into [T] ([Name]) values (@Param1);select [ID],[Name] from [T] where
             ' [ID]=SCOPE_IDENTITY()".
-            insertSql = insertSql & ";select " & autoIncrementColumn & someFields & fields & " from [" & dataTable.TableName & "] where " & autoIncrementColumn & "=SCOPE_IDENTITY()"
+            insertSql = insertSql & ";select " & autoIncrementColumn & fieldSeparator & fields & " from [" & dataTable.TableName & "] where " & autoIncrementColumn & "=SCOPE_IDENTITY()"
         End If
         sqlInsertCommand.CommandText = insertSql
     End Sub
@@ -895,8 +895,8 @@ Public Class MSSqlHelper
         ' Strings longer than 8000 go as NText, 4001 to 8000 as VarChar, and the rest as NVarChar.
         ' A MaxLength of -1, meaning no limit set, falls into the NVarChar branch. Other types
         ' keep the type the parameter infers.
-        Dim type As String = dataColumn.DataType.ToString
-        If type = "System.String" Then
+        Dim typeName As String = dataColumn.DataType.ToString
+        If typeName = "System.String" Then
             If dataColumn.MaxLength > 8000 Then
                 sqlParameter.SqlDbType = SqlDbType.NText
             ElseIf dataColumn.MaxLength > 4000 Then
@@ -906,7 +906,7 @@ Public Class MSSqlHelper
                 sqlParameter.SqlDbType = SqlDbType.NVarChar
                 sqlParameter.Size = dataColumn.MaxLength
             End If
-        ElseIf type = "System.Byte[]" Then
+        ElseIf typeName = "System.Byte[]" Then
             sqlParameter.SqlDbType = SqlDbType.Image
         End If
     End Sub
