@@ -171,7 +171,7 @@ Public Class OdbcHelper
             If odbcConnection.State <> ConnectionState.Closed Then
                 odbcConnection.Close()
             End If
-        Catch ex2 As Exception
+        Catch ex As Exception
         End Try
     End Sub
 
@@ -208,7 +208,7 @@ Public Class OdbcHelper
     Public Sub RollbackTransaction() Implements IDbHelper.RollbackTransaction
         Try
             odbcTransaction.Rollback()
-        Catch ex2 As Exception
+        Catch ex As Exception
         Finally
             If transactionOpenedConnection Then
                 CloseConnection()
@@ -365,10 +365,10 @@ Public Class OdbcHelper
     ''' Adds one positional "?" parameter per element, in order. The count and order must match the
     ''' markers in the text.
     ''' </summary>
-    Private Sub PrepareSelectCommand(ByVal odbc As String, ByVal ParamArray params() As Object)
+    Private Sub PrepareSelectCommand(ByVal sql As String, ByVal ParamArray params() As Object)
         odbcSelectCommand.Parameters.Clear()
         odbcSelectCommand.CommandType = CommandType.Text
-        odbcSelectCommand.CommandText = odbc
+        odbcSelectCommand.CommandText = sql
 
         If params Is Nothing Then Return
 
@@ -380,8 +380,8 @@ Public Class OdbcHelper
     Private Sub PrepareUpdateCommand(ByVal dataTable As DataTable)
         Dim param As IDataParameter = Nothing
         Dim name As String = Nothing
-        Dim whereSql As String = "update [" & dataTable.TableName & "] set "
-        Dim whereParams As String = ""
+        Dim updateSql As String = "update [" & dataTable.TableName & "] set "
+        Dim whereSql As String = ""
         Dim comma As String = ""
 
         odbcUpdateCommand.Parameters.Clear()
@@ -399,7 +399,7 @@ Public Class OdbcHelper
 
                 ' For table T with autoincrement key Id and columns Name and Qty, this builds
                 ' "update [T] set [Name]=?,[Qty]=?".
-                whereSql = whereSql + comma & "[" & col.ColumnName & "]" & "=" & name
+                updateSql = updateSql + comma & "[" & col.ColumnName & "]" & "=" & name
                 comma = ","
             End If
         Next
@@ -414,17 +414,17 @@ Public Class OdbcHelper
             param.SourceVersion = DataRowVersion.Original
             odbcUpdateCommand.Parameters.Add(param)
 
-            If whereParams <> "" Then
-                whereParams = whereParams & " and "
+            If whereSql <> "" Then
+                whereSql = whereSql & " and "
             End If
 
-            whereParams = whereParams & "[" & col.ColumnName & "]" & "=" & name
+            whereSql = whereSql & "[" & col.ColumnName & "]" & "=" & name
         Next
 
         ' Requires a primary key; without one the statement ends in an empty where clause.
-        whereSql = whereSql & " where " & whereParams
+        updateSql = updateSql & " where " & whereSql
 
-        odbcUpdateCommand.CommandText = whereSql
+        odbcUpdateCommand.CommandText = updateSql
     End Sub
 
     Private Sub PrepareInsertCommand(ByVal dataTable As DataTable)
@@ -432,7 +432,7 @@ Public Class OdbcHelper
         Dim name As String = Nothing
         Dim sql As String = "insert into [" & dataTable.TableName & "]"
         Dim fields As String = ""
-        Dim params As String = ""
+        Dim values As String = ""
         Dim comma As String = ""
         Dim idField As String = ""
 
@@ -451,7 +451,7 @@ Public Class OdbcHelper
                     odbcInsertCommand.Parameters.Add(param)
 
                     fields = fields & comma + "[" & col.ColumnName & "]"
-                    params = params & comma & name
+                    values = values & comma & name
                     comma = ","
                 Else
                     ' Autoincrement columns are left out of the insert. If there are several, only
@@ -461,7 +461,7 @@ Public Class OdbcHelper
             End If
         Next
 
-        sql = sql & " (" & fields & ")" & " values (" & params & ")"
+        sql = sql & " (" & fields & ")" & " values (" & values & ")"
 
         If idField.Length > 0 Then
             ' For the same table T this gives "insert into [T] ([Name],[Qty]) values (?,?);select
@@ -476,7 +476,7 @@ Public Class OdbcHelper
     Private Sub PrepareDeleteCommand(dataTable As DataTable)
         Dim param As IDataParameter
         Dim paramName As String
-        Dim selectParams As String = ""
+        Dim whereSql As String = ""
 
         odbcDeleteCommand.Parameters.Clear()
         odbcDeleteCommand.CommandType = CommandType.Text
@@ -491,14 +491,14 @@ Public Class OdbcHelper
             param.SourceVersion = DataRowVersion.Original
             odbcDeleteCommand.Parameters.Add(param)
 
-            If selectParams <> "" Then
-                selectParams = selectParams & " and "
+            If whereSql <> "" Then
+                whereSql = whereSql & " and "
             End If
 
-            selectParams = selectParams & "[" & col.ColumnName & "]" & "=" & paramName
+            whereSql = whereSql & "[" & col.ColumnName & "]" & "=" & paramName
         Next
 
-        Dim sql As String = "delete from [" & dataTable.TableName & "] where " & selectParams
+        Dim sql As String = "delete from [" & dataTable.TableName & "] where " & whereSql
 
         odbcDeleteCommand.CommandText = sql
     End Sub
