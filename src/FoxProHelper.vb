@@ -364,12 +364,12 @@ Public Class FoxProHelper
     ''' <summary>
     ''' Prepares the select command with the given statement and parameters.
     ''' </summary>
-    ''' <param name="odbc">String</param>
+    ''' <param name="sql">String</param>
     ''' <param name="params">Parameters</param>
-    Private Sub PrepareSelectCommand(ByVal odbc As String, ParamArray params() As Object)
+    Private Sub PrepareSelectCommand(ByVal sql As String, ParamArray params() As Object)
         odbcSelectCommand.Parameters.Clear()
         odbcSelectCommand.CommandType = CommandType.Text
-        odbcSelectCommand.CommandText = odbc
+        odbcSelectCommand.CommandText = sql
 
         If Not params Is Nothing Then
             For i As Integer = 0 To params.Length - 1
@@ -386,10 +386,9 @@ Public Class FoxProHelper
     ''' <param name="dataTable">DataTable</param>
     Private Sub PrepareUpdateCommand(ByVal dataTable As DataTable)
         Dim param As IDataParameter
-        Dim s As String
+        Dim paramName As String
         Dim origParams As String = ""
         Dim updateStatement As String = "update [" & dataTable.TableName & "] set "
-        Dim setStatement As String = ""
         Dim sep As String = ""
 
         odbcUpdateCommand.Parameters.Clear()
@@ -400,15 +399,15 @@ Public Class FoxProHelper
         For Each col As DataColumn In dataTable.Columns
             ' Hidden and auto-increment columns are never written by an update.
             If col.ColumnMapping <> MappingType.Hidden AndAlso Not col.AutoIncrement Then
-                s = "?"
+                paramName = "?"
                 param = odbcUpdateCommand.CreateParameter()
-                param.ParameterName = s
+                param.ParameterName = paramName
                 param.SourceColumn = col.ColumnName
 
                 SetOdbcDbType(DirectCast(param, OdbcParameter), col)
                 odbcUpdateCommand.Parameters.Add(param)
 
-                updateStatement = updateStatement & sep & "[" & col.ColumnName & "]" & "=" & s
+                updateStatement = updateStatement & sep & "[" & col.ColumnName & "]" & "=" & paramName
                 sep = ","
             End If
         Next
@@ -416,14 +415,14 @@ Public Class FoxProHelper
         'WHERE
         For Each col As DataColumn In dataTable.PrimaryKey
             param = odbcUpdateCommand.CreateParameter()
-            s = "?"
-            param.ParameterName = s
+            paramName = "?"
+            param.ParameterName = paramName
             param.SourceColumn = col.ColumnName
             param.SourceVersion = DataRowVersion.Original
             odbcUpdateCommand.Parameters.Add(param)
 
             If Not origParams = "" Then origParams = origParams + " and "
-            origParams = origParams & "[" & col.ColumnName & "]" & "=" & s
+            origParams = origParams & "[" & col.ColumnName & "]" & "=" & paramName
         Next
 
         ' Parameters are positional. The SET parameters are added before the key parameters, the
@@ -441,7 +440,7 @@ Public Class FoxProHelper
     ''' <param name="dataTable">DataTable</param>
     Private Sub PrepareInsertCommand(ByVal dataTable As DataTable)
         Dim param As IDataParameter
-        Dim s As String
+        Dim paramName As String
         Dim insertStatement As String = "insert into [" & dataTable.TableName & "]"
         Dim columns As String = ""
         Dim values As String = ""
@@ -456,16 +455,16 @@ Public Class FoxProHelper
         For Each col As DataColumn In dataTable.Columns
             If col.ColumnMapping <> MappingType.Hidden Then
                 If Not col.AutoIncrement Then
-                    s = "?"
+                    paramName = "?"
                     param = odbcInsertCommand.CreateParameter
-                    param.ParameterName = s
+                    param.ParameterName = paramName
                     param.SourceColumn = col.ColumnName
 
                     SetOdbcDbType(DirectCast(param, OdbcParameter), col)
                     odbcInsertCommand.Parameters.Add(param)
 
                     columns = columns & sep & "[" & col.ColumnName & "]"
-                    values = values & sep & s
+                    values = values & sep & paramName
 
                     sep = ","
                 Else
@@ -494,7 +493,7 @@ Public Class FoxProHelper
     ''' <param name="dataTable">DataTable</param>
     Private Sub PrepareDeleteCommand(ByVal dataTable As DataTable)
         Dim param As IDataParameter
-        Dim s As String
+        Dim paramName As String
         Dim origParams As String = ""
         Dim deleteStatement As String
 
@@ -506,14 +505,14 @@ Public Class FoxProHelper
         ' be set on the table.
         For Each col As DataColumn In dataTable.PrimaryKey
             param = odbcDeleteCommand.CreateParameter()
-            s = "?"
-            param.ParameterName = s
+            paramName = "?"
+            param.ParameterName = paramName
             param.SourceColumn = col.ColumnName
             param.SourceVersion = DataRowVersion.Original
             odbcDeleteCommand.Parameters.Add(param)
 
             If Not origParams = "" Then origParams = origParams + " and "
-            origParams = origParams & "[" & col.ColumnName & "]" & "=" & s
+            origParams = origParams & "[" & col.ColumnName & "]" & "=" & paramName
         Next
 
         deleteStatement = "delete from [" & dataTable.TableName & "] where " & origParams
