@@ -76,11 +76,11 @@ Public Class MSExcelHelper : Implements IDisposable
     ''' </summary>
     ''' <param name="fileName">Èìÿ ôàéëà.</param>
     Sub New(fileName As String)
-        Dim CONNECTION_STRING As String
+        Dim connectionString As String
         ' HDR=NO means the first sheet row is read as data and columns get provider names F1, F2
         ' and so on.
-        CONNECTION_STRING = String.Format("Provider=Microsoft.ACE.OLEDB.12.0;Data Source={0};Extended Properties=""Excel 12.0;HDR=NO""", fileName)
-        oleDbConnection = New OleDbConnection(CONNECTION_STRING)
+        connectionString = String.Format("Provider=Microsoft.ACE.OLEDB.12.0;Data Source={0};Extended Properties=""Excel 12.0;HDR=NO""", fileName)
+        oleDbConnection = New OleDbConnection(connectionString)
         Init()
     End Sub
 
@@ -90,16 +90,16 @@ Public Class MSExcelHelper : Implements IDisposable
     ''' <param name="fileName">Èìÿ ôàéëà.</param>
     ''' <param name="fromFirstRowWithHeaders">Íóìåðàöèÿ ñòîëáöîâ ñ ïåðâîé ñòðîêè- íàëè÷èå çàãîëîâêîâ.</param>
     Sub New(fileName As String, firstRowWithHeaders As Boolean)
-        Dim CONNECTION_STRING As String
+        Dim connectionString As String
         If firstRowWithHeaders Then
             ' HDR=YES takes column names from the first row; IMEX=1 makes the provider read
             ' mixed-type columns as text.
-            CONNECTION_STRING = String.Format("Provider=Microsoft.ACE.OLEDB.12.0;Data Source={0};Extended Properties=""Excel 12.0;HDR=YES;IMEX=1""", fileName)
+            connectionString = String.Format("Provider=Microsoft.ACE.OLEDB.12.0;Data Source={0};Extended Properties=""Excel 12.0;HDR=YES;IMEX=1""", fileName)
         Else
-            CONNECTION_STRING = String.Format("Provider=Microsoft.ACE.OLEDB.12.0;Data Source={0};Extended Properties=""Excel 12.0;HDR=NO;IMEX=1""", fileName)
+            connectionString = String.Format("Provider=Microsoft.ACE.OLEDB.12.0;Data Source={0};Extended Properties=""Excel 12.0;HDR=NO;IMEX=1""", fileName)
         End If
 
-        oleDbConnection = New OleDbConnection(CONNECTION_STRING)
+        oleDbConnection = New OleDbConnection(connectionString)
         Init()
     End Sub
 
@@ -430,7 +430,6 @@ Public Class MSExcelHelper : Implements IDisposable
             ' Keeping the connection open here lets the schema read and the sheet load below share
             ' a single open.
             connectionOpened = OpenConnection()
-            Dim SheetData As New DataTable
             ' The index counts rows of the table schema rowset, starting at 0; an index at or past
             ' the row count throws.
             Dim SchemaTable As DataTable = oleDbConnection.GetOleDbSchemaTable(Data.OleDb.OleDbSchemaGuid.Tables, New Object() {Nothing, Nothing, Nothing, "TABLE"})
@@ -459,7 +458,6 @@ Public Class MSExcelHelper : Implements IDisposable
 
         Try
             connectionOpened = OpenConnection()
-            Dim SheetData As New DataTable
             Dim sheetIndex As Integer = -1
             Dim SchemaTable As DataTable = oleDbConnection.GetOleDbSchemaTable(Data.OleDb.OleDbSchemaGuid.Tables, New Object() {Nothing, Nothing, Nothing, "TABLE"})
             For i As Integer = 0 To SchemaTable.Rows.Count - 1
@@ -601,20 +599,20 @@ Public Class MSExcelHelper : Implements IDisposable
     ''' so the order of params must match the markers. Example: "select * from [Sheet1$] where
     ''' [F1]=?" with "x" binds "x" to the single marker.
     ''' </summary>
-    Private Sub PrepareSelectCommand(oleDb As String, ByVal ParamArray params() As Object)
+    Private Sub PrepareSelectCommand(sql As String, ByVal ParamArray params() As Object)
         'î÷èùàåì ñïèñîê ïàðàìåòðîâ çàïðîñà
         oleDbSelectCommand.Parameters.Clear()
 
         'óñòàíàâëèâàåì òèï êîìàíäû
         oleDbSelectCommand.CommandType = CommandType.Text
-        oleDbSelectCommand.CommandText = oleDb
+        oleDbSelectCommand.CommandText = sql
 
         'çàïîëíÿåì ïàðàìåòðû êîìàíäû ïîäñòàíîâî÷íûìè çíà÷åíèÿìè
         If Not params Is Nothing Then
-            For p As Integer = 0 To params.Length - 1
+            For i As Integer = 0 To params.Length - 1
                 ' Values pass through GetForParam, so Nothing, empty strings and the default
                 ' DateTime are sent as DBNull.
-                oleDbSelectCommand.Parameters.AddWithValue("?", GetForParam(params(p)))
+                oleDbSelectCommand.Parameters.AddWithValue("?", GetForParam(params(i)))
             Next
         End If
     End Sub
@@ -623,7 +621,7 @@ Public Class MSExcelHelper : Implements IDisposable
         Dim parameter As IDataParameter, parameterName As String
         Dim command As String = "update [" + dataTable.TableName + "] set "
         Dim whereCommand As String = ""
-        Dim fieldSeperator As String = ""
+        Dim fieldSeparator As String = ""
 
         'î÷èùàåì ñïèñîê ïàðàìåòðîâ çàïðîñà
         oleDbUpdateCommand.Parameters.Clear()
@@ -649,8 +647,8 @@ Public Class MSExcelHelper : Implements IDisposable
                     SetOleDbDbType(parameter, dataColumn)
                     oleDbUpdateCommand.Parameters.Add(parameter)
 
-                    command += fieldSeperator + "[" + dataColumn.ColumnName + "]=" + parameterName
-                    fieldSeperator = ","
+                    command += fieldSeparator + "[" + dataColumn.ColumnName + "]=" + parameterName
+                    fieldSeparator = ","
                 End If
             End If
         Next
@@ -687,7 +685,7 @@ Public Class MSExcelHelper : Implements IDisposable
         Dim command As String = "insert into [" + dataTable.TableName + "]"
         Dim valuesCommand As String = ""
         Dim fieldsCommand As String = ""
-        Dim fieldSeperator As String = ""
+        Dim fieldSeparator As String = ""
         Dim incrementColName As String = ""
 
         'î÷èùàåì ñïèñîê ïàðàìåòðîâ çàïðîñà
@@ -713,9 +711,9 @@ Public Class MSExcelHelper : Implements IDisposable
                     SetOleDbDbType(parameter, dataColumn)
                     oleDbInsertCommand.Parameters.Add(parameter)
 
-                    fieldsCommand += fieldSeperator + "[" + dataColumn.ColumnName + "]"
-                    valuesCommand += fieldSeperator + parameterName
-                    fieldSeperator = ","
+                    fieldsCommand += fieldSeparator + "[" + dataColumn.ColumnName + "]"
+                    valuesCommand += fieldSeparator + parameterName
+                    fieldSeparator = ","
                 Else
                     ' When several columns are autoincrement, only the last one is used for the
                     ' read-back select.
@@ -729,7 +727,7 @@ Public Class MSExcelHelper : Implements IDisposable
 
         'åñëè âîçâðàùàåòñÿ çíà÷åíèå èäåíòèôèêàòîðà, òî ïåðåâîðà÷èâàåì
         If incrementColName.Length > 0 Then
-            command += ";select " + incrementColName + fieldSeperator + fieldsCommand + " from [" + dataTable.TableName + "] where " + incrementColName + "=@@IDENTITY"
+            command += ";select " + incrementColName + fieldSeparator + fieldsCommand + " from [" + dataTable.TableName + "] where " + incrementColName + "=@@IDENTITY"
         End If
 
         'óñòàíàâëèâàåì òåêñò êîìàíäû
