@@ -616,7 +616,7 @@ Public Class MSAccessHelper
         ' Id string is needed to generate sql script (Left part of point .Id = @Param0 and .id = 0)
         ' Param string is needed to generate Parameter list and this list will be used in name part by execute scalar
         Dim SqlTemp As String
-        Dim SqlTempId As String
+        Dim SqlTempComma As String
         Dim ParamCol As String
         Dim ParamWhere As String
         Dim SqlParam As Data.IDataParameter
@@ -629,7 +629,7 @@ Public Class MSAccessHelper
 
         ' Create update statement (for all fields, even if only few fields are changed: this will decrease performance)
         SqlTemp = "update [" & dataTable.TableName & "] set "
-        SqlTempId = ""
+        SqlTempComma = ""
         ParamWhere = ""
 
         ' Loop trough all columns in datacolumn and add all that are available (also ID column)
@@ -658,9 +658,9 @@ Public Class MSAccessHelper
             mUpdateCommand.Parameters.Add(SqlParam)
 
             ' Add this parameter to statement
-            SqlTemp = SqlTemp & SqlTempId & "[" & datatableColumn.ColumnName & "]=" & ParamCol
+            SqlTemp = SqlTemp & SqlTempComma & "[" & datatableColumn.ColumnName & "]=" & ParamCol
             ' Id column separator ,
-            SqlTempId = ","
+            SqlTempComma = ","
         Next
 
         ' Where part for identifying updated row 
