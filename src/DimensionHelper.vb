@@ -29,10 +29,10 @@ Public Class DimensionHelper
     Public Shared Function GetDimensionsDictionary(ByVal attrKey As String) As Dictionary(Of String, String)
         Dim res As New Dictionary(Of String, String)
         If attrKey <> Nothing Then
-            For Each p As String In attrKey.Split("|"c)
-                Dim pp() As String = p.Split(","c)
-                If pp.Length > 1 Then
-                    res.Add(pp(0), pp(1))
+            For Each pair As String In attrKey.Split("|"c)
+                Dim parts() As String = pair.Split(","c)
+                If parts.Length > 1 Then
+                    res.Add(parts(0), parts(1))
                 End If
             Next
         End If
@@ -70,15 +70,15 @@ Public Class DimensionHelper
         Dim sql As String = "select * from Attributes where [ID]=@PARAM0"
         Dim DT As DataTable = sqlHelper.LoadDataTable(sql, False, AttrID)
         If DT.Rows.Count > 0 Then
-            Dim dat As DataRow = DT.Rows(0)
-            Dim mode As Integer = CommonRes.GetInt(dat("Mode"))
-            Dim rowMember As String = CommonRes.GetStr(dat("RowMember"))
-            Dim boundColumn As String = CommonRes.GetStr(dat("BoundColumn"))
-            Dim Desc As String = CommonRes.GetStr(dat("DescField"))
-            Dim Desc2 As String = CommonRes.GetStr(dat("DescField2"))
+            Dim row As DataRow = DT.Rows(0)
+            Dim mode As Integer = CommonRes.GetInt(row("Mode"))
+            Dim rowMember As String = CommonRes.GetStr(row("RowMember"))
+            Dim boundColumn As String = CommonRes.GetStr(row("BoundColumn"))
+            Dim descField As String = CommonRes.GetStr(row("DescField"))
+            Dim descField2 As String = CommonRes.GetStr(row("DescField2"))
             If mode = 2 Then
-                Description = CommonRes.GetStr(sqlHelper.ExecuteScalar(Desc, Value))
-                Description2 = CommonRes.GetStr(sqlHelper.ExecuteScalar(Desc2, Value))
+                Description = CommonRes.GetStr(sqlHelper.ExecuteScalar(descField, Value))
+                Description2 = CommonRes.GetStr(sqlHelper.ExecuteScalar(descField2, Value))
             Else
                 If rowMember <> Nothing Then
                     ' Table and column names come from Attributes and cannot be parameters.
@@ -87,12 +87,12 @@ Public Class DimensionHelper
                     sql = "select * from [" & rowMember.Replace("]", "]]") & "] where [" & boundColumn.Replace("]", "]]") & "]=@PARAM0"
                     DT = sqlHelper.LoadDataTable(sql, False, Value)
                     If DT.Rows.Count > 0 Then
-                        dat = DT.Rows(0)
-                        If Desc <> Nothing Then
-                            Description = CommonRes.GetStr(dat(Desc))
+                        row = DT.Rows(0)
+                        If descField <> Nothing Then
+                            Description = CommonRes.GetStr(row(descField))
                         End If
-                        If Desc2 <> Nothing Then
-                            Description2 = CommonRes.GetStr(dat(Desc2))
+                        If descField2 <> Nothing Then
+                            Description2 = CommonRes.GetStr(row(descField2))
                         End If
                     End If
                 End If
@@ -123,15 +123,15 @@ Public Class DimensionHelper
         Dim sql As String = "select * from Attributes where [ID]=@PARAM0"
         Dim DT As DataTable = sqlHelper.LoadDataTable(sql, False, AttrID)
         If DT.Rows.Count > 0 Then
-            Dim dat As DataRow = DT.Rows(0)
-            Dim rowMember As String = CommonRes.GetStr(dat("RowMember"))
+            Dim row As DataRow = DT.Rows(0)
+            Dim rowMember As String = CommonRes.GetStr(row("RowMember"))
             If rowMember <> Nothing Then
-                lc.RowMember = CommonRes.GetStr(dat("RowMember"))
-                lc.DisplayedFields = CommonRes.GetStr(dat("DisplayedFields"))
-                lc.BoundColumn = CommonRes.GetStr(dat("BoundColumn"))
-                lc.ColumnHeaders = CommonRes.GetStr(dat("ColumnHeaders"))
-                lc.ParentChildRelation = CommonRes.GetStr(dat("ParentChildRelation"))
-                lc.Mode = CommonRes.GetInt(dat("Mode"))
+                lc.RowMember = CommonRes.GetStr(row("RowMember"))
+                lc.DisplayedFields = CommonRes.GetStr(row("DisplayedFields"))
+                lc.BoundColumn = CommonRes.GetStr(row("BoundColumn"))
+                lc.ColumnHeaders = CommonRes.GetStr(row("ColumnHeaders"))
+                lc.ParentChildRelation = CommonRes.GetStr(row("ParentChildRelation"))
+                lc.Mode = CommonRes.GetInt(row("Mode"))
                 lc.Filter = ""
             End If
         End If
