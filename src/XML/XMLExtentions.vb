@@ -17,8 +17,8 @@ Namespace XML
                 ' StartsWith ignores Option Compare Text. "!" is tested first, so "!=x" is read as
                 ' the settings key "=x".
                 If sValue.StartsWith("!") Then
-                    Dim uiMesg As String = sValue.Substring(1, sValue.Length - 1)
-                    Return CommonRes.SettingStr(uiMesg, defaultValue)
+                    Dim settingKey As String = sValue.Substring(1, sValue.Length - 1)
+                    Return CommonRes.SettingStr(settingKey, defaultValue)
                 ElseIf sValue.StartsWith("=") Then
                     ' A formula that cannot be resolved throws, and defaultValue is never used for
                     ' the "=" branch.
@@ -98,8 +98,8 @@ Namespace XML
             If element.Attribute(attributeName) IsNot Nothing Then
                 Dim sValue As String = element.Attribute(attributeName).Value
                 If sValue.StartsWith("!") Then
-                    Dim uiMesg As String = sValue.Substring(1, sValue.Length - 1)
-                    Return ToDouble(CommonRes.SettingStr(uiMesg, ""), defaultValue)
+                    Dim settingKey As String = sValue.Substring(1, sValue.Length - 1)
+                    Return ToDouble(CommonRes.SettingStr(settingKey, ""), defaultValue)
 
                 ElseIf sValue.StartsWith("=") Then
                     Return GetValue(Of Double)(sValue.Substring(1))
@@ -119,8 +119,8 @@ Namespace XML
             If element.Attribute(attributeName) IsNot Nothing Then
                 Dim sValue As String = element.Attribute(attributeName).Value
                 If sValue.StartsWith("!") Then
-                    Dim uiMesg As String = sValue.Substring(1, sValue.Length - 1)
-                    Return CommonRes.SettingDate(uiMesg)
+                    Dim settingKey As String = sValue.Substring(1, sValue.Length - 1)
+                    Return CommonRes.SettingDate(settingKey)
                 ElseIf sValue.StartsWith("=") Then
                     Return GetValue(Of Date)(sValue.Substring(1))
                 Else
@@ -137,8 +137,8 @@ Namespace XML
             If element.Attribute(attributeName) IsNot Nothing Then
                 Dim sValue As String = element.Attribute(attributeName).Value
                 If sValue.StartsWith("!") Then
-                    Dim uiMesg As String = sValue.Substring(1, sValue.Length - 1)
-                    Return CommonRes.SettingInt(uiMesg, defaultValue)
+                    Dim settingKey As String = sValue.Substring(1, sValue.Length - 1)
+                    Return CommonRes.SettingInt(settingKey, defaultValue)
                 ElseIf sValue.StartsWith("=") Then
                     Return GetValue(Of Integer)(sValue.Substring(1))
                 Else
@@ -170,8 +170,8 @@ Namespace XML
             If element.Attribute(attributeName) IsNot Nothing Then
                 Dim sValue As String = element.Attribute(attributeName).Value
                 If sValue.StartsWith("!") Then
-                    Dim uiMesg As String = sValue.Substring(1, sValue.Length - 1)
-                    Return CommonRes.SettingBool(uiMesg, defaultValue)
+                    Dim settingKey As String = sValue.Substring(1, sValue.Length - 1)
+                    Return CommonRes.SettingBool(settingKey, defaultValue)
                 ElseIf sValue.StartsWith("=") Then
                     Return GetValue(Of Boolean)(sValue.Substring(1))
                 Else
@@ -282,7 +282,6 @@ Namespace XML
         ''' without a dot, such as "Today", is looked up in "Report.Formulas" of the entry assembly.
         ''' </summary>
         Private Function GetValue(Of T)(action As String) As T
-            Dim tbl As New DataTable
             Dim val As T
             Dim typeName As String = Nothing
             Dim assemblyName As String = Nothing
@@ -297,14 +296,14 @@ Namespace XML
             appAsm = Reflection.Assembly.GetEntryAssembly()
             currentPath = IO.Path.GetDirectoryName(appAsm.Location)
             If action.Contains(".") Then
-                Dim idx As Integer = action.LastIndexOf(".")
-                Dim idxAsm As Integer = action.IndexOf(".")
+                Dim lastDotIndex As Integer = action.LastIndexOf(".")
+                Dim firstDotIndex As Integer = action.IndexOf(".")
                 ' The assembly name is the text before the first dot and the type name the text
                 ' before the last dot. The type's full name must therefore start with the
                 ' assembly's file name.
-                assemblyName = action.Substring(0, idxAsm)
-                typeName = action.Substring(0, idx)
-                action = action.Substring(idx + 1, action.Length - idx - 1)
+                assemblyName = action.Substring(0, firstDotIndex)
+                typeName = action.Substring(0, lastDotIndex)
+                action = action.Substring(lastDotIndex + 1, action.Length - lastDotIndex - 1)
                 ' The DLL is searched for only in the entry assembly's folder.
                 If IO.File.Exists(IO.Path.Combine(currentPath, assemblyName & ".dll")) Then
                     asm = Reflection.Assembly.LoadFile(IO.Path.Combine(currentPath, assemblyName & ".dll"))
