@@ -113,7 +113,6 @@ Public Class Parameter(Of T)
             Return mComplexValue
         End Get
         Set(value As XmlAttributeValue(Of T))
-            Dim oldValue = mComplexValue
             mComplexValue = value
         End Set
     End Property
@@ -123,7 +122,6 @@ Public Class Parameter(Of T)
             Return mComplexValue2
         End Get
         Set(value As XmlAttributeValue(Of T))
-            Dim oldValue = mComplexValue2
             mComplexValue2 = value
         End Set
     End Property
@@ -460,8 +458,8 @@ exit_else:
         Prompt = parameter.GetString("Prompt")
         Mandatory = parameter.GetBool("Mandatory")
 
-        Dim t As String = parameter.GetString("Type")
-        SetType(t)
+        Dim typeName As String = parameter.GetString("Type")
+        SetType(typeName)
         ' SetType maps both "date" and "datetime" to DateTime, so either one gets a date picker.
         If Type Is GetType(Date) Then
             PromptType = PromptType.DatePicker
@@ -479,7 +477,7 @@ exit_else:
         ' also matches "int". "integer" and "datetime" fall to the string branch and are converted
         ' from text.
         If parameter.Attribute("Value") IsNot Nothing AndAlso Not String.IsNullOrEmpty(parameter.Attribute("Value").Value) Then
-            Select Case t
+            Select Case typeName
                 Case "int"
                     Value = GetValueFromNullable(parameter.GetInt("Value"))
                 Case "double"
