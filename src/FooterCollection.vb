@@ -30,19 +30,18 @@ Public Class FooterCollection
     ''' read directly.
     ''' </summary>
     Public Sub New(footer As XElement)
-        For Each fc As XElement In footer.Element("Columns").Elements("Column")
-            Dim ll As New FooterItem(fc)
-            Me.Add(ll)
+        For Each column As XElement In footer.Element("Columns").Elements("Column")
+            Me.Add(New FooterItem(column))
         Next
     End Sub
 
     Public Function ToXml() As XElement
-        Dim header As New XElement("Columns")
-        For Each ll As FooterItem In Me
-            header.Add(ll.ToXml)
+        Dim columns As New XElement("Columns")
+        For Each line As FooterItem In Me
+            columns.Add(line.ToXml)
         Next
 
-        Return New XElement("Footer", header)
+        Return New XElement("Footer", columns)
     End Function
 
 End Class

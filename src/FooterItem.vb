@@ -59,15 +59,15 @@ Public Class FooterItem
         DataField = footerItem.GetString("DataField", "")
         Aggregate = footerItem.GetString("Aggregate", "")
 
-        Dim st As String = footerItem.GetString("Style", False)
+        Dim style As String = footerItem.GetString("Style", False)
         ' Matching ignores case and finds substrings, so a Style of "BoldItalic" sets both flags.
-        If st.ToLower.Contains("bold") Then
+        If style.ToLower.Contains("bold") Then
             IsBold = True
         Else
             IsBold = False
         End If
 
-        If st.ToLower.Contains("italic") Then
+        If style.ToLower.Contains("italic") Then
             IsItalic = True
         Else
             IsItalic = False
@@ -119,7 +119,7 @@ Public Class FooterItem
     ''' </summary>
     Public Sub ComputeValue(data As DataTable, reportParameters As List(Of Parameter))
         If Not String.IsNullOrEmpty(Me.Compute) Then
-            Dim c As String = Compute
+            Dim query As String = Compute
 
             'compute formula with parameters 
             Dim pValues As New List(Of Object)
@@ -136,7 +136,7 @@ Public Class FooterItem
                 End If
             Next
 
-            Me.Value = MSSqlHelper.GlobalMSSqlHelper.ExecuteScalar(c, pValues.ToArray)
+            Me.Value = MSSqlHelper.GlobalMSSqlHelper.ExecuteScalar(query, pValues.ToArray)
         ElseIf Not String.IsNullOrEmpty(DataField) Then
             If data.Rows.Count > 0 Then
                 If String.IsNullOrEmpty(Aggregate) Then
