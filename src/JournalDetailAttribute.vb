@@ -114,11 +114,11 @@ Public Class JournalDetailAttribute
     ''' </summary>
     Public Shared Sub GetAttrDescriptions(ByVal AttrID As String, ByVal Value As String, ByRef Description As String, ByRef Description2 As String, ByRef IsSystem As Boolean)
         Dim sql As String = "EXEC procAttrDescriptions @PARAM0, @PARAM1, @PARAM2"
-        Dim tmp As DataTable = MSSqlHelper.GlobalMSSqlHelper.LoadDataTableFromCache(sql, String.Empty, AttrID, Nothing, Value)
-        If tmp.Rows.Count > 0 Then
-            Description = CommonRes.GetStr(tmp.Rows(0)("Description"))
-            Description2 = CommonRes.GetStr(tmp.Rows(0)("Description2"))
-            IsSystem = CommonRes.GetBool(tmp.Rows(0)("IsSystem"))
+        Dim result As DataTable = MSSqlHelper.GlobalMSSqlHelper.LoadDataTableFromCache(sql, String.Empty, AttrID, Nothing, Value)
+        If result.Rows.Count > 0 Then
+            Description = CommonRes.GetStr(result.Rows(0)("Description"))
+            Description2 = CommonRes.GetStr(result.Rows(0)("Description2"))
+            IsSystem = CommonRes.GetBool(result.Rows(0)("IsSystem"))
         End If
     End Sub
 End Class

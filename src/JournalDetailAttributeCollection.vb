@@ -96,16 +96,16 @@ Public Class JournalDetailAttributeCollection
         Me.Add(dimension)
     End Sub
     Sub MergeDimensions(mrg As JournalDetailAttributeCollection, Optional Explicite As Boolean = False)
-        Dim lst As New List(Of JournalDetailAttribute)
+        Dim toAdd As New List(Of JournalDetailAttribute)
         For Each att In mrg
             ' With Explicite, any existing entry with the same AttrID blocks the incoming one.
             ' Otherwise only an equal AttrID and Value pair does. Text compare makes both checks
             ' case-insensitive. Duplicates inside mrg are all added, because only Me is checked.
             If Not Me.Exists(Function(x) (x.AttrID = att.AttrID And (x.Value = att.Value Or Explicite))) Then
-                lst.Add(att)
+                toAdd.Add(att)
             End If
         Next
-        For Each att In lst
+        For Each att In toAdd
             AddNew(att.AttrID, att.AttributeName, att.Value, att.ValueDescription, att.ValueDescriptionEng, att.IsSystem, att.Weight)
         Next
     End Sub
@@ -164,8 +164,8 @@ Public Class JournalDetailAttributeCollection
         Dim dimDic As New Dictionary(Of String, String)
         ' Dictionary.Add throws ArgumentException if one AttrID appears twice, as with split
         ' weights.
-        For Each dim1 As JournalDetailAttribute In Me.OrderBy(Function(x) x.AttrID).ThenBy(Function(x) x.Value).ToList
-            dimDic.Add(dim1.AttrID, dim1.Value)
+        For Each dimension As JournalDetailAttribute In Me.OrderBy(Function(x) x.AttrID).ThenBy(Function(x) x.Value).ToList
+            dimDic.Add(dimension.AttrID, dimension.Value)
         Next
         Return dimDic
     End Function
@@ -173,13 +173,13 @@ Public Class JournalDetailAttributeCollection
         Get
             Dim ret As String = String.Empty
             Dim prefix As String = String.Empty
-            For Each dim1 As JournalDetailAttribute In Me.OrderBy(Function(x) x.AttrID).ThenBy(Function(x) x.Value).ToList
-                If (Not dim1.IsSystem) Then
+            For Each dimension As JournalDetailAttribute In Me.OrderBy(Function(x) x.AttrID).ThenBy(Function(x) x.Value).ToList
+                If (Not dimension.IsSystem) Then
                     ' Only a weight strictly between 0 and 1 gets a suffix. The "%0.0" format
                     ' multiplies by 100, so 0.25 prints as "[%25.0]".
-                    ret &= prefix & String.Format("{0}={1}", dim1.AttributeName, dim1.ValueDescription) & IIf(dim1.Weight > 0.000001 And dim1.Weight < 0.999999, "[" & dim1.Weight.ToString("%0.0") & "]", "")
+                    ret &= prefix & String.Format("{0}={1}", dimension.AttributeName, dimension.ValueDescription) & IIf(dimension.Weight > 0.000001 And dimension.Weight < 0.999999, "[" & dimension.Weight.ToString("%0.0") & "]", "")
                 Else
-                    ret &= prefix & String.Format("{0}={1}", dim1.AttributeName, dim1.ValueDescription) & IIf(dim1.Weight > 0.000001 And dim1.Weight < 0.999999, "[" & dim1.Weight.ToString("%0.0") & "]", "")
+                    ret &= prefix & String.Format("{0}={1}", dimension.AttributeName, dimension.ValueDescription) & IIf(dimension.Weight > 0.000001 And dimension.Weight < 0.999999, "[" & dimension.Weight.ToString("%0.0") & "]", "")
                 End If
                 prefix = "; "
             Next
@@ -191,12 +191,12 @@ Public Class JournalDetailAttributeCollection
         Get
             Dim ret As String = String.Empty
             Dim prefix As String = String.Empty
-            For Each dim1 As JournalDetailAttribute In Me.OrderBy(Function(x) x.AttrID).ThenBy(Function(x) x.Value).ToList
-                If (Not dim1.IsSystem) Then
+            For Each dimension As JournalDetailAttribute In Me.OrderBy(Function(x) x.AttrID).ThenBy(Function(x) x.Value).ToList
+                If (Not dimension.IsSystem) Then
                     ' Non-system values are cut to 20 characters. System values are kept whole.
-                    ret &= prefix & String.Format("{0}", TrimToLength(GetStr(dim1.Value), 20)) & IIf(dim1.Weight > 0.000001 And dim1.Weight < 0.999999, "[" & dim1.Weight.ToString("%0.0") & "]", "")
+                    ret &= prefix & String.Format("{0}", TrimToLength(GetStr(dimension.Value), 20)) & IIf(dimension.Weight > 0.000001 And dimension.Weight < 0.999999, "[" & dimension.Weight.ToString("%0.0") & "]", "")
                 Else
-                    ret &= prefix & String.Format("{0}", dim1.Value) & IIf(dim1.Weight > 0.000001 And dim1.Weight < 0.999999, "[" & dim1.Weight.ToString("%0.0") & "]", "")
+                    ret &= prefix & String.Format("{0}", dimension.Value) & IIf(dimension.Weight > 0.000001 And dimension.Weight < 0.999999, "[" & dimension.Weight.ToString("%0.0") & "]", "")
                 End If
                 prefix = "/"
             Next
