@@ -124,42 +124,42 @@ Public Class SystemModule
     Public Overrides Sub Load()
         Dim HDR As String = [MODULE].Substring(0, 1)
 
-        Dim MODHDR As String = Nothing
+        Dim childLevel As String = Nothing
         ' Only levels "0" and "1" have a child level mapped, "0" to "1" and "1" to "2". Any other
-        ' value leaves MODHDR as Nothing.
+        ' value leaves childLevel as Nothing.
         Select Case [FUNCTION]
             Case "0"
-                MODHDR = "1"
+                childLevel = "1"
             Case "1"
-                MODHDR = "2"
+                childLevel = "2"
         End Select
 
-        Dim sortDir As String = Nothing
+        Dim sortColumn As String = Nothing
         ' Rows are ordered by Serial once one is present, otherwise by SEQ_Num. Serial is the
         ' order that PrepareUpdate writes.
         If HasSerial Then
-            sortDir = "Serial"
+            sortColumn = "Serial"
         Else
-            sortDir = "SEQ_Num"
+            sortColumn = "SEQ_Num"
         End If
 
         ' A child module is found by its GRP_SEQ matching this module's SEQ_Num. Values are placed
         ' between single quotes in the filter, so they must not contain a quote themselves.
-        For Each resultRow As DataRow In APPMGR.Select(String.Format("[FUNCTION]='{0}' AND GRP_SEQ='{1}'", MODHDR, SEQ_Num), sortDir)
+        For Each resultRow As DataRow In APPMGR.Select(String.Format("[FUNCTION]='{0}' AND GRP_SEQ='{1}'", childLevel, SEQ_Num), sortColumn)
             Modules.Add(New SystemModule(APPMGR, resultRow))
         Next
         ' Reports, programs, views and postings belong to this module by its MODULE code. The
         ' function letter picks the kind: R, C, E or P.
-        For Each resultRow As DataRow In APPMGR.Select(String.Format("[FUNCTION]='R' AND MODULE='{0}'", [MODULE]), sortDir)
+        For Each resultRow As DataRow In APPMGR.Select(String.Format("[FUNCTION]='R' AND MODULE='{0}'", [MODULE]), sortColumn)
             Reports.Add(New SystemReport(APPMGR, resultRow))
         Next
-        For Each resultRow As DataRow In APPMGR.Select(String.Format("[FUNCTION]='C' AND MODULE='{0}'", [MODULE]), sortDir)
+        For Each resultRow As DataRow In APPMGR.Select(String.Format("[FUNCTION]='C' AND MODULE='{0}'", [MODULE]), sortColumn)
             Programs.Add(New SystemProgram(APPMGR, resultRow))
         Next
-        For Each resultRow As DataRow In APPMGR.Select(String.Format("[FUNCTION]='E' AND MODULE='{0}'", [MODULE]), sortDir)
+        For Each resultRow As DataRow In APPMGR.Select(String.Format("[FUNCTION]='E' AND MODULE='{0}'", [MODULE]), sortColumn)
             Views.Add(New SystemView(APPMGR, resultRow))
         Next
-        For Each resultRow As DataRow In APPMGR.Select(String.Format("[FUNCTION]='P' AND MODULE='{0}'", [MODULE]), sortDir)
+        For Each resultRow As DataRow In APPMGR.Select(String.Format("[FUNCTION]='P' AND MODULE='{0}'", [MODULE]), sortColumn)
             Postings.Add(New SystemPosting(APPMGR, resultRow))
         Next
     End Sub
