@@ -7,7 +7,7 @@ Imports System.Text
 ''' Records are appended and never rewritten; size is checked only when the class is first used.
 ''' </summary>
 Public Class ErrHandler
-    Const STR_FORMAT As String = "yyyyMMddHHmmssfff"
+    Const TIMESTAMP_FORMAT As String = "yyyyMMddHHmmssfff"
     Const STR_LOGFILE As String = "err.log"
     Const STR_BAKFILE As String = "err.bak"
 
@@ -78,7 +78,7 @@ Public Class ErrHandler
             sb.AppendLine()
             sb.Append("<Error ")
             sb.Append("Timestamp=""")
-            sb.Append(DateTime.Now.ToString(STR_FORMAT))
+            sb.Append(DateTime.Now.ToString(TIMESTAMP_FORMAT))
 
             If Not CommonRes.CurrentUser Is Nothing Then
                 sb.Append(""" AppUser=""")
@@ -136,7 +136,7 @@ Public Class ErrHandler
             sb.AppendLine()
             sb.Append("<Msg ")
             sb.Append("Timestamp=""")
-            sb.Append(DateTime.Now.ToString(STR_FORMAT))
+            sb.Append(DateTime.Now.ToString(TIMESTAMP_FORMAT))
             If Not CommonRes.CurrentUser Is Nothing Then
                 sb.Append(""" AppUser=""")
                 sb.Append(CommonRes.CurrentUser.UserName)
@@ -169,17 +169,17 @@ Public Class ErrHandler
     ''' </summary>
     Private Shared Sub WriteInLogFile(ByVal sb As StringBuilder)
         Dim fs As FileStream
-        Dim str As StreamWriter
+        Dim writer As StreamWriter
 
         Try
             fs = New FileStream(Application.StartupPath + "\" + STR_LOGFILE, FileMode.Append)
-            str = New StreamWriter(fs)
-            str.Write(sb.ToString())
+            writer = New StreamWriter(fs)
+            writer.Write(sb.ToString())
         Catch ex2 As Exception
         Finally
             ' The writer is closed before the stream so its buffered text is flushed to the file.
-            If Not str Is Nothing Then
-                str.Close()
+            If Not writer Is Nothing Then
+                writer.Close()
             End If
 
             If Not fs Is Nothing Then
