@@ -156,11 +156,11 @@ Public Class ServiceClient
             memoryStream.Seek(0, SeekOrigin.Begin)
 
             Using zip As ZipFile = ZipFile.Read(memoryStream)
-                Dim programFolder As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)
-                programFolder = Path.Combine(programFolder, String.Format("DraroVo\{0}\{1}\{2}", customerName, moduleName, viewName))
-                ClearFolder(programFolder)
+                Dim viewFolder As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)
+                viewFolder = Path.Combine(viewFolder, String.Format("DraroVo\{0}\{1}\{2}", customerName, moduleName, viewName))
+                ClearFolder(viewFolder)
 
-                ExtractInto(zip, programFolder)
+                ExtractInto(zip, viewFolder)
             End Using
         End Using
 
