@@ -24,7 +24,6 @@ Public Class frmExpTest
     Private Sub btnTest_Click(sender As Object, e As EventArgs) Handles btnTest.Click
         Dim strName As String
         Dim varVal As Object
-        Dim varValResult As Object
         Try
             ' Cleared on every click, so parameters from deleted or renamed rows do not carry
             ' over.
@@ -45,8 +44,7 @@ Public Class frmExpTest
                 End If
 
             Next
-            varValResult = m_Calc.evaluate(txtExp.Text)
-            txtResult.Text = CStr(varValResult)
+            txtResult.Text = CStr(m_Calc.evaluate(txtExp.Text))
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Тест", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         End Try
@@ -107,11 +105,11 @@ Public Class frmExpTest
         ' name leaves Result unset.
         Select Case e.FuncName
             Case "sum"
-                Dim iResult As Double = 0.0
+                Dim total As Double = 0.0
                 For i = 0 To e.FuncArgs.Count - 1
-                    iResult += e.FuncArgs(i)
+                    total += e.FuncArgs(i)
                 Next
-                e.Result = iResult
+                e.Result = total
             Case "len"
                 e.Result = e.FuncArgs(0).ToString().Length
         End Select
