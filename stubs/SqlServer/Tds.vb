@@ -268,7 +268,7 @@ Friend Class SqlType
             Case &H62
                 n = r.I32()
                 If n = 0 Then Return Nothing
-                Dim st = r.P + n
+                Dim valueEnd = r.P + n
                 Dim inner As New SqlType With {.Code = r.U8()}
                 Dim props = r.U8()
                 Select Case inner.Code
@@ -276,7 +276,7 @@ Friend Class SqlType
                     Case &H29, &H2A, &H2B : inner.Scale = r.U8()
                     Case Else : r.Bytes(props)
                 End Select
-                inner.Len = st - r.P
+                inner.Len = valueEnd - r.P
                 If inner.Code >= &HA0 Then Return inner.Decode(r.Bytes(inner.Len))
                 Dim rr As New TdsReader(r.Bytes(inner.Len))
                 Select Case inner.Code
@@ -330,14 +330,14 @@ Friend Class SqlType
             Case &H24 : Return New Guid(v)
             Case &H28 : Return New Date(1, 1, 1).AddDays(v(0) Or (CInt(v(1)) << 8) Or (CInt(v(2)) << 16))
             Case &H29, &H2A, &H2B
-                Dim tl = If(Scale <= 2, 3, If(Scale <= 4, 4, 5))
+                Dim timeLen = If(Scale <= 2, 3, If(Scale <= 4, 4, 5))
                 Dim units As Long = 0
-                For i = tl - 1 To 0 Step -1
+                For i = timeLen - 1 To 0 Step -1
                     units = (units << 8) Or v(i)
                 Next
                 Dim ts = TimeSpan.FromTicks(units * CLng(Math.Pow(10, 7 - Scale)))
                 If Code = &H29 Then Return ts
-                Return New Date(1, 1, 1).AddDays(v(tl) Or (CInt(v(tl + 1)) << 8) Or (CInt(v(tl + 2)) << 16)).Add(ts)
+                Return New Date(1, 1, 1).AddDays(v(timeLen) Or (CInt(v(timeLen + 1)) << 8) Or (CInt(v(timeLen + 2)) << 16)).Add(ts)
             Case &H2F, &H27, &H2D, &H25 : Return Decode(v)
         End Select
         Return Nothing
