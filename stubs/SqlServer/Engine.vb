@@ -402,12 +402,12 @@ Friend Class Engine
         If k.Is("SET") Then
             If nx.K = "v"c Then
                 Dim op = t(2).S
-                Dim e = t.GetRange(3, t.Count - 3)
+                Dim expr = t.GetRange(3, t.Count - 3)
                 If op <> "=" Then
-                    e = t.GetRange(4, t.Count - 4)
-                    e.InsertRange(0, {nx, Sym(op), Sym("(")}) : e.Add(Sym(")"))
+                    expr = t.GetRange(4, t.Count - 4)
+                    expr.InsertRange(0, {nx, Sym(op), Sym("(")}) : expr.Add(Sym(")"))
                 End If
-                scope.SetVar(nx.S, Eval(e, scope))
+                scope.SetVar(nx.S, Eval(expr, scope))
                 Return
             End If
             Dim onOff = t.Last().Is("ON")
@@ -579,10 +579,10 @@ Friend Class Engine
             If d(0).Is("CONSTRAINT") Then di = d.Skip(2).ToList()
             If di(0).Is("PERIOD", "INDEX") Then Continue For
             If di(0).Is("PRIMARY", "UNIQUE", "FOREIGN", "CHECK") Then
-                Dim cols = di.FindIndex(Function(x) x.Op("("))
+                Dim colsAt = di.FindIndex(Function(x) x.Op("("))
                 If di(0).Is("PRIMARY") AndAlso ident IsNot Nothing Then
-                    If di.Skip(cols).Any(Function(x) x.S.Equals(ident, StringComparison.OrdinalIgnoreCase)) Then Continue For
-                    di = New List(Of Tok)({Kw("UNIQUE")}.Concat(di.Skip(cols)))
+                    If di.Skip(colsAt).Any(Function(x) x.S.Equals(ident, StringComparison.OrdinalIgnoreCase)) Then Continue For
+                    di = New List(Of Tok)({Kw("UNIQUE")}.Concat(di.Skip(colsAt)))
                 End If
                 If outp.Count > 1 Then outp.Add(Sym(","))
                 outp.AddRange(ToSqlite(di.Where(Function(x) Not x.Is("CLUSTERED", "NONCLUSTERED", "ASC", "DESC")).ToList(), Nothing))
@@ -761,18 +761,18 @@ Friend Class Engine
         i += 1
         Dim args As New List(Of Arg)
         For Each a In SplitTop(t, i, t.Count)
-            Dim x As New Arg With {.Name = ""}
+            Dim arg As New Arg With {.Name = ""}
             Dim j = 0
-            If a.Count > 2 AndAlso a(0).K = "v"c AndAlso a(1).Op("=") Then x.Name = a(0).S : j = 2
+            If a.Count > 2 AndAlso a(0).K = "v"c AndAlso a(1).Op("=") Then arg.Name = a(0).S : j = 2
             Dim e = a.Count
-            If a.Last().Is("OUTPUT", "OUT") Then x.IsOut = True : e -= 1
-            Dim ex = a.GetRange(j, e - j)
-            x.Value = If(ex.Count = 1 AndAlso ex(0).Is("DEFAULT"), DBNull.Value, If(ex.Count = 1 AndAlso ex(0).K = "v"c AndAlso scope.Vars.ContainsKey(ex(0).S), scope.Vars(ex(0).S), Eval(ex, scope)))
-            If x.IsOut Then x.Type = New SqlType With {.Name = ex(0).S}
-            args.Add(x)
+            If a.Last().Is("OUTPUT", "OUT") Then arg.IsOut = True : e -= 1
+            Dim expr = a.GetRange(j, e - j)
+            arg.Value = If(expr.Count = 1 AndAlso expr(0).Is("DEFAULT"), DBNull.Value, If(expr.Count = 1 AndAlso expr(0).K = "v"c AndAlso scope.Vars.ContainsKey(expr(0).S), scope.Vars(expr(0).S), Eval(expr, scope)))
+            If arg.IsOut Then arg.Type = New SqlType With {.Name = expr(0).S}
+            args.Add(arg)
         Next
-        Dim st = CallProc(name, args, w, True)
-        If rcVar IsNot Nothing Then scope.SetVar(rcVar, st)
+        Dim status = CallProc(name, args, w, True)
+        If rcVar IsNot Nothing Then scope.SetVar(rcVar, status)
         For Each a In args.Where(Function(x) x.IsOut)
             scope.SetVar(a.Type.Name, a.Value)
         Next
@@ -833,9 +833,9 @@ Friend Class Engine
         End Select
         Dim r = Routine(name)
         If r Is Nothing OrElse CStr(r(0)) <> "P" Then Throw New SqlError($"Could not find stored procedure '{name}'.", 2812)
-        Dim ps2 = Params(Tokens(CStr(r(1))))
-        For n = 0 To ps2.Count - 1
-            Dim p = ps2(n)
+        Dim procParams = Params(Tokens(CStr(r(1))))
+        For n = 0 To procParams.Count - 1
+            Dim p = procParams(n)
             Dim a = args.FirstOrDefault(Function(x) x.Name.Equals(p.Name, StringComparison.OrdinalIgnoreCase))
             If a Is Nothing AndAlso n < args.Count AndAlso args(n).Name = "" Then a = args(n)
             If a IsNot Nothing Then
@@ -851,7 +851,7 @@ Friend Class Engine
         Body(CStr(r(2)), s, w)
         For n = 0 To args.Count - 1
             If Not args(n).IsOut Then Continue For
-            Dim nm = If(args(n).Name <> "", args(n).Name, If(n < ps2.Count, ps2(n).Name, ""))
+            Dim nm = If(args(n).Name <> "", args(n).Name, If(n < procParams.Count, procParams(n).Name, ""))
             If s.Vars.ContainsKey(nm) Then args(n).Value = s.Vars(nm)
         Next
         Return If(s.RetVal Is Nothing, 0, CInt(s.RetVal))
@@ -909,9 +909,9 @@ Friend Class Engine
                           End Sub)
             w.Token(&HA5, Sub(x)
                               For i = 0 To n - 1
-                                  Dim tn = If(r.BaseTable(i) Is Nothing, 0, tables.FindIndex(Function(y) y.Equals(r.BaseTable(i), StringComparison.OrdinalIgnoreCase)) + 1)
-                                  Dim diff = tn > 0 AndAlso r.BaseCol(i) IsNot Nothing AndAlso Not r.BaseCol(i).Equals(r.Names(i))
-                                  x.U8(i + 1) : x.U8(tn) : x.U8(If(tn = 0, 4, 0) Or If(r.Key(i), 8, 0) Or If(diff, &H20, 0))
+                                  Dim tableNo = If(r.BaseTable(i) Is Nothing, 0, tables.FindIndex(Function(y) y.Equals(r.BaseTable(i), StringComparison.OrdinalIgnoreCase)) + 1)
+                                  Dim diff = tableNo > 0 AndAlso r.BaseCol(i) IsNot Nothing AndAlso Not r.BaseCol(i).Equals(r.Names(i))
+                                  x.U8(i + 1) : x.U8(tableNo) : x.U8(If(tableNo = 0, 4, 0) Or If(r.Key(i), 8, 0) Or If(diff, &H20, 0))
                                   If diff Then x.BStr(r.BaseCol(i))
                               Next
                           End Sub)
@@ -940,23 +940,23 @@ Friend Class Result
         Names = Enumerable.Range(0, n).Select(Function(i) rd.GetName(i)).Select(Function(x) If(x = "" OrElse "@'0123456789".Contains(x(0)) OrElse (x.Contains(" ") AndAlso x.IndexOfAny("(+-*/|".ToCharArray()) >= 0), "", x)).ToList()
         ReDim BaseTable(n - 1), BaseCol(n - 1), Key(n - 1), Ident(n - 1), Nullable(n - 1)
         Dim decl(n - 1) As String
-        Dim st As DataTable = Nothing
+        Dim schema As DataTable = Nothing
         Try
-            st = rd.GetSchemaTable()
+            schema = rd.GetSchemaTable()
         Catch
         End Try
         Dim info As New Dictionary(Of String, Dictionary(Of String, Object()))(StringComparer.OrdinalIgnoreCase)
         For i = 0 To n - 1
             Nullable(i) = True
-            If st Is Nothing Then Continue For
-            Dim bt = TryCast(st.Rows(i)("BaseTableName"), String), bc = TryCast(st.Rows(i)("BaseColumnName"), String)
+            If schema Is Nothing Then Continue For
+            Dim bt = TryCast(schema.Rows(i)("BaseTableName"), String), bc = TryCast(schema.Rows(i)("BaseColumnName"), String)
             If String.IsNullOrEmpty(bt) OrElse String.IsNullOrEmpty(bc) OrElse bt.StartsWith("__") Then Continue For
             If Not info.ContainsKey(bt) Then
                 ' declared type, NOT NULL, key and identity of every column of the base table
-                Dim auto = e.Query("SELECT sql FROM sqlite_master WHERE name=@p0", bt).Select(Function(x) Convert.ToString(x(0))).FirstOrDefault()
+                Dim createSql = e.Query("SELECT sql FROM sqlite_master WHERE name=@p0", bt).Select(Function(x) Convert.ToString(x(0))).FirstOrDefault()
                 Dim d As New Dictionary(Of String, Object())(StringComparer.OrdinalIgnoreCase)
                 For Each c In e.Query("SELECT name, type, ""notnull"", pk FROM pragma_table_info(@p0)", bt)
-                    d(CStr(c(0))) = {c(1), CLng(c(2)) <> 0, CLng(c(3)) > 0, CLng(c(3)) > 0 AndAlso If(auto, "").Contains("AUTOINCREMENT")}
+                    d(CStr(c(0))) = {c(1), CLng(c(2)) <> 0, CLng(c(3)) > 0, CLng(c(3)) > 0 AndAlso If(createSql, "").Contains("AUTOINCREMENT")}
                 Next
                 info(bt) = d
             End If
