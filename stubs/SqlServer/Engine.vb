@@ -632,7 +632,6 @@ Friend Class Engine
         Dim what = t(i).S.ToUpperInvariant()
         i += 1
         If t(0).Is("DROP") AndAlso t(i).Is("IF") Then i += 2
-        Dim nameAt = i
         If i + 2 < t.Count AndAlso t(i + 1).Op(".") Then i += 2
         Dim name = t(i).S
         i += 1
