@@ -34,10 +34,10 @@ Public Class DeployServer
     End Sub
 
     Public Shared Function FreePort() As Integer
-        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        l.Start()
-        FreePort = CType(l.LocalEndpoint, Net.IPEndPoint).Port
-        l.Stop()
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        FreePort = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
+        listener.Stop()
     End Function
 
     ''' <summary>Writes a file into the served folder with the given UTC write time.</summary>

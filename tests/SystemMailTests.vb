@@ -20,13 +20,13 @@ Public Class SystemMailTests
 
     <Fact>
     Public Sub SystemMailReachesTheSmtpServerWithSettingsFromGlobalSettingsAndRegistry()
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        Dim port = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
+        listener.Stop()
         Dim box = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
         Dim smtp = Process.Start(New ProcessStartInfo("/usr/bin/python3", String.Format("-m aiosmtpd -n -l 127.0.0.1:{0} -c aiosmtpd.handlers.Mailbox {1}", port, box)) With {.UseShellExecute = False})
-        Dim prefs = CommonRes.RegistryKeyExists("Preferences")
+        Dim prefsExisted = CommonRes.RegistryKeyExists("Preferences")
         Dim settings = New Dictionary(Of String, Object) From {{"SenderMail", "erp@example.test"}, {"SenderName", "ERP System"},
             {"SysSMTPServer", "127.0.0.1"}, {"Port", port}, {"SSL", False}, {"Account", ""}, {"Password", ""}}
         Try
@@ -65,7 +65,7 @@ Public Class SystemMailTests
             For Each kv In settings
                 If CommonRes.GlobalSettings.Contains(kv.Key) Then CommonRes.GlobalSettings.Remove(kv.Key)
             Next
-            If Not prefs Then CommonRes.DeleteRegistryKey("", "Preferences")
+            If Not prefsExisted Then CommonRes.DeleteRegistryKey("", "Preferences")
             If Directory.Exists(box) Then Directory.Delete(box, True)
         End Try
     End Sub
