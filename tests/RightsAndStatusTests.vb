@@ -1,7 +1,7 @@
 ' J26 rights and roles, J28 attribute value lists and document statuses, against the SQL Server stand-in.
 Public Class RightsAndStatusTests
     Private Shared ReadOnly Db As MSSqlHelper = TestServer.InitGlobalHelpers()
-    Private Shared mData As Boolean
+    Private Shared mSeeded As Boolean
 
     ' Employee 5001 holds P5SALES (with a note); P5BOSS exists, held by 5002 only. Module 5001 grants
     ' P5SALES Allow 6 / Deny 2 and P5BOSS Allow 8.
@@ -13,8 +13,8 @@ Public Class RightsAndStatusTests
 
     Public Sub New()
         CurrentUser = New TelvaRaUser With {.EmployeeID = 5001, .UserName = "ivan", .UserGroupName = "Admin"}
-        If mData Then Return
-        mData = True
+        If mSeeded Then Return
+        mSeeded = True
         Dim sales = Role("P5SALES", 5001, "north"), boss = Role("P5BOSS", 5002, "")
         Db.ExecuteNonQuery("INSERT INTO SystemModule (ID, Name) VALUES (5001, 'P5 module')")
         Db.ExecuteNonQuery("INSERT INTO EmployeeRoleItemAccess (EmployeeRoleID, SystemItemID, Allow, [Deny]) VALUES (@PARAM0, 5001, 6, 2)", sales)
@@ -51,18 +51,18 @@ Public Class RightsAndStatusTests
     Public Sub StatusesAndTheirRules()
         ' Obsolete values are left out; the rest come in Serial order.
         Assert.Equal({"New", "Approved", "Done"}, GetInternalAttributeValues("P5STATUS").Rows.Cast(Of DataRow).Select(Function(r) r("Value")))
-        Dim st As New SecurityStatus("P5STATUS")
-        Assert.Equal({"New", "Approved", "Done"}, st.Statuses)
-        st.CurrentStatus = "New"
-        st.CurrentStatus = "Approved"
-        Assert.Equal("New", st.OriginalStatus)
-        Assert.True(st.CheckRules("Approved", "Done"))
-        st.Rules.Add(New SecurityStatusRule("New", "Approved", "P5SALES", ""))
-        st.Rules.Add(New SecurityStatusRule("Approved", "Done", "P5BOSS", ""))
-        st.Rules.Add(New SecurityStatusRule("Done", "New", "", ""))
-        Assert.True(st.CheckRules("New", "Approved"))
-        Assert.False(st.CheckRules("Approved", "Done"))
-        Assert.True(st.CheckRules("Done", "New"))
-        Assert.False(st.CheckRules("New", "Done"))
+        Dim status As New SecurityStatus("P5STATUS")
+        Assert.Equal({"New", "Approved", "Done"}, status.Statuses)
+        status.CurrentStatus = "New"
+        status.CurrentStatus = "Approved"
+        Assert.Equal("New", status.OriginalStatus)
+        Assert.True(status.CheckRules("Approved", "Done"))
+        status.Rules.Add(New SecurityStatusRule("New", "Approved", "P5SALES", ""))
+        status.Rules.Add(New SecurityStatusRule("Approved", "Done", "P5BOSS", ""))
+        status.Rules.Add(New SecurityStatusRule("Done", "New", "", ""))
+        Assert.True(status.CheckRules("New", "Approved"))
+        Assert.False(status.CheckRules("Approved", "Done"))
+        Assert.True(status.CheckRules("Done", "New"))
+        Assert.False(status.CheckRules("New", "Done"))
     End Sub
 End Class
