@@ -4,12 +4,12 @@ Public Class CommonResObjectsTests
     <Fact>
     Public Sub ReportsProgressToHandlers()
         Dim got As New List(Of String)
-        Dim h As ProgressFeedBackEventHandler = Sub(s, e) got.Add(e.Message & " " & e.CurrentValue & "/" & e.MaxValue)
+        Dim handler As ProgressFeedBackEventHandler = Sub(s, e) got.Add(e.Message & " " & e.CurrentValue & "/" & e.MaxValue)
         CommonRes.OnProgresFeedBack(Me, New ProgressFeedBackEventArgs("none", 1, 0))
-        AddHandler CommonRes.ProgressFeedBack, h
+        AddHandler CommonRes.ProgressFeedBack, handler
         CommonRes.OnProgresFeedBack(Me, New ProgressFeedBackEventArgs("Load", 10, 3))
         CommonRes.OnProgresFeedBack(Me, New ProgressFeedBackEventArgs("Save", 10, 10))
-        RemoveHandler CommonRes.ProgressFeedBack, h
+        RemoveHandler CommonRes.ProgressFeedBack, handler
         Assert.Equal({"Load 3/10", "Save 10/10"}, got.ToArray())
     End Sub
 

@@ -29,8 +29,8 @@ Friend Module Dialogs
 
     ''' <summary>The text a MessageBox shows (Mono keeps it in a private field of its form).</summary>
     Function MessageText(box As Form) As String
-        Dim f = box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-        Return CStr(f.GetValue(box))
+        Dim field = box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Return CStr(field.GetValue(box))
     End Function
 End Module
 

@@ -24,10 +24,10 @@ Public Class SpreadsheetMLTests
 
         Assert.Equal({"1|ACME Ltd", "1|Stock", "|May", "|", "1|Item;Qty;Price;Item_BarCode",
                       "|Bolt;12;1234.5;*B1*", "|Nut;;0.25;*N1*"}, Rows(doc))
-        Dim x = XDocument.Parse(doc.OuterXml)
-        Assert.Equal("Landscape", CStr(x.Descendants().First(Function(e) e.Name.LocalName = "Layout").Attribute("Orientation")))
-        Assert.Equal({"", "", "", "BC"}, x.Descendants(ss + "Column").Select(Function(c) CStr(c.Attribute(ss + "StyleID")) & "").ToArray())
-        Dim cells = x.Descendants(ss + "Row").Last().Elements(ss + "Cell").ToList()
+        Dim xdoc = XDocument.Parse(doc.OuterXml)
+        Assert.Equal("Landscape", CStr(xdoc.Descendants().First(Function(e) e.Name.LocalName = "Layout").Attribute("Orientation")))
+        Assert.Equal({"", "", "", "BC"}, xdoc.Descendants(ss + "Column").Select(Function(c) CStr(c.Attribute(ss + "StyleID")) & "").ToArray())
+        Dim cells = xdoc.Descendants(ss + "Row").Last().Elements(ss + "Cell").ToList()
         Assert.Equal({"String", "Number", "Number", "String"}, cells.Select(Function(c) CStr(c.Element(ss + "Data").Attribute(ss + "Type"))).ToArray())
         Assert.Equal("2", CStr(cells(2).Attribute(ss + "StyleID")))
     End Sub
