@@ -408,7 +408,7 @@ AND exact.IsInRole(@PARAM1, er.Code, 0)=1"
 		End Select
 	End Function
 	Public Function ReportCheckQuery(strReport As String, strSelectionFormula As String, ByRef SuppressFlag As Boolean, Conn As SqlConnection) As Integer
-		Dim cmd As New SqlCommand, ret As Integer, strQ As String, openedHere As Boolean
+		Dim cmd As New SqlCommand, ret As Integer, strQ As String, ConnectionOpenedByMe As Boolean
 		Dim maxRecords As Integer
 		Try
 			cmd.CommandText = "select CheckQuery,SuppressMsg,MaxRecords from tblSys_CheckQueries where ReportName=@ReportName"
@@ -417,7 +417,7 @@ AND exact.IsInRole(@PARAM1, er.Code, 0)=1"
 			cmd.Connection = Conn
 			If cmd.Connection.State <> ConnectionState.Open Then
 				cmd.Connection.Open()
-				openedHere = True
+				ConnectionOpenedByMe = True
 			End If
 			ret = -1
 			Dim rdr As SqlDataReader = cmd.ExecuteReader
@@ -444,7 +444,7 @@ AND exact.IsInRole(@PARAM1, er.Code, 0)=1"
 		Catch ex As SqlException
 			MsgBox(ex.Message, , "CheckQuery")
 		Finally
-			If openedHere Then Conn.Close()
+			If ConnectionOpenedByMe Then Conn.Close()
 		End Try
 
 		Return ret
