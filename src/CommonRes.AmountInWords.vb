@@ -35,7 +35,7 @@ Partial Public Module CommonRes
         '
         MyNumber = Math.Round(MyNumber0, 2, MidpointRounding.AwayFromZero).ToString(System.Globalization.CultureInfo.CreateSpecificCulture("en-US").NumberFormat).Trim
 
-        ' ï¿½@rï¿½gum position dï¿½cima vï¿½rgula
+        ' Find the position of the decimal point
         '
         PointPosition = MyNumber.IndexOf(".")
         ' Without a decimal point SubStrHundred stays empty and is later written as "нула
@@ -52,7 +52,7 @@ Partial Public Module CommonRes
             '
             MyNumber = MyNumber.Substring(0, PointPosition).Trim
         End If
-        ' ï¿½@fazemos o processo para numeros inteiros
+        ' Then the whole part is converted
         ' Parse the string starting at the end
         LoopPass = 1
         Dim Numbercheck As Integer = 0

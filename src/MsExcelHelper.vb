@@ -3,7 +3,7 @@ Option Compare Text
 Imports System.Data.OleDb
 
 ''' <summary>
-''' Ñëóæåáíûé êëàññ äëÿ ðàáîòû ñ MsExcel.
+''' Служебный класс для работы с MsExcel.
 ''' </summary>
 Public Class MSExcelHelper : Implements IDisposable
     Implements IDbHelper
@@ -58,7 +58,7 @@ Public Class MSExcelHelper : Implements IDisposable
     End Sub
 
     ''' <summary>
-    ''' Âûáðàñûâàåò èñêëþ÷åíèå òàê êàê ïîäêëþ÷åíèå ñ ïóñòîé ñòðîêîé íå èìååò ñìûñëà.
+    ''' Выбрасывает исключение так как подключение с пустой строкой не имеет смысла.
     ''' </summary>
     Sub New()
         ' Every instance needs a connection, so the parameterless constructor always throws.
@@ -72,9 +72,9 @@ Public Class MSExcelHelper : Implements IDisposable
     End Sub
 
     ''' <summary>
-    ''' Ñîçäàíèå ïîäêëþ÷åíèÿ ïî èìåíè ôàéëà.
+    ''' Создание подключения по имени файла.
     ''' </summary>
-    ''' <param name="fileName">Èìÿ ôàéëà.</param>
+    ''' <param name="fileName">Имя файла.</param>
     Sub New(fileName As String)
         Dim connectionString As String
         ' HDR=NO means the first sheet row is read as data and columns get provider names F1, F2
@@ -85,10 +85,10 @@ Public Class MSExcelHelper : Implements IDisposable
     End Sub
 
     ''' <summary>
-    ''' Ñîçäàíèå ïîäêëþ÷åíèÿ ïî èìåíè ôàéëà.
+    ''' Создание подключения по имени файла.
     ''' </summary>
-    ''' <param name="fileName">Èìÿ ôàéëà.</param>
-    ''' <param name="fromFirstRowWithHeaders">Íóìåðàöèÿ ñòîëáöîâ ñ ïåðâîé ñòðîêè- íàëè÷èå çàãîëîâêîâ.</param>
+    ''' <param name="fileName">Имя файла.</param>
+    ''' <param name="fromFirstRowWithHeaders">Нумерация столбцов с первой строки- наличие заголовков.</param>
     Sub New(fileName As String, firstRowWithHeaders As Boolean)
         Dim connectionString As String
         If firstRowWithHeaders Then
@@ -143,7 +143,7 @@ Public Class MSExcelHelper : Implements IDisposable
     End Sub
 
     ''' <summary>
-    ''' Âîçâðàùàåò ïîäêëþ÷åíèå ê ÁÄ.
+    ''' Возвращает подключение к БД.
     ''' </summary>
     Public ReadOnly Property Connection() As IDbConnection Implements IDbHelper.Connection
         Get
@@ -152,7 +152,7 @@ Public Class MSExcelHelper : Implements IDisposable
     End Property
 
     ''' <summary>
-    ''' Âîçâðàùàåò òåêóùóþ òðàíçàêöèþ.
+    ''' Возвращает текущую транзакцию.
     ''' </summary>
     Public ReadOnly Property Transaction() As IDbTransaction Implements IDbHelper.Transaction
         Get
@@ -161,7 +161,7 @@ Public Class MSExcelHelper : Implements IDisposable
     End Property
 
     ''' <summary>
-    ''' Âîçâðàùàåò êîìàíäó äëÿ âûáîðêè äàííûõ.
+    ''' Возвращает команду для выборки данных.
     ''' </summary>
     Public ReadOnly Property SelectCommand() As IDbCommand Implements IDbHelper.SelectCommand
         Get
@@ -170,7 +170,7 @@ Public Class MSExcelHelper : Implements IDisposable
     End Property
 
     ''' <summary>
-    ''' Âîçâðàùàåò êîìàíäó äëÿ îáíîâëåíèÿ êîëè÷åñòâà.
+    ''' Возвращает команду для обновления количества.
     ''' </summary>
     Public ReadOnly Property UpdateCommand() As IDbCommand Implements IDbHelper.UpdateCommand
         Get
@@ -179,7 +179,7 @@ Public Class MSExcelHelper : Implements IDisposable
     End Property
 
     ''' <summary>
-    ''' Âîçâðàùàåò êîìàíäó äëÿ âñòàâêè.
+    ''' Возвращает команду для вставки.
     ''' </summary>
     Public ReadOnly Property InsertCommand() As IDbCommand Implements IDbHelper.InsertCommand
         Get
@@ -188,7 +188,7 @@ Public Class MSExcelHelper : Implements IDisposable
     End Property
 
     ''' <summary>
-    ''' Âîçâðàùàåò êîìàíäó äëÿ óäàëåíèÿ.
+    ''' Возвращает команду для удаления.
     ''' </summary>
     Public ReadOnly Property DeleteCommand() As IDbCommand Implements IDbHelper.DeleteCommand
         Get
@@ -197,7 +197,7 @@ Public Class MSExcelHelper : Implements IDisposable
     End Property
 
     ''' <summary>
-    ''' Âîçâðàùàåò äàïòåð äëÿ ðàáîòû ñ òàáëèöåé â ÁÄ.
+    ''' Возвращает даптер для работы с таблицей в БД.
     ''' </summary>
     Public ReadOnly Property DataAdapter() As IDbDataAdapter Implements IDbHelper.DataAdapter
         Get
@@ -224,9 +224,9 @@ Public Class MSExcelHelper : Implements IDisposable
     End Sub
 
     ''' <summary>
-    ''' Óñòàíàâëèâàåò ñîåäèíåíèå ñ áàçîé äàííûõ.
+    ''' Устанавливает соединение с базой данных.
     ''' </summary>
-    ''' <returns>Âîçâðàùàåò, åñëè ñîåäèíåíèå áûëî äî ýòîãî îòêðûòî ò.å. òàì ñòîèò False </returns>
+    ''' <returns>Возвращает, если соединение было до этого открыто т.е. там стоит False </returns>
     Public Function OpenConnection() As Boolean Implements IDbHelper.OpenConnection
         ' Returns True only when this call opened the connection. Every caller closes only in that
         ' case, so a connection that was already open, for example under a transaction, stays
@@ -240,7 +240,7 @@ Public Class MSExcelHelper : Implements IDisposable
     End Function
 
     ''' <summary>
-    ''' Ðàçðûâàåò ñîåäèíåíèå ñ áàçîé äàííûõ.
+    ''' Разрывает соединение с базой данных.
     ''' </summary>
     Public Sub CloseConnection() Implements IDbHelper.CloseConnection
         Try
@@ -254,9 +254,9 @@ Public Class MSExcelHelper : Implements IDisposable
     End Sub
 
     ''' <summary>
-    ''' Íà÷èíàåò òðàíçàêöèþ.
+    ''' Начинает транзакцию.
     ''' </summary>
-    ''' <returns>Âîçâðàùàåò éïòåêø òðàíçàêöèè.</returns>
+    ''' <returns>Возвращает йптекш транзакции.</returns>
     Public Function BeginTransaction() As IDbTransaction Implements IDbHelper.BeginTransaction
 
         ' The flag records whether this call opened the connection, so the matching Commit or
@@ -275,7 +275,7 @@ Public Class MSExcelHelper : Implements IDisposable
     End Function
 
     ''' <summary>
-    ''' Ïîäòâåðæäàåò òðàíçàêöèþ.
+    ''' Подтверждает транзакцию.
     ''' </summary>
     Public Sub CommitTransaction() Implements IDbHelper.CommitTransaction
         oleDbTransaction.Commit()
@@ -285,7 +285,7 @@ Public Class MSExcelHelper : Implements IDisposable
     End Sub
 
     ''' <summary>
-    ''' Îòêàòûâàåò òðàíçàêöèþ.
+    ''' Откатывает транзакцию.
     ''' </summary>
     Public Sub RollbackTransaction() Implements IDbHelper.RollbackTransaction
         ' A failed rollback is swallowed, but the connection is still closed in Finally when
@@ -301,47 +301,47 @@ Public Class MSExcelHelper : Implements IDisposable
     End Sub
 
     ''' <summary>
-    ''  Ñîõðàíÿåò çàïèñè òàáëèöû â áàçå äàííûõ.
+    ''  Сохраняет записи таблицы в базе данных.
     ''</summary>
-    ''<param name="dataTable">Òàáëèöà.</param> 
+    ''<param name="dataTable">Таблица.</param> 
     Public Sub Update(dataTable As DataTable) Implements IDbHelper.Update
-        'òñòðîèì êîìàíä äëÿ èçìåíåíèé
+        'тстроим команд для изменений
         PrepareUpdateCommand(dataTable)
-        'óñòàíàâëèâàåì êîìàíäû ÁÄ
+        'устанавливаем команды БД
         PrepareInsertCommand(dataTable)
-        'óñòàíàâëèâàåì êîìàíäû ÁÄ
+        'устанавливаем команды БД
         PrepareDeleteCommand(dataTable)
-        'âûçûâàåì ìåòîä àäàïòåðà ïî èçìåíåíèþ òàáëèöû â ÁÄ
+        'вызываем метод адаптера по изменению таблицы в БД
         oleDbDataAdapter.Update(dataTable)
     End Sub
 
     ''' <summary>
-    ''' Ñîõðàíÿåò çàïèñè òàáëèöû â áàçå äàííûõ.
+    ''' Сохраняет записи таблицы в базе данных.
     ''' </summary>
-    ''' <param name="dataRows">Ìàññèâ èçìåíåííûõ ñòðîê äàííûõ.</param> 
+    ''' <param name="dataRows">Массив измененных строк данных.</param> 
     Public Sub Update(ByVal dataRows() As DataRow) Implements IDbHelper.Update
         ' An array that is Nothing or empty does nothing. Otherwise every row is taken to belong
         ' to the table of the first row.
         If Not dataRows Is Nothing AndAlso dataRows.Length > 0 Then
             Dim dt As DataTable = dataRows(0).Table
 
-            'ñòðîèì êîìàíä äëÿ èçìåíåíèé
+            'строим команд для изменений
             PrepareUpdateCommand(dt)
-            'óñòàíàâëèâàåì êîìàíäû ÁÄ
+            'устанавливаем команды БД
             PrepareInsertCommand(dt)
-            'óñòàíàâëèâàåì êîìàíäû ÁÄ
+            'устанавливаем команды БД
             PrepareDeleteCommand(dt)
-            'âûçûâàåì ìåòîä àäàïòåðà ïî èçìåíåíèþ òàáëèöû â ÁÄ
+            'вызываем метод адаптера по изменению таблицы в БД
             oleDbDataAdapter.Update(dataRows)
         End If
     End Sub
 
     ''' <summary>
-    ''' Âûïîëíÿåò ñêàëÿðíóþ êîìàíäó.
+    ''' Выполняет скалярную команду.
     ''' </summary>
-    ''' <param name="oleDb">Òåêñò êîìàíäû.</param>
-    ''' <param name="params">Ïàðàìåòðû êîìàíäû.</param>
-    ''' <returns>Âîçâðàùàåò çíà÷åíèå åäèíñòâåííîãî ïîëÿ âîçâðàùàåìîãî êîìàíäîé.</returns>
+    ''' <param name="oleDb">Текст команды.</param>
+    ''' <param name="params">Параметры команды.</param>
+    ''' <returns>Возвращает значение единственного поля возвращаемого командой.</returns>
     Public Function ExecuteScalar(ByVal oleDb As String, ByVal ParamArray params() As Object) As Object Implements IDbHelper.ExecuteScalar
         Dim connectionOpened As Boolean
 
@@ -361,11 +361,11 @@ Public Class MSExcelHelper : Implements IDisposable
     End Function
 
     ''' <summary>
-    ''' Âûïîëíÿåò SQL-êîìàíäó.
+    ''' Выполняет SQL-команду.
     ''' </summary>
-    ''' <param name="oleDb">Òåêñò êîìàíäû.</param>
-    ''' <param name="params">Ïàðàìåòðû êîìàíäû.</param>
-    ''' <returns>Âîçâðàùàåò êîëè÷åñòâî çàòðîíóòûõ çàïèñåé.</returns>
+    ''' <param name="oleDb">Текст команды.</param>
+    ''' <param name="params">Параметры команды.</param>
+    ''' <returns>Возвращает количество затронутых записей.</returns>
     Public Function ExecuteNonQuery(ByVal oleDb As String, ByVal ParamArray params() As Object) As Integer Implements IDbHelper.ExecuteNonQuery
         Dim connectionOpened As Boolean
 
@@ -383,10 +383,10 @@ Public Class MSExcelHelper : Implements IDisposable
     End Function
 
     ''' <summary>
-    ''' Âûïîëíÿåò ëþáóþ êîìàíäó, êîòîðàÿ íå âîçâðàùàåò íè èäåíòèôèêàòîðîâ, íè çíà÷åíèé.
+    ''' Выполняет любую команду, которая не возвращает ни идентификаторов, ни значений.
     ''' </summary>
-    ''' <param name="command">Êîìàíäà.</param>
-    ''' <returns>Âîçâðàùàåò êîëè÷åñòâî çàòðîíóòûõ çàïèñåé.</returns>
+    ''' <param name="command">Команда.</param>
+    ''' <returns>Возвращает количество затронутых записей.</returns>
     Public Function ExecuteNonQuery(ByVal command As IDbCommand) As Integer Implements IDbHelper.ExecuteNonQuery
         Dim connectionOpened As Boolean
 
@@ -405,12 +405,12 @@ Public Class MSExcelHelper : Implements IDisposable
     End Function
 
     ''' <summary>
-    ''' Çàãðóæàåò òàáëèöó äàííûõ.
+    ''' Загружает таблицу данных.
     ''' </summary>
-    ''' <param name="oleDb">Òåêñò êîìàíäû.</param>
-    ''' <param name="fillSchema">Çàïîëíÿòü ñõåìó òàáëèöû.</param>
-    ''' <param name="params">Ïàðàìåòðû êîìàíäû.</param>
-    ''' <returns>Âîçâðàùàåò òàáëèöó äàííûõ.</returns>
+    ''' <param name="oleDb">Текст команды.</param>
+    ''' <param name="fillSchema">Заполнять схему таблицы.</param>
+    ''' <param name="params">Параметры команды.</param>
+    ''' <returns>Возвращает таблицу данных.</returns>
     Public Function LoadDataTable(oleDb As String, fillSchema As Boolean, ByVal ParamArray params() As Object) As DataTable Implements IDbHelper.LoadDataTable
         Dim dt As New DataTable()
 
@@ -419,7 +419,7 @@ Public Class MSExcelHelper : Implements IDisposable
     End Function
 
     ''' <summary>
-    ''' Çàðóæàåò áàçó Excel ïî èíäåêñó
+    ''' Заружает базу Excel по индексу
     ''' </summary>
     ''' <param name="sheetIndex"></param>
     ''' <returns></returns>
@@ -449,7 +449,7 @@ Public Class MSExcelHelper : Implements IDisposable
     End Function
 
     ''' <summary>
-    ''' Çàãðóæàåò áàçó Excel ïî èìåíè
+    ''' Загружает базу Excel по имени
     ''' </summary>
     ''' <param name="sheetName"></param>
     ''' <returns></returns>
@@ -482,7 +482,7 @@ Public Class MSExcelHelper : Implements IDisposable
     End Function
 
     ''' <summary>
-    ''' Âîçâðàùàåò ñïèñîê òàáëèöû-âêëàäîê
+    ''' Возвращает список таблицы-вкладок
     ''' </summary>
     ''' <returns></returns>
     Public Function GetTables() As DataTable
@@ -502,14 +502,14 @@ Public Class MSExcelHelper : Implements IDisposable
     End Function
 
     ''' <summary>
-    ''' Çàïîëíÿåò òàáëèöó äàííûõ çíà÷åíèÿìè.
+    ''' Заполняет таблицу данных значениями.
     ''' </summary>
-    ''' <param name="dt">Òàáëèöà äàííûõ.</param>
-    ''' <param name="oleDb">Òåêñò êîìàíäû.</param>
-    ''' <param name="params">Ïàðàìåòðû êîìàíäû.</param>
-    ''' <param name="fillSchema">Çàïîëíÿòü ñõåìó òàáëèöû.</param>
-    ''' <remarks>Äëÿ îòêðûòèÿ è çàêðûòèÿ ñîåäèíåíèÿ èñïîëüçóåòñÿ òîëüêî òåêóùåå ñîåäèíåíèå, îäíàêî åñëè â äàííûé ìîìåíò
-    ''' èìååò ìåñòî òðàíçàêöèÿ, òî òîëüêî îíà, ò.å. ñîçäàòåëü òðàíçàêöèè äîëæåí åå çàêðûòü è ïîäòâåðäèòü èëè îòêàòèòü. </remarks>
+    ''' <param name="dt">Таблица данных.</param>
+    ''' <param name="oleDb">Текст команды.</param>
+    ''' <param name="params">Параметры команды.</param>
+    ''' <param name="fillSchema">Заполнять схему таблицы.</param>
+    ''' <remarks>Для открытия и закрытия соединения используется только текущее соединение, однако если в данный момент
+    ''' имеет место транзакция, то только она, т.е. создатель транзакции должен ее закрыть и подтвердить или откатить. </remarks>
     Public Sub FillDataTable(dt As DataTable, oleDb As String, fillSchema As Boolean, ByVal ParamArray params() As Object) Implements IDbHelper.FillDataTable
         ' Fill and FillSchema open a closed connection and close it afterwards; an open
         ' connection, such as one held by a transaction, is left as it is.
@@ -524,14 +524,14 @@ Public Class MSExcelHelper : Implements IDisposable
     End Sub
 
     ''' <summary>
-    ''' Çàãðóæàåò íàáîð äàííûõ.
+    ''' Загружает набор данных.
     ''' </summary>
-    ''' <param name="ds">Íàáîð äàííûõ.</param>
-    ''' <param name="oleDb">Òåêñò êîìàíäû.</param>
-    ''' <param name="params">Ïàðàìåòðû êîìàíäû.</param>
-    ''' <param name="fillSchema">Çàïîëíÿòü ñõåìó òàáëèöû.</param>
-    ''' <remarks>Äëÿ îòêðûòèÿ è çàêðûòèÿ ñîåäèíåíèÿ èñïîëüçóåòñÿ òîëüêî òåêóùåå ñîåäèíåíèå, îäíàêî åñëè â äàííûé ìîìåíò
-    ''' èìååò ìåñòî òðàíçàêöèÿ, òî òîëüêî îíà, ò.å. ñîçäàòåëü òðàíçàêöèè äîëæåí åå çàêðûòü è ïîäòâåðäèòü èëè îòêàòèòü. </remarks>
+    ''' <param name="ds">Набор данных.</param>
+    ''' <param name="oleDb">Текст команды.</param>
+    ''' <param name="params">Параметры команды.</param>
+    ''' <param name="fillSchema">Заполнять схему таблицы.</param>
+    ''' <remarks>Для открытия и закрытия соединения используется только текущее соединение, однако если в данный момент
+    ''' имеет место транзакция, то только она, т.е. создатель транзакции должен ее закрыть и подтвердить или откатить. </remarks>
     Public Sub FillDataSet(ds As DataSet, oleDb As String, fillSchema As Boolean, ByVal ParamArray params() As Object)
 
         PrepareSelectCommand(oleDb, params)
@@ -545,9 +545,9 @@ Public Class MSExcelHelper : Implements IDisposable
     End Sub
 
     ''' <summary>
-    ''' Çàãðóæàåò òàáëèöó äàííûõ.
+    ''' Загружает таблицу данных.
     ''' </summary>
-    ''' <param name="dt">Òàáëèöà äàííûõ.</param>
+    ''' <param name="dt">Таблица данных.</param>
     Public Sub FillDataTable(dt As DataTable) Implements IDbHelper.FillDataTable
         ' This reuses whatever text and parameters the select command holds from the last prepare
         ' call.
@@ -555,11 +555,11 @@ Public Class MSExcelHelper : Implements IDisposable
     End Sub
 
     ''' <summary>
-    ''' Çàãðóæàåò ñõåìó òàáëèöû.
+    ''' Загружает схему таблицы.
     ''' </summary>
-    ''' <param name="dt">Òàáëèöà äàííûõ.</param>
-    ''' <param name="oleDb">Òåêñò êîìàíäû.</param>
-    ''' <param name="params">Ïàðàìåòðû êîìàíäû.</param>
+    ''' <param name="dt">Таблица данных.</param>
+    ''' <param name="oleDb">Текст команды.</param>
+    ''' <param name="params">Параметры команды.</param>
     Public Sub FillSchema(dt As DataTable, sql As String, ByVal ParamArray params() As Object) Implements IDbHelper.FillSchema
         PrepareSelectCommand(sql, params)
 
@@ -568,14 +568,14 @@ Public Class MSExcelHelper : Implements IDisposable
     End Sub
 
     ''' <summary>
-    ''' Äîáàâëÿåò ïàðàìåòð â êîìàíäó.
+    ''' Добавляет параметр в команду.
     ''' </summary>
-    ''' <param name="command">Êîìàíäà.</param>
-    ''' <param name="paramName">Èìÿ ïàðàìåòðà.</param>
-    ''' <param name="paramType">Òèï ïàðàìåòðà.</param>
-    ''' <param name="paramSize">Ðàçìåð ïàðàìåòðà.</param>
-    ''' <param name="paramDirection">Íàïðàâëåíèå ïàðàìåòðà.</param>
-    ''' <param name="paramValue">Çíà÷åíèå ïàðàìåòðà.</param>
+    ''' <param name="command">Команда.</param>
+    ''' <param name="paramName">Имя параметра.</param>
+    ''' <param name="paramType">Тип параметра.</param>
+    ''' <param name="paramSize">Размер параметра.</param>
+    ''' <param name="paramDirection">Направление параметра.</param>
+    ''' <param name="paramValue">Значение параметра.</param>
     Public Sub AddParameter(command As IDbCommand, paramName As String, paramType As DbType, paramSize As Integer, paramDirection As ParameterDirection, paramValue As Object) Implements IDbHelper.AddParameter
         ' DirectCast throws InvalidCastException when the command is not an OleDbCommand.
         Dim parameter As OleDbParameter = DirectCast(command.CreateParameter(), OleDbParameter)
@@ -600,14 +600,14 @@ Public Class MSExcelHelper : Implements IDisposable
     ''' [F1]=?" with "x" binds "x" to the single marker.
     ''' </summary>
     Private Sub PrepareSelectCommand(sql As String, ByVal ParamArray params() As Object)
-        'î÷èùàåì ñïèñîê ïàðàìåòðîâ çàïðîñà
+        'очищаем список параметров запроса
         oleDbSelectCommand.Parameters.Clear()
 
-        'óñòàíàâëèâàåì òèï êîìàíäû
+        'устанавливаем тип команды
         oleDbSelectCommand.CommandType = CommandType.Text
         oleDbSelectCommand.CommandText = sql
 
-        'çàïîëíÿåì ïàðàìåòðû êîìàíäû ïîäñòàíîâî÷íûìè çíà÷åíèÿìè
+        'заполняем параметры команды подстановочными значениями
         If Not params Is Nothing Then
             For i As Integer = 0 To params.Length - 1
                 ' Values pass through GetForParam, so Nothing, empty strings and the default
@@ -623,17 +623,17 @@ Public Class MSExcelHelper : Implements IDisposable
         Dim whereCommand As String = ""
         Dim fieldSeparator As String = ""
 
-        'î÷èùàåì ñïèñîê ïàðàìåòðîâ çàïðîñà
+        'очищаем список параметров запроса
         oleDbUpdateCommand.Parameters.Clear()
 
-        'óñòàíàâëèâàåì òèï êîìàíäû
+        'устанавливаем тип команды
         oleDbUpdateCommand.CommandType = CommandType.Text
         oleDbUpdateCommand.CommandText = ""
 
-        'ñîçäàåì ïàðàìåòð äëÿ êàæäîãî ïîëÿ çàïèñè
-        'à òàêæå ãîòîâèì ÷àñòü "update..set..."
+        'создаем параметр для каждого поля записи
+        'а также готовим часть "update..set..."
         'command = update table set field1=@par1, field2=@par2
-        '@par1 è @par2 - èìåíà ïàðàìåòðîâ
+        '@par1 и @par2 - имена параметров
         For Each dataColumn As DataColumn In dataTable.Columns
             ' Hidden and autoincrement columns are left out of SET. The ? markers follow column
             ' order, matching the order the parameters are added. Example: columns A, Id
@@ -653,10 +653,10 @@ Public Class MSExcelHelper : Implements IDisposable
             End If
         Next
 
-        'ñîçäàåì ïàðàìåòðû äëÿ ïåðâè÷íîãî êëþ÷à
-        'à òàêæå ãîòîâèì ÷àñòü "where..."
+        'создаем параметры для первичного ключа
+        'а также готовим часть "where..."
         'whereCommand = field1=@Original_par1 and field2=@Original_par2
-        '@Original_par1 è @Original_par2 - èìåíà ïàðàìåòðîâ
+        '@Original_par1 и @Original_par2 - имена параметров
         For Each dataColumn As DataColumn In dataTable.PrimaryKey
             parameter = oleDbUpdateCommand.CreateParameter()
             parameterName = "@Original_ID" + dataColumn.Ordinal.ToString
@@ -671,10 +671,10 @@ Public Class MSExcelHelper : Implements IDisposable
         Next
 
 
-        'ñêëåèâàåì óðîâíåíèå update ñ where
+        'склеиваем уровнение update с where
         command += " where " + whereCommand
 
-        'óñòàíàâëèâàåì òåêñò êîìàíäû
+        'устанавливаем текст команды
         oleDbUpdateCommand.CommandText = command
 
     End Sub
@@ -688,19 +688,19 @@ Public Class MSExcelHelper : Implements IDisposable
         Dim fieldSeparator As String = ""
         Dim incrementColName As String = ""
 
-        'î÷èùàåì ñïèñîê ïàðàìåòðîâ çàïðîñà
+        'очищаем список параметров запроса
         oleDbInsertCommand.Parameters.Clear()
 
-        'óñòàíàâëèâàåì òèï êîìàíäû
+        'устанавливаем тип команды
         oleDbInsertCommand.CommandType = CommandType.Text
         oleDbInsertCommand.CommandText = ""
 
-        'ñîçäàåì ïàðàìåòð äëÿ êàæäîãî ïîëÿ çàïèñè
-        'à òàêæå ãîòîâèì ÷àñòè "to_table (field1, field2) values (@par1, @par2)"
+        'создаем параметр для каждого поля записи
+        'а также готовим части "to_table (field1, field2) values (@par1, @par2)"
         'command = insert into to_table
         'fieldsCommand = (field1, field2)
         'valuesCommand = (@par1, @par2)
-        '@par1 è @par2 - èìåíà ïàðàìåòðîâ
+        '@par1 и @par2 - имена параметров
         For Each dataColumn As DataColumn In dataTable.Columns
             If Not dataColumn.ColumnMapping = MappingType.Hidden Then
                 If Not dataColumn.AutoIncrement Then
@@ -722,15 +722,15 @@ Public Class MSExcelHelper : Implements IDisposable
             End If
         Next
 
-        'ñêëåèâàåì âñå ÷àñòè
+        'склеиваем все части
         command += " (" + fieldsCommand + ") values (" + valuesCommand + ")"
 
-        'åñëè âîçâðàùàåòñÿ çíà÷åíèå èäåíòèôèêàòîðà, òî ïåðåâîðà÷èâàåì
+        'если возвращается значение идентификатора, то переворачиваем
         If incrementColName.Length > 0 Then
             command += ";select " + incrementColName + fieldSeparator + fieldsCommand + " from [" + dataTable.TableName + "] where " + incrementColName + "=@@IDENTITY"
         End If
 
-        'óñòàíàâëèâàåì òåêñò êîìàíäû
+        'устанавливаем текст команды
         oleDbInsertCommand.CommandText = command
 
     End Sub
@@ -739,17 +739,17 @@ Public Class MSExcelHelper : Implements IDisposable
         Dim parameter As IDataParameter, parameterName As String
         Dim whereCommand As String = ""
         Dim deleteCommand As String
-        'î÷èùàåì ñïèñîê ïàðàìåòðîâ çàïðîñà
+        'очищаем список параметров запроса
         oleDbDeleteCommand.Parameters.Clear()
 
-        'óñòàíàâëèâàåì òèï êîìàíäû
+        'устанавливаем тип команды
         oleDbDeleteCommand.CommandType = CommandType.Text
         oleDbDeleteCommand.CommandText = ""
 
-        'ñîçäàåì ïàðàìåòðû äëÿ ïåðâè÷íîãî êëþ÷à
-        'à òàêæå ãîòîâèì ÷àñòü "where..."
+        'создаем параметры для первичного ключа
+        'а также готовим часть "where..."
         'whereCommand = field1=@Original_par1 and field2=@Original_par2
-        '@Original_par1 è @Original_par2 - èìåíà ïàðàìåòðîâ
+        '@Original_par1 и @Original_par2 - имена параметров
         For Each dataColumn As DataColumn In dataTable.PrimaryKey
             parameter = oleDbDeleteCommand.CreateParameter()
             parameterName = "@Original_ID" + dataColumn.Ordinal.ToString
@@ -765,7 +765,7 @@ Public Class MSExcelHelper : Implements IDisposable
 
         deleteCommand = "delete from [" + dataTable.TableName + "] where " + whereCommand
 
-        'óñòàíàâëèâàåì òåêñò êîìàíäû
+        'устанавливаем текст команды
         oleDbDeleteCommand.CommandText = deleteCommand
     End Sub
 
@@ -802,9 +802,9 @@ Public Class MSExcelHelper : Implements IDisposable
     End Sub
 
     ''' <summary>
-    ''' Â íîâûõ âåðñèÿõ ÌÑ SQL íå ïðèíèìàåò â ãîëîñíîì ñîáðàíèè áðîøåííûå áþëëåòåíè (ñ ïðîïóùåíûìè), ÷òîáû íå òåððîðèçèðîâàëè èíæåíåðîâ (óçíàë ïîòîì). Ïîýòîìó çäåñü ýòî
+    ''' В новых версиях МС SQL не принимает в голосном собрании брошенные бюллетени (с пропущеными), чтобы не терроризировали инженеров (узнал потом). Поэтому здесь это
     ''' </summary>
-    ''' <param name="v">Ïàðàìåòð</param>
+    ''' <param name="v">Параметр</param>
     ''' <returns></returns>
     Public Function GetForParam(v As Object) As Object
         ' Nothing, an empty string and the default DateTime value all become DBNull. Any other
