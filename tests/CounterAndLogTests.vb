@@ -1,6 +1,6 @@
 Imports System.Data.SqlClient
 
-' J29 table counters and J30 database logging, against the SQL Server stand-in.
+' Table counters and database logging, against the SQL Server stand-in.
 Public Class CounterAndLogTests
     <Fact>
     Public Sub CountersAreHandedOutAndGivenBack()

@@ -1,4 +1,4 @@
-' J31 the module tree read from APPMGR in the user database, renumbered and saved back.
+' The module tree read from APPMGR in the user database, renumbered and saved back.
 Public Class ModuleTreeTests
     Private Shared Function Captions(items As IEnumerable(Of Object)) As String
         Return String.Join("|", items.Select(Function(i) i.ToString()))

@@ -1,6 +1,6 @@
 Imports System.Data.Odbc
 
-''' <summary>J42/J43: OdbcHelper and FoxProHelper through unixODBC and FreeTDS's driver, against the SQL Server stand-in.</summary>
+''' <summary>OdbcHelper and FoxProHelper through unixODBC and FreeTDS's driver, against the SQL Server stand-in.</summary>
 Public Class OdbcHelperTests
     ''' <summary>A DSN-less ODBC string naming FreeTDS's registered driver, pointed at the stand-in's port.</summary>
     Private Shared Function OdbcString() As String
@@ -60,27 +60,27 @@ Public Class OdbcHelperTests
     End Sub
 
     <Fact>
-    Public Sub J42_OdbcHelperFromStringAndConnection()
+    Public Sub OdbcHelperFromStringAndConnection()
         Using h As New OdbcHelper(OdbcString())
-            Exercise(h, "OdbcJ42a")
+            Exercise(h, "OdbcFromString")
         End Using
         Using conn As New OdbcConnection(OdbcString()), h As New OdbcHelper(conn)
-            Exercise(h, "OdbcJ42b")
+            Exercise(h, "OdbcOnConnection")
         End Using
     End Sub
 
     <Fact>
-    Public Sub J43_FoxProHelperOnAnOdbcConnection()
+    Public Sub FoxProHelperOnAnOdbcConnection()
         Using conn As New OdbcConnection(OdbcString())
             FoxProHelper.InitGlobalFoxProHelper(conn)
-            Exercise(FoxProHelper.GlobalFoxProHelper, "OdbcJ43a")
+            Exercise(FoxProHelper.GlobalFoxProHelper, "FoxProGlobal")
             FoxProHelper.DisposeGlobalOdbcHelper()
             Using h As New FoxProHelper(conn)
-                Exercise(h, "OdbcJ43b")
+                Exercise(h, "FoxProOnConnection")
             End Using
         End Using
         Using h As New FoxProHelper(OdbcString())
-            Exercise(h, "OdbcJ43c")
+            Exercise(h, "FoxProFromString")
         End Using
     End Sub
 

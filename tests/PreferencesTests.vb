@@ -1,7 +1,7 @@
 Imports JalvoLia.XML
 
-' J24 user preferences (and the "!" attributes of J12 that read them), J19 the current client,
-' J25 formula constants, against the SQL Server stand-in.
+' User preferences (and the "!" XML attributes that read them), the current client,
+' formula constants, against the SQL Server stand-in.
 Public Class PreferencesTests
     Private Shared Sub AddSetting(name As String, value As Object)
         TestServer.InitGlobalHelpers()

@@ -66,14 +66,14 @@ Public Class ProgramTests
 
     <Fact>
     Public Sub ShowEntityOpensTheComponentCardFromTheBomProgram()
-        Issue5Data.Seed()
+        SeededData.Seed()
         Try
             ' Without a type the database names it (Comp); with one it is taken as given; an unknown entity does nothing.
-            Commands.ShowEntity("I5B-C2")
-            Commands.ShowEntity("I5B-C3", "comp")
-            Commands.ShowEntity("I5B-NONE")
-            Assert.Equal({"ComponentDefinition.edit_component(I5B-C2)", "ComponentDefinition.edit_component(I5B-C3)"}, ProgramCalls.Calls.ToArray())
-            Assert.Equal({"Component I5B-C2", "Component I5B-C3"}, ProgramCalls.Cards.Select(Function(f) f.Text).ToArray())
+            Commands.ShowEntity("TST-C2")
+            Commands.ShowEntity("TST-C3", "comp")
+            Commands.ShowEntity("TST-NONE")
+            Assert.Equal({"ComponentDefinition.edit_component(TST-C2)", "ComponentDefinition.edit_component(TST-C3)"}, ProgramCalls.Calls.ToArray())
+            Assert.Equal({"Component TST-C2", "Component TST-C3"}, ProgramCalls.Cards.Select(Function(f) f.Text).ToArray())
             Assert.True(ProgramCalls.Cards.All(Function(f) f.Visible))
         Finally
             ProgramCalls.Cards.ForEach(Sub(f) f.Close())
@@ -82,7 +82,7 @@ Public Class ProgramTests
 
         ' Any other type is not implemented here: the error box tells so and the caller goes on.
         Dim text = ""
-        Dialogs.Drive(Sub() Commands.ShowEntity("I5B-C1", "Doc"), Sub(box) text = Dialogs.MessageText(box))
+        Dialogs.Drive(Sub() Commands.ShowEntity("TST-C1", "Doc"), Sub(box) text = Dialogs.MessageText(box))
         ErrHandlerTests.Clean()
         Assert.Equal(CommonResManager.GetString("strError") & "CustCommon.UICommands.ShowEntity", text)
     End Sub

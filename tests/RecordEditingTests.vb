@@ -1,7 +1,7 @@
 Imports System.IO
 
 ''' <summary>
-''' J29, J32-J37: records of the view Rec.RecOrder (tests/Views/Rec/RecOrder: RecOrderDataModel.xml and the
+''' Records of the view Rec.RecOrder (tests/Views/Rec/RecOrder: RecOrderDataModel.xml and the
 ''' RecOrder.RecOrderCalcs class) loaded, edited and saved on the SQL Server stand-in.
 ''' </summary>
 Public Class RecordEditingTests
@@ -59,7 +59,7 @@ Public Class RecordEditingTests
     End Function
 
     <Fact>
-    Public Sub J32_InitFindsTheViewThroughTheSettingsAndFiltersByCompany()
+    Public Sub InitFindsTheViewThroughTheSettingsAndFiltersByCompany()
         Dim mgr = NewManager()
         Assert.Equal("RecOrd", mgr.MasterTable)
         Assert.Equal("RecOrder.RecOrderCalcs", mgr.DS.ThisViewCalcs.GetType().FullName)
@@ -83,7 +83,7 @@ Public Class RecordEditingTests
     End Sub
 
     <Fact>
-    Public Sub J33_LoadRecordFillsMasterDetailsAndView()
+    Public Sub LoadRecordFillsMasterDetailsAndView()
         Dim mgr = NewManager()
         Dim ds = mgr.DS
         mgr.LoadRecord(1, True)
@@ -126,7 +126,7 @@ Public Class RecordEditingTests
     End Sub
 
     <Fact>
-    Public Sub J34_AddNewTakesCountersKeysAndDefaults()
+    Public Sub AddNewTakesCountersKeysAndDefaults()
         Dim mgr = NewManager()
         Dim ds = mgr.DS
         mgr.LoadRecord(1, True)
@@ -153,7 +153,7 @@ Public Class RecordEditingTests
     End Sub
 
     <Fact>
-    Public Sub J35_EditingRecalculatesAndReloads()
+    Public Sub EditingRecalculatesAndReloads()
         ' Without common calculations a key change still reloads the details.
         Dim plain As New TelvaRaDSManager(gh.Connection, Nothing)
         plain.Init("Rec", "RecOrder", Nothing)
@@ -202,7 +202,7 @@ Public Class RecordEditingTests
     End Sub
 
     <Fact>
-    Public Sub J36_SaveInsertsUpdatesAndDeletesInATransaction()
+    Public Sub SaveInsertsUpdatesAndDeletesInATransaction()
         Dim mgr = NewManager(tx:=gh.BeginTransaction())
         Dim ds = mgr.DS
         mgr.LoadRecord(1, True)
@@ -248,7 +248,7 @@ Public Class RecordEditingTests
     End Sub
 
     <Fact>
-    Public Sub J37_ViewObjectReadsWritesAndSaves()
+    Public Sub ViewObjectReadsWritesAndSaves()
         Dim vo As Object = New ViewObject("Rec", "RecOrder", New CommonCalcs)
         vo.LoadRecord(3, True)
         Assert.Equal("third", vo.Note)
@@ -296,7 +296,7 @@ Public Class RecordEditingTests
     End Sub
 
     <Fact>
-    Public Sub J29_GetTableCountersForATableAndAnAlias()
+    Public Sub GetTableCountersForATableAndAnAlias()
         Dim mgr = NewManager()
         mgr.LoadRecord(1, True)
         Dim before = CLng(Scalar("SELECT intCurrentValue FROM TableCounters WHERE txtOwnerTable='RecLine'"))

@@ -1,4 +1,4 @@
-' J26 rights and roles, J28 attribute value lists and document statuses, against the SQL Server stand-in.
+' Rights and roles, attribute value lists and document statuses, against the SQL Server stand-in.
 Public Class RightsAndStatusTests
     Private Shared ReadOnly Db As MSSqlHelper = TestServer.InitGlobalHelpers()
     Private Shared mSeeded As Boolean

@@ -1,4 +1,4 @@
-' J27 schema checks and audit stamps, against the SQL Server stand-in.
+' Schema checks and audit stamps, against the SQL Server stand-in.
 Public Class SchemaAuditTests
     <Fact>
     Public Sub SchemaChecksAndAuditStamps()
