@@ -660,7 +660,7 @@ Public Class TelvaRaDataSet
 
 
                 Select Case relType
-                    Case 1
+                    Case TelvaRaDSManager.pmgtOneToOneIns
                         ' For RelType 1, when the master field is not the master's primary key,
                         ' the value flows up from this new row into master row 0. When it is the
                         ' key, the key is copied down into DetailFld.
@@ -670,10 +670,10 @@ Public Class TelvaRaDataSet
                             e.Row.Item(el.GetAttribute("DetailFld")) = Tables(el.GetAttribute("MasterTable")).Rows(0)(el.GetAttribute("MasterFld"))
                         End If
                     ' Detail rows always link to row 0 of the master table.
-                    Case 0, 2
+                    Case TelvaRaDSManager.pmgtOneToOneNIns, TelvaRaDSManager.pmgtOneToMany
                         e.Row.Item(el.GetAttribute("DetailFld")) = Tables(el.GetAttribute("MasterTable")).Rows(0)(el.GetAttribute("MasterFld"))
 
-                    Case Is > 2
+                    Case Is > TelvaRaDSManager.pmgtOneToMany
                         e.Row.GetParentRow(el.GetAttribute("MasterTable") & "To" & el.GetAttribute("DetailTable"))
                 End Select
 
@@ -682,7 +682,7 @@ Public Class TelvaRaDataSet
                 ' Column_Changed.
                 mIsAdding = False
 
-                If relType >= 2 Then
+                If relType >= TelvaRaDSManager.pmgtOneToMany Then
                     ' Only RelType 2 and above get after-insert calculations, and ThisViewCalcs
                     ' must be set for these tables.
                     ThisViewCalcs.CalculateFieldsAfterTableRowInserted(xmlTableElement.GetAttribute("Name"), Me, e.Row)
