@@ -41,7 +41,7 @@ Public Class ParameterDbTests
                      ("SalesOrderHeaderID", SeededData.OrderID, $"{SeededData.OrderID} - TST Partner - {New Date(2024, 3, 5):d}", "ShowSalesOrder"),
                      ("EntityGroupID", SeededData.GroupID, "TST Regions - North", "ShowEntityGroup"),
                      ("CompFolderID", SeededData.FolderID, "TST Root\Bolts", Nothing),
-                     ("ComponentID", "i5b-c1", "TST-C1 - Bolt M8", "ShowEntity"),
+                     ("ComponentID", "tst-c1", "TST-C1 - Bolt M8", "ShowEntity"),
                      ("TST_DEP", "TST-10", "Sales", Nothing),
                      ("PartnerID", 95999999, "95999999", "ShowPartner")}
         For Each c In cases
