@@ -73,8 +73,7 @@ Public Class SpreadsheetML
         doc.LoadXml(baseXML)
         ' baseXML holds exactly one Table, so index 0 is always that one.
         Dim table = DirectCast(doc.GetElementsByTagName("Table", uri)(0), XmlElement)
-        Dim row As XmlElement, i As Integer, c As Integer, rowStyle As Integer, colIndex As Integer
-        Dim letters As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZ"
+        Dim row As XmlElement, i As Integer, c As Integer, rowStyle As Integer
         'Setting page orientation
         row = DirectCast(doc.GetElementsByTagName("Layout")(0), XmlElement)
         ' Any other enum value keeps the Portrait layout from baseXML.
@@ -139,12 +138,10 @@ Public Class SpreadsheetML
         Next
         'Total Row
         row = AddRow(doc, table, 1)
-        colIndex = 0
         For Each col As DataGridViewColumn In dg.Columns
             ' Option Compare Text makes this match "sum" in any case. A column with no Tag gets an
             ' empty cell.
             If col.Tag = "SUM" Then
-                Dim columnLetter As String = If(colIndex >= 26, letters(colIndex \ 26 - 1), "") & letters(colIndex Mod 26)
                 ' The relative R1C1 range covers exactly the data rows above the total row. With 5
                 ' data rows it becomes =SUM(R[-5]C:R[-1]C). The 0 is only the stored value, and
                 ' Excel shows the formula result.
@@ -152,7 +149,6 @@ Public Class SpreadsheetML
             Else
                 AddCell(doc, row, String.Empty, GetType(String))
             End If
-            colIndex += 1
         Next
         Return doc
     End Function
